@@ -81,7 +81,7 @@ Public Class HSPI
         End Try
     End Function
 
-    Public Shadows Sub exec(ByRef dv, ByRef housecode As String, ByRef devicecode As String, ByRef command_Renamed As Short, ByRef brightness As Short, ByRef data1 As Short, ByRef data2 As Short)
+    Public Shadows Sub exec(ByRef dv As Object, ByRef housecode As String, ByRef devicecode As String, ByRef command_Renamed As Short, ByRef brightness As Short, ByRef data1 As Short, ByRef data2 As Short)
 
         If Not gX10PassthroughObject Is Nothing Then
             ' The housecode is matched as a case-insensitive substring of gX10PassthroughHC, so
@@ -105,7 +105,7 @@ Public Class HSPI
 
     End Sub
 
-    Public Shadows Function ExecWait(ByRef dv, ByRef housecode As String, ByRef devicecode As String, ByRef command_Renamed As Short, ByRef brightness As Short, ByRef data1 As Short, ByRef data2 As Short)
+    Public Shadows Function ExecWait(ByRef dv As Object, ByRef housecode As String, ByRef devicecode As String, ByRef command_Renamed As Short, ByRef brightness As Short, ByRef data1 As Short, ByRef data2 As Short)
 
         If Not gX10PassthroughObject Is Nothing Then
             If InStr(1, gX10PassthroughHC, housecode, CompareMethod.Text) > 0 Then
@@ -128,7 +128,7 @@ Public Class HSPI
     ''' Builds an xap-x10.request for gX10TargetAddress, and only when gX10Transmit is set. Errors
     ''' are swallowed and Nothing is returned.
     ''' </summary>
-    Public Function ExecXAP(ByRef dv, ByRef housecode As String, ByRef devicecode As String, ByRef command_Renamed As Short, ByRef brightness As Short, ByRef data1 As Short, ByRef data2 As Short)
+    Public Function ExecXAP(ByRef dv As Object, ByRef housecode As String, ByRef devicecode As String, ByRef command_Renamed As Short, ByRef brightness As Short, ByRef data1 As Short, ByRef data2 As Short)
         Dim S As System.Text.StringBuilder
         Dim X10arr() As String
         Dim x10index As Short
@@ -258,7 +258,7 @@ Public Class HSPI
     ''' Reports a device change three ways: to each matching xAPReportingDictionary entry, to BSC
     ''' when gBSCTx is set, and as SetIO.Transmit when gSetIOTx is set.
     ''' </summary>
-    Public Shadows Sub SetIO(ByRef dv, ByRef housecode As String, ByRef devicecode As String, ByRef command_Renamed As Short, ByRef brightness As Short, ByRef data1 As Short, ByRef data2 As Short)
+    Public Shadows Sub SetIO(ByRef dv As Object, ByRef housecode As String, ByRef devicecode As String, ByRef command_Renamed As Short, ByRef brightness As Short, ByRef data1 As Short, ByRef data2 As Short)
         Dim history As History
         Try
             If gDebugLog Then hsWritelog("draviNor Debug", "SETIO Object=" & TypeName(dv) & ",HC=" & housecode & devicecode & ",Command=" & command_Renamed & ",Value=" & brightness & ",Data1=" & data1 & ",Data2=" & data2)
@@ -1586,7 +1586,7 @@ Public Class HSPI
     End Function
 
 
-    Function draviNorAsp(ByRef RequestObject As Request, ByRef ResponseObject) As String
+    Function draviNorAsp(ByRef RequestObject As Request, ByRef ResponseObject As Object) As String
         Try
             draviNorAsp = xapASP.xAPPage(RequestObject)
 

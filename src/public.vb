@@ -233,7 +233,7 @@ Public Class Request
         End Get
     End Property
     Private Sub TCPtsoWriteline(ByVal s As String)
-        TCPtso.Writeline(Now & "." & Timer & " | " & s)
+        TCPtso.Writeline(Now & "." & DateAndTime.Timer & " | " & s)
     End Sub
 
     ReadOnly Property QueryStringCol() As Collection

@@ -818,3 +818,81 @@ Class xapQueuedMessage
         End Set
     End Property
 End Class
+
+''' <summary>
+''' Holds one "Xap Event Trigger": the event's trigger string is handed to CheckTrigger when no
+''' message has come from Source for Timeout minutes since LastReceivedDate.
+''' </summary>
+Class MessageTriggerEvent
+    Private dTimeout As Double
+    Private sSource As String
+    Private sTriggerEvent As String
+    Private bEventRaised As Boolean
+    Private dLastReceivedDate As DateTime
+
+    Public Property Timeout() As Double
+        Get
+            Return dTimeout
+        End Get
+        Set(ByVal Value As Double)
+            dTimeout = Value
+        End Set
+    End Property
+    Public Property Source() As String
+        Get
+            Return sSource
+        End Get
+        Set(ByVal Value As String)
+            sSource = Value
+        End Set
+    End Property
+    Public Property TriggerEvent() As String
+        Get
+            Return sTriggerEvent
+        End Get
+        Set(ByVal Value As String)
+            sTriggerEvent = Value
+        End Set
+    End Property
+    Public Property EventRaised() As Boolean
+        Get
+            Return bEventRaised
+        End Get
+        Set(ByVal Value As Boolean)
+            bEventRaised = Value
+        End Set
+    End Property
+    Public Property LastReceivedDate() As DateTime
+        Get
+            Return dLastReceivedDate
+        End Get
+        Set(ByVal Value As DateTime)
+            dLastReceivedDate = Value
+        End Set
+    End Property
+End Class
+
+''' <summary>
+''' One posted name and value of a Request.
+''' </summary>
+Class KeyValuePair
+    Private sKey As String
+    Private sValue As String
+
+    Public Property Key() As String
+        Get
+            Return sKey
+        End Get
+        Set(ByVal Value As String)
+            sKey = Value
+        End Set
+    End Property
+    Public Property Value() As String
+        Get
+            Return sValue
+        End Get
+        Set(ByVal Value As String)
+            sValue = Value
+        End Set
+    End Property
+End Class
