@@ -164,7 +164,7 @@ Public Sub InitXapPlugin()
     gToWritelog = hs.GetIniSetting(GENERAL_GROUP, "ToWritelog", "0", XAP_INI_FILE)
     gDisconnect = hs.GetIniSetting(GENERAL_GROUP, "Disconnect", "0", XAP_INI_FILE)
     gX10Passthrough = hs.GetIniSetting(GENERAL_GROUP, "X10Passthrough", "", XAP_INI_FILE)
-    gX10PassthroughHC = hs.GetIniSetting(GENERAL_GROUP, "X10PassthroughHC", "ABCDEFGHIHKLMNOP", XAP_INI_FILE)
+    gX10PassthroughHC = hs.GetIniSetting(GENERAL_GROUP, "X10PassthroughHC", "ABCDEFGHIJKLMNOP", XAP_INI_FILE)
     gIRPassthrough = hs.GetIniSetting(GENERAL_GROUP, "IRPassthrough", "", XAP_INI_FILE)
     gX10TargetAddress = hs.GetIniSetting(GENERAL_GROUP, "X10TargetAddress", "", XAP_INI_FILE)
     gIRTargetAddress = hs.GetIniSetting(GENERAL_GROUP, "IRTargetAddress", "", XAP_INI_FILE)
@@ -188,8 +188,8 @@ Public Sub InitXapPlugin()
     xapGlobal.gInterfaceAddress = hs.GetINISetting(XAP_INI_MASTER_GROUP, "InterfaceAddress", "Default", XAP_INI_MASTER_FILE)
     xapGlobal.gBroadcastAddress = hs.GetINISetting(XAP_INI_MASTER_GROUP, "BroadcastAddress", "Default", XAP_INI_MASTER_FILE)
 
-    gX10PassthroughObject = Nothing
-    gIRPassthroughObject = Nothing
+    gX10PassthroughObject = If(gX10Passthrough <> "", hs.Plugin(gX10Passthrough), Nothing)
+    gIRPassthroughObject = If(gIRPassthrough <> "", hs.Plugin(gIRPassthrough), Nothing)
     gDontSendWritelog = False
 
   Catch ex As Exception
@@ -489,8 +489,8 @@ Public Sub SetupIRDictionary()
 
   Try
 
-    sTarget = hs.GetAppPath & hsCommon.slash & "config" & hsCommon.slash & "irlbl.cfg"
-    sNames = hs.GetAppPath & hsCommon.slash & "config" & hsCommon.slash & "irzones.cfg"
+    sTarget = hs.GetAppPath & hsCommon.slash & "Config" & hsCommon.slash & "irlbl.cfg"
+    sNames = hs.GetAppPath & hsCommon.slash & "Config" & hsCommon.slash & "irzones.cfg"
 
     If System.IO.File.Exists(sTarget) Then
       rs_file = New StreamReader(sTarget)

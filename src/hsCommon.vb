@@ -224,8 +224,8 @@ Module hsCommon
 			' further down, so a second call to InitHW skips this whole block.
 			If gIOEnabled = False And gX10Enabled = False And gIREnabled = False Then
 				' xAP starts only when X10 disabled
-				InitXapPlugin()
 				xapGlobal.InitXap()
+				InitXapPlugin()
 				gXap = New xAP3
 				With gXap
 					.RegisterNewMessageCallback(oMe)

@@ -7,12 +7,12 @@ Public Class HSLink
     Public linktext As String
     Public page_title As String
 
-    Function BuildPage() As String
+    Function GenPage(Optional ByRef lnk As String = "") As String
         Dim req As Request = New Request
         Dim ss As String
         ss = RedirPage(req, Nothing)
         req = Nothing
-        BuildPage = ss
+        GenPage = ss
     End Function
 
     Function PagePut(ByVal Data As String) As String

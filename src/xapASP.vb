@@ -62,7 +62,7 @@ Module xapASP
         s.Add(assembly.GetName().Version.ToString())
 
 
-        Dim PluginPath As String = hs.GetAppPath & slash & "hspi_dravinor.dll"
+        Dim PluginPath As String = hs.GetAppPath & slash & "HSPI_DRAVINOR.dll"
         Dim oFVI As System.Diagnostics.FileVersionInfo = System.Diagnostics.FileVersionInfo.GetVersionInfo(PluginPath)
 
 
