@@ -18,8 +18,9 @@ Public Class Host
                                       Quit()
                                       Environment.Exit(0)
                                   End Sub
+    ''' <summary>Where the stand-in prints: its console.</summary>
+    Public Output As TextWriter = Console.Out
     Private web As HttpListener
-    Private ReadOnly printLock As New Object
 
     ' HomeSeer's X10 command numbers, in order.
     Private Shared ReadOnly CommandNames As String() = {"allunitsoff", "alllightson", "on", "off", "dim", "bright", "alllightsoff",
@@ -27,8 +28,8 @@ Public Class Host
         "statusrequest", "dimtooff", "fail", "any", "io"}
 
     Public Sub Print(text As String)
-        SyncLock printLock
-            Console.WriteLine(text)
+        SyncLock Output
+            Output.WriteLine(text)
         End SyncLock
     End Sub
 
