@@ -40,3 +40,41 @@ Public Class Start
         End Using
     End Sub
 End Class
+
+<Collection("1 The stand-in's own process")>
+Public Class Shutdown
+    Private Shared Function Count(db As String, sql As String) As Long
+        Using c As New SqliteConnection("Data Source=" & db)
+            c.Open()
+            Using cmd As New SqliteCommand(sql, c)
+                Return CLng(cmd.ExecuteScalar())
+            End Using
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub J24_quit_saves_the_discovered_devices_and_ends()
+        Dim db = Path.Combine(Folder, "Data", "draviNor.db")
+        File.Delete(db)
+        File.WriteAllLines(Path.Combine(Folder, "Config", "draviNorSettings.ini"), {"[General]", "BSCRx=1"})
+        Dim start As New ProcessStartInfo("mono", "HomeSeer2.exe") With {.WorkingDirectory = Folder, .UseShellExecute = False,
+            .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        start.EnvironmentVariables("MONO_IOMAP") = "all"
+        Using p = Process.Start(start), sensor As New XapDevice("test.shutdown.pc")
+            Dim printed As New Text.StringBuilder
+            AddHandler p.OutputDataReceived, Sub(s, e)
+                                                 SyncLock printed
+                                                     printed.AppendLine(e.Data)
+                                                 End SyncLock
+                                             End Sub
+            p.BeginOutputReadLine()
+            Assert.True(Until(Function() printed.ToString().Contains("Using xAP port"), 20))
+            sensor.Send(Msg("test.shutdown.sensor:hall.lamp.switch", "xapbsc.info", "", "output.state", "state=on"))
+            Assert.True(Until(Function() Count(db, "SELECT COUNT(*) FROM xAPBSC") = 1))
+            Count(db, "DELETE FROM xAPBSC")
+            p.StandardInput.WriteLine("quit")
+            Assert.True(p.WaitForExit(20000))
+            Assert.Equal(1L, Count(db, "SELECT COUNT(*) FROM xAPBSC WHERE Source LIKE 'test.shutdown.sensor%'"))
+        End Using
+    End Sub
+End Class
