@@ -356,6 +356,7 @@ Public Class HomeSeerApp
 #Region "Events"
     Public Sub RegisterEventCB(flags As Integer, obj As Object)
         SyncLock eventCallbacks
+            eventCallbacks.RemoveAll(Function(cb) cb.Value Is obj)
             eventCallbacks.Add(New KeyValuePair(Of Integer, Object)(flags, obj))
         End SyncLock
     End Sub

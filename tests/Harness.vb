@@ -65,6 +65,60 @@ Public Module Wait
     End Function
 End Module
 
+''' <summary>A browser on the stand-in's web server: it posts a page's form as a browser would.</summary>
+Public Class Browser
+    Public Const Site As String = "http://127.0.0.1:8089/"
+    Public Html As String
+
+    Public Function Open(link As String) As String
+        Using web As New Net.WebClient
+            Html = web.DownloadString(Site & link)
+        End Using
+        Return Html
+    End Function
+
+    ''' <summary>Posts the form's fields in page order, with the changes given and the button clicked; "" unticks a box.</summary>
+    Public Function Submit(button As String, ParamArray changes As String()) As String
+        Dim wanted As New Dictionary(Of String, String)
+        For Each c In changes
+            wanted(Split(c, "=", 2)(0)) = Split(c, "=", 2)(1)
+        Next
+        Dim fields As New List(Of String)
+        For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(Html, "<input([^>]*)>", Text.RegularExpressions.RegexOptions.IgnoreCase)
+            Dim attrs = m.Groups(1).Value
+            Dim name = Attr(attrs, "name"), type = LCase(Attr(attrs, "type")), value = Attr(attrs, "value")
+            If name = "" Then Continue For
+            Dim include = type <> "submit" AndAlso (type <> "checkbox" OrElse attrs.Contains("checked"))
+            If type = "submit" Then include = (name = button)
+            If wanted.ContainsKey(name) Then
+                include = wanted(name) <> "" OrElse type = "text"
+                value = wanted(name)
+                wanted.Remove(name)
+            End If
+            If include Then fields.Add(Uri.EscapeDataString(name) & "=" & Uri.EscapeDataString(value).Replace("%20", "+"))
+        Next
+        For Each extra In wanted
+            fields.Add(extra.Key & "=" & Uri.EscapeDataString(extra.Value))
+        Next
+        Using web As New Net.WebClient
+            web.Headers(Net.HttpRequestHeader.ContentType) = "application/x-www-form-urlencoded"
+            Html = web.UploadString(Site & "xAP", String.Join("&", fields))
+        End Using
+        Return Html
+    End Function
+
+    Private Shared Function Attr(attrs As String, name As String) As String
+        Dim m = Text.RegularExpressions.Regex.Match(attrs, "\b" & name & "\s*=\s*'([^']*)'", Text.RegularExpressions.RegexOptions.IgnoreCase)
+        Return If(m.Success, m.Groups(1).Value, "")
+    End Function
+
+    ''' <summary>The row index of the listed entry whose source holds the text.</summary>
+    Public Function Row(source As String) As String
+        Dim m = Text.RegularExpressions.Regex.Match(Html, "name='Accept(\d+)'[^<]*</td><td[^>]*>" & Text.RegularExpressions.Regex.Escape(source))
+        Return If(m.Success, m.Groups(1).Value, Nothing)
+    End Function
+End Class
+
 ''' <summary>Keeps every line printed to the console.</summary>
 Public Class Capture
     Inherits TextWriter
