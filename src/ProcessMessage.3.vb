@@ -49,7 +49,7 @@ Partial Public Class ProcessMessage
 			If XapAppModule.gEnableStatus = True Then
 				hsCommon.hs.SetDeviceStatus(sDC, hsCommon.enumDeviceStatus.poweredon)
 				SyncLock (hsCommon.DeviceOffCollection.SyncRoot)
-					hsCommon.DeviceOffCollection.Add(sDC, DateAdd(DateInterval.Second, 10, Now))
+					If Not hsCommon.DeviceOffCollection.ContainsKey(sDC) Then hsCommon.DeviceOffCollection.Add(sDC, DateAdd(DateInterval.Second, 10, Now))
 				End SyncLock
 				hsCommon.gXap.EnableOffTimer()
 			End If

@@ -263,6 +263,15 @@ Partial Public Class ProcessMessage
                             End If
                         End If
 
+                        iFirst = InStr(1, sRawMessage, "interval=", CompareMethod.Text)
+                        If iFirst > 0 Then
+                            iFirst = iFirst + 9
+                            iPosn = InStr(iFirst, sRawMessage, vbLf)
+                            If iPosn > 0 Then
+                                sInterval = Mid(sRawMessage, iFirst, iPosn - iFirst)
+                            End If
+                        End If
+
                         iFirst = InStr(1, sRawMessage, "class=", CompareMethod.Text)
                         If iFirst > 0 Then
                             iFirst = iFirst + 6

@@ -1102,7 +1102,7 @@ Public Sub BSCQuery(ByRef sTarget As String, ByVal sID As String)
             If matchfound Then
 
               If sID <> "*" Then
-                matchfound = (sID = xapGlobal.UID(sDC))
+                matchfound = (LCase(sID) = LCase(xapGlobal.UIDPoint(xapGlobal.UID(sDC))))
               End If
 
               If matchfound Then

@@ -84,7 +84,7 @@ Public Class Browser
             wanted(Split(c, "=", 2)(0)) = Split(c, "=", 2)(1)
         Next
         Dim fields As New List(Of String)
-        For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(Html, "<input([^>]*)>", Text.RegularExpressions.RegexOptions.IgnoreCase)
+        For Each m As Match In Regex.Matches(Html, "<input([^>]*)>", RegexOptions.IgnoreCase)
             Dim attrs = m.Groups(1).Value
             Dim name = Attr(attrs, "name"), type = LCase(Attr(attrs, "type")), value = Attr(attrs, "value")
             If name = "" Then Continue For
@@ -108,13 +108,13 @@ Public Class Browser
     End Function
 
     Private Shared Function Attr(attrs As String, name As String) As String
-        Dim m = Text.RegularExpressions.Regex.Match(attrs, "\b" & name & "\s*=\s*'([^']*)'", Text.RegularExpressions.RegexOptions.IgnoreCase)
+        Dim m = Regex.Match(attrs, "\b" & name & "\s*=\s*'([^']*)'", RegexOptions.IgnoreCase)
         Return If(m.Success, m.Groups(1).Value, "")
     End Function
 
     ''' <summary>The row index of the listed entry whose source holds the text.</summary>
     Public Function Row(source As String) As String
-        Dim m = Text.RegularExpressions.Regex.Match(Html, "name='Accept(\d+)'[^<]*</td><td[^>]*>" & Text.RegularExpressions.Regex.Escape(source))
+        Dim m = Regex.Match(Html, "name='Accept(\d+)'[^<]*</td><td[^>]*>[^<]*" & Regex.Escape(source))
         Return If(m.Success, m.Groups(1).Value, Nothing)
     End Function
 End Class
@@ -241,6 +241,17 @@ Public Class PluginFixture
         Device = New XapDevice("test.harness.pc")
         Until(Function() Output.Has("Using xAP port"))
     End Sub
+
+    ''' <summary>Accepts a listed entry on the setup page as a user would; returns its new HomeSeer device.</summary>
+    Public Function Accept(source As String) As DeviceClass
+        Dim page As New Browser
+        page.Open("xAP")
+        page.Submit("UpdateButton", "ShowOtherSourced=1", "ShowRaw=1", "ShowHomeseerSourced=1")
+        Assert.True(Until(Function() page.Open("xAP").Contains(source)), source & " is not listed")
+        Dim before = Host.hs.Devices.ToList()
+        page.Submit("UpdateButton", "Accept" & page.Row(source) & "=1")
+        Return Host.hs.Devices.Except(before).Single()
+    End Function
 
     ''' <summary>Quits as the host does; the plug-in's waiting receive thread is then made a background one, so the run can end.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
