@@ -205,7 +205,7 @@ Partial Public Class ProcessMessage
                         gHomeseerCommand = sCommand
                         If sCommand <> "" Then
                             For a = 0 To 7
-                                sData(a) = SectionDictionary(iSection).Item("data" & CStr(a + 1))
+                                SectionDictionary(iSection).TryGetValue("data" & CStr(a + 1), sData(a))
                                 If sData(a) = "" Then
                                     Dim hsa As HSApplication
                                     hsa = New HSApplication

@@ -419,7 +419,7 @@ ExitThisFunction:
                             hs.SetDeviceStatus(Device, Val(sCommand))
 
                             If Val(sCommand) = 5 Or Val(sCommand) = 4 Then
-                                gCallback.ValueChangeEvent(Device, CInt(Val(sCommand)))
+                                gCallback.ValueChangeEvent(Device, CInt(Val(sValue)))
                             End If
 
                         End If

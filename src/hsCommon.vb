@@ -241,6 +241,7 @@ Module hsCommon
 				Call PopulateXAPDictionary()
 				xAPRawDictionary.Clear()
 				Call PopulateXAPRawDictionary()
+				Call PopulateTriggerDictionaries()
                 Call Database.PopulateBSCSendDictionary()
 
 				' A port of zero or less means xAP init failed. The heartbeat and gXAPReady are

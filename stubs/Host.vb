@@ -23,9 +23,10 @@ Public Class Host
     Private web As HttpListener
 
     ' HomeSeer's X10 command numbers, in order.
-    Private Shared ReadOnly CommandNames As String() = {"allunitsoff", "alllightson", "on", "off", "dim", "bright", "alllightsoff",
-        "extendedcode", "hailrequest", "hailack", "presetdim1", "presetdim2", "extendeddata", "statuson", "statusoff",
-        "statusrequest", "dimtooff", "fail", "any", "io"}
+    ' HomeSeer's X10 command numbers, in order.
+    Private Shared ReadOnly CommandNames As String() = {"all_units_off", "all_lights_on", "on", "off", "dim", "bright", "all_lights_off",
+        "extended", "hail_request", "hail_ack", "preset_dim_1", "preset_dim_2", "data_xfer", "status_on", "status_off",
+        "status_request", "dim_to_off", "fail", "any", "io"}
 
     Public Sub Print(text As String)
         SyncLock Output
@@ -59,7 +60,7 @@ Public Class Host
 
     Public Function CommandNumber(command As String) As Short
         If IsNumeric(command) Then Return CShort(command)
-        Return CShort(Array.IndexOf(CommandNames, LCase(Replace(command, " ", ""))))
+        Return CShort(Array.IndexOf(CommandNames, LCase(Replace(command, " ", "_"))))
     End Function
 
     ''' <summary>Sets a device's status and value for an X10 command, as HomeSeer does.</summary>
