@@ -1471,6 +1471,19 @@ Public Class HSPI
     End Sub
 
     ''' <summary>
+    ''' Hands a received message to each script procedure registered with RegisterXapCallback.
+    ''' </summary>
+    Public Sub XapMessageReceived(ByRef sMessage As String)
+        Try
+            For Each ocallback As Object In xapCallbackCollection
+                hs.RunEx(Split(ocallback, "~")(0), Split(ocallback, "~")(1), sMessage)
+            Next
+        Catch ex As Exception
+            hsWritelogEx("draviNor", "XapMessageReceived", ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Flag bits pick the message: 2 event log, 4 status or value, &amp;H400 value, 64 string, 256
     ''' caller ID. All of them are skipped until gInitializationComplete is set.
     ''' </summary>

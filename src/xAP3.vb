@@ -238,7 +238,7 @@ Class xAP3
                                     oPS.FileName = "mono"
                                     ' The helper gets the current process name so it can start
                                     ' the server again after the shutdown below.
-                                    oPS.Arguments = My.Application.Info.DirectoryPath & "\RESTART.exe " & sExe
+                                    oPS.Arguments = My.Application.Info.DirectoryPath & slash & "RESTART.exe " & sExe
                                     Process.Start(oPS)
                                 Else
                                     Dim oPS As ProcessStartInfo = New ProcessStartInfo
@@ -311,6 +311,7 @@ Class xAP3
 
             'Just process in the UDP Thread rather than the module
             Dim Process As ProcessMessage = New ProcessMessage(UDPMessage)
+            If oReceiveCallback IsNot Nothing Then oReceiveCallback.XapMessageReceived(UDPMessage)
 
             If bTCPDebug Then
                 hsCommon.TCPtsoWriteLine("Winsock1 DataArrival=" & Replace(Left((UDPMessage), 100), vbLf, " | ", , , vbBinaryCompare))

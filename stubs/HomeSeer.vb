@@ -444,7 +444,7 @@ Public Class HomeSeerApp
     End Function
 
     Public Sub shutdown()
-        Host.Quit()
+        Host.OnShutdown()
     End Sub
 
     Public Function Plugin(name As String) As Object

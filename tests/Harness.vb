@@ -162,6 +162,11 @@ Public Class XapDevice
         Me.Source = source
         Dim t As New Thread(AddressOf Listen) With {.IsBackground = True}
         t.Start()
+        Announce()
+    End Sub
+
+    ''' <summary>Sends this device's heartbeat, which tells the hub its port.</summary>
+    Public Sub Announce()
         Send("xap-hbeat" & vbLf & "{" & vbLf & "v=12" & vbLf & "hop=1" & vbLf & "uid=FF123400" & vbLf & "class=xap-hbeat.alive" & vbLf &
              "source=" & source & vbLf & "interval=60" & vbLf & "port=" & CType(socket.Client.LocalEndPoint, IPEndPoint).Port & vbLf & "}" & vbLf)
     End Sub
@@ -223,7 +228,7 @@ Public Class PluginFixture
         File.WriteAllLines(Path.Combine(config, "draviNorSettings.ini"), {"[General]",
             "BSCRx=1", "BSCTx=1", "SetIORx=1", "SetIOTx=1", "X10Transmit=1", "X10Receive=1", "X10ReceiveRequest=1",
             "X10TargetAddress=test.x10.target", "X10Passthrough=StandInInterface", "X10PassthroughHC=B",
-            "IRInterface=1", "IRTargetAddress=test.ir.target", "ToWritelog=1", "VR=1", "Speak=1", "SpeakHS=1",
+            "IRInterface=1", "IRTargetAddress=test.ir.target", "IRPassthrough=StandInInterface", "ToWritelog=1", "VR=1", "Speak=1", "SpeakHS=1",
             "Callback2=1", "Callback6=1", "Callback9=1", "EnableStatus=1",
             "HSLink0=http://127.0.0.1:9/other", "HSLinkName0=Other page"})
         File.WriteAllLines(Path.Combine(config, "hsevents.ini"), {
@@ -252,6 +257,13 @@ Public Class PluginFixture
         page.Submit("UpdateButton", "Accept" & page.Row(source) & "=1")
         Return Host.hs.Devices.Except(before).Single()
     End Function
+
+    ''' <summary>One 60 s heartbeat tick of the plug-in, run now.</summary>
+    Public Sub Tick()
+        Dim xap = PluginGlobal("gXap")
+        xap.GetType().GetField("dHeartbeatTime", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(xap, Now.AddSeconds(-31))
+        xap.GetType().GetMethod("HeartBeatTimer_Elapsed", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(xap, {Nothing, Nothing})
+    End Sub
 
     ''' <summary>Quits as the host does; the plug-in's waiting receive thread is then made a background one, so the run can end.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
