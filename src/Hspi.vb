@@ -1241,19 +1241,19 @@ Public Class HSPI
             If Left(action, Len("draviNor")) = "draviNor" Then
                 item = ""
                 Dim index As Short = 2
-                ' parts(2) is the target and parts(3) the class. They are followed by up to three
-                ' sections, each a name and up to three key/value pairs. An array too short for
-                ' this ends in the Catch with an empty string.
+                ' parts(2) is the class and parts(3) the target, as SendXapAction reads them. They
+                ' are followed by up to three sections, each a name and up to three key/value pairs.
+                ' An array too short for this ends in the Catch with an empty string.
                 parts = Split(action, Chr(2))
                 If parts(index) <> "" Then
-                    sb.Append("Target=")
+                    sb.Append("Class=")
                     sb.Append(parts(index))
                     item = ", "
                 End If
                 index = index + 1
                 If parts(index) <> "" Then
                     sb.Append(item)
-                    sb.Append("Class=")
+                    sb.Append("Target=")
                     sb.Append(parts(index))
                 End If
                 index = index + 1

@@ -21,6 +21,8 @@ Public Class XapHub
             Dim data As Byte()
             Try
                 data = socket.Receive(from)
+            Catch ex As SocketException
+                Continue Do ' a relay to a closed port is reported back on Linux
             Catch
                 Return
             End Try
@@ -33,7 +35,12 @@ Public Class XapHub
             End If
             SyncLock ports
                 For Each p In ports
-                    socket.Send(data, data.Length, New IPEndPoint(IPAddress.Loopback, p))
+                    Try
+                        socket.Send(data, data.Length, New IPEndPoint(IPAddress.Loopback, p))
+                    Catch ex As SocketException
+                    Catch
+                        Return
+                    End Try
                 Next
             End SyncLock
         Loop

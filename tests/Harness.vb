@@ -84,9 +84,10 @@ Public Class Browser
             wanted(Split(c, "=", 2)(0)) = Split(c, "=", 2)(1)
         Next
         Dim fields As New List(Of String)
-        For Each m As Match In Regex.Matches(Html, "<input([^>]*)>", RegexOptions.IgnoreCase)
-            Dim attrs = m.Groups(1).Value
+        For Each m As Match In Regex.Matches(Html, "<(input|select)([^>]*)>(?:(?<=<select[^>]*>).*?<option selected='([^']*)')?", RegexOptions.IgnoreCase)
+            Dim attrs = m.Groups(2).Value
             Dim name = Attr(attrs, "name"), type = LCase(Attr(attrs, "type")), value = Attr(attrs, "value")
+            If m.Groups(1).Value = "select" Then value = m.Groups(3).Value
             If name = "" Then Continue For
             Dim include = type <> "submit" AndAlso (type <> "checkbox" OrElse attrs.Contains("checked"))
             If type = "submit" Then include = (name = button)

@@ -125,15 +125,15 @@ Public Class HostCalls
     <Fact>
     Public Sub J5_event_editor_calls()
         f.Device.Send(Msg("test.editor.source", "editor.class", "", "editor.section", "editor.key=1"))
-        Assert.True(Until(Function() Plugin.TriggerUI("").Contains("test.editor.source")))
+        Assert.True(Until(Function() Plugin.TriggerUI("").Contains("editor.key")))
         Dim ui = Plugin.TriggerUI("")
         Assert.Contains("Source" & Chr(9), ui)
-        Assert.Contains("editor.key", ui)
+        Assert.Contains("test.editor.source", ui)
         Dim kitchen = f.Host.hs.GetEventEx("Kitchen switch on").pi_trigger
         Assert.Equal("Source=test.kitchen.switch and Class=xapbsc.event and Section=output.state and Key=state and Value=on", Plugin.TriggerUIFormat(kitchen))
         Assert.Equal("Invalid Trigger", Plugin.TriggerUIFormat("draviNor" & Chr(2) & "Xap Message" & Chr(2) & "uid"))
         Assert.Equal("More than 1 minutes since last xAP message received from source test.quiet.source", Plugin.TriggerUIFormat(f.Host.hs.GetEventEx("Quiet source").pi_trigger))
-        Assert.Contains("[test.section]{ alpha=1, beta=2", Plugin.ActionUIFormat(f.Host.hs.GetEventEx("Send message").pi_action))
+        Assert.StartsWith("Class=test.class, Target=test.action.target[test.section]{ alpha=1, beta=2", Plugin.ActionUIFormat(f.Host.hs.GetEventEx("Send message").pi_action))
         Dim controls As New Collection
         For i = 1 To 4
             controls.Add(New EventControl)

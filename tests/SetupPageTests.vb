@@ -47,6 +47,23 @@ Public Class SetupPage
     End Sub
 
     <Fact>
+    Public Sub Sorting_and_segment_filters_change_the_rows()
+        page.Open("xAP")
+        page.Submit("UpdateButton", "ShowOtherSourced=1")
+        Discover("test.sorta.node:room.zeta.switch")
+        Discover("test.sortb.node:room.alpha.switch")
+        page.Submit("Add2")
+        Assert.True(page.Html.IndexOf("room.zeta") < page.Html.IndexOf("room.alpha"))
+        page.Submit("Add2")
+        Assert.True(page.Html.IndexOf("room.zeta") > page.Html.IndexOf("room.alpha"))
+        page.Submit("UpdateButton", "SegmentFilter2=SORTA")
+        Assert.Contains("room.zeta", page.Html)
+        Assert.DoesNotContain("room.alpha", page.Html)
+        page.Submit("UpdateButton", "SegmentFilter2=")
+        Assert.Contains("room.alpha", page.Html)
+    End Sub
+
+    <Fact>
     Public Sub J22_extra_link_is_served_as_a_redirect()
         Dim home = page.Open("")
         Assert.Contains("Other page", home)
