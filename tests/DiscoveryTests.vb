@@ -9,20 +9,16 @@ Public Class Discovery
         f = fixture
     End Sub
 
-    Private Sub Send(source As String, cls As String, ParamArray body As String())
-        f.Device.Send(Msg(source, cls, "", body))
-    End Sub
-
     <Fact>
     Public Sub J7_bsc_device_found_accepted_and_updated()
-        Send("test.bsc.node:den.light.dimmer", "xapbsc.info", "output.state", "state=off", "level=0/255")
+        f.Send("test.bsc.node:den.light.dimmer", "xapbsc.info", "output.state", "state=off", "level=0/255")
         Dim dv = f.Accept("test.bsc.node:den.light.dimmer")
         Assert.Equal(CShort(1), dv.iotype)
-        Send("test.bsc.node:den.light.dimmer", "xapbsc.event", "output.state", "state=on", "level=128/255", "displaytext=Half")
+        f.Send("test.bsc.node:den.light.dimmer", "xapbsc.event", "output.state", "state=on", "level=128/255", "displaytext=Half")
         Assert.True(Until(Function() dv.Status = 2 AndAlso dv.Value = 50 AndAlso dv.Text = "Half"))
-        Send("test.bsc.node:den.light.dimmer", "xapbsc.values", "value.1", "level=0", "text=Off", "", "value.2", "level=100", "text=Full")
+        f.Send("test.bsc.node:den.light.dimmer", "xapbsc.values", "value.1", "level=0", "text=Off", "", "value.2", "level=100", "text=Full")
         Assert.True(Until(Function() dv.values = "Off" & Chr(2) & "0" & Chr(1) & "Full" & Chr(2) & "100"))
-        Send("test.bsc.node:den.light.dimmer", "xapbsc.buttons", "button.1", "text=Bright", "level=80")
+        f.Send("test.bsc.node:den.light.dimmer", "xapbsc.buttons", "button.1", "text=Bright", "level=80")
         Assert.True(Until(Function() dv.buttons = "draviNor" & Chr(2) & "Bright" & Chr(2) & "80"))
     End Sub
 
@@ -53,19 +49,19 @@ Public Class Discovery
 
     <Fact>
     Public Sub J9_pc_status_found_and_updated()
-        Send("test.pc.monitor", "pc.status", "temp.1", "id=CPU 0", "curr=45", "want=50")
+        f.Send("test.pc.monitor", "pc.status", "temp.1", "id=CPU 0", "curr=45", "want=50")
         Dim dv = f.Accept("test.pc.monitor:Speedfan.temp1_______CPU0.temp.1")
-        Send("test.pc.monitor", "pc.status", "temp.1", "id=CPU 0", "curr=61", "want=50")
+        f.Send("test.pc.monitor", "pc.status", "temp.1", "id=CPU 0", "curr=61", "want=50")
         Assert.True(Until(Function() dv.Status = 2 AndAlso dv.Value = 61 AndAlso dv.Text = "61"))
-        Send("test.pc.monitor", "pc.status", "temp.1", "id=CPU 0", "curr=40", "want=50")
+        f.Send("test.pc.monitor", "pc.status", "temp.1", "id=CPU 0", "curr=40", "want=50")
         Assert.True(Until(Function() dv.Status = 3 AndAlso dv.Value = 40))
     End Sub
 
     <Fact>
     Public Sub J10_other_message_found_and_updated_with_status_pulse()
-        Send("test.weather.station", "weather.report", "outside", "temp=21.7C")
+        f.Send("test.weather.station", "weather.report", "outside", "temp=21.7C")
         Dim dv = f.Accept("test.weather.station:weather.report:outside:temp")
-        Send("test.weather.station", "weather.report", "outside", "temp=18.2C")
+        f.Send("test.weather.station", "weather.report", "outside", "temp=18.2C")
         Assert.True(Until(Function() dv.Value = 18 AndAlso dv.Status = 2))
         Assert.True(Until(Function() dv.Status = 3, 20))
     End Sub
@@ -87,7 +83,7 @@ Public Class Discovery
         Dim page As New Browser
         page.Open("xAP")
         page.Submit("UpdateButton", "DisableNewDevices=1", "ShowOtherSourced=1")
-        Send("test.unwanted.node:hall.fan.relay", "xapbsc.info", "output.state", "state=on")
+        f.Send("test.unwanted.node:hall.fan.relay", "xapbsc.info", "output.state", "state=on")
         Thread.Sleep(500)
         page.Submit("UpdateButton", "DisableNewDevices=")
         Assert.DoesNotContain("test.unwanted.node", page.Open("xAP"))

@@ -248,6 +248,11 @@ Public Class PluginFixture
         Until(Function() Output.Has("Using xAP port"))
     End Sub
 
+    ''' <summary>Sends an xAP message with no target from the source given.</summary>
+    Public Sub Send(source As String, cls As String, ParamArray body As String())
+        Device.Send(Msg(source, cls, "", body))
+    End Sub
+
     ''' <summary>Accepts a listed entry on the setup page as a user would; returns its new HomeSeer device.</summary>
     Public Function Accept(source As String) As DeviceClass
         Dim page As New Browser

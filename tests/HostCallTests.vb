@@ -183,18 +183,21 @@ Public Class HostCalls
         page.Open("xAP")
         page.Submit("UpdateButton", "RestartOnNoHeartbeat=1")
         f.Tick()
+        Assert.True(Until(Function() CShort(Field(PluginGlobal("gXap"), "iHeartbeatWrap")) = 1))
         f.Host.Hub.Close()
-        Thread.Sleep(300)
-        f.Tick()
-        f.Tick()
-        Assert.Equal(0, f.ShutdownCalls)
-        f.Tick()
-        Assert.True(Until(Function() f.Output.Has("Restarting HS due to no xAP Hearbeat")))
-        Assert.Equal(1, f.ShutdownCalls)
-        f.Host.Hub = New XapHub
-        f.Tick()
-        f.Device.Announce()
-        page.Open("xAP")
-        page.Submit("UpdateButton", "RestartOnNoHeartbeat=")
+        Try
+            f.Tick()
+            f.Tick()
+            Assert.Equal(0, f.ShutdownCalls)
+            f.Tick()
+            Assert.True(f.Output.Has("Restarting HS due to no xAP Hearbeat"))
+            Assert.Equal(1, f.ShutdownCalls)
+        Finally
+            f.Host.Hub = New XapHub
+            f.Tick()
+            f.Device.Announce()
+            page.Open("xAP")
+            page.Submit("UpdateButton", "RestartOnNoHeartbeat=")
+        End Try
     End Sub
 End Class

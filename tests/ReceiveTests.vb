@@ -9,10 +9,6 @@ Public Class Received
         f = fixture
     End Sub
 
-    Private Sub Send(source As String, cls As String, ParamArray body As String())
-        f.Device.Send(Msg(source, cls, "", body))
-    End Sub
-
     Private Function NewDevice(code As String, Optional location As String = "", Optional name As String = "") As DeviceClass
         Dim dv = f.Host.hs.Device(code)
         If dv IsNot Nothing Then Return dv
@@ -23,13 +19,13 @@ Public Class Received
 
     <Fact>
     Public Sub J4_xap_message_trigger_runs_its_event_only_on_a_match()
-        Send("test.kitchen.switch", "xapbsc.event", "output.state", "state=off")
-        Send("test.kitchen.switch", "xapbsc.event", "output.state", "state=on")
+        f.Send("test.kitchen.switch", "xapbsc.event", "output.state", "state=off")
+        f.Send("test.kitchen.switch", "xapbsc.event", "output.state", "state=on")
         Assert.True(Until(Function() f.Output.Has("Event ran: Kitchen switch on")))
         Thread.Sleep(300)
         Assert.Equal(1, f.Output.Count("Event ran: Kitchen switch on"))
         Dim runs = f.Output.Count("Event ran: Quiet source")
-        Send("test.other.panel", "homeseer.event", "event.trigger", "event=Quiet source")
+        f.Send("test.other.panel", "homeseer.event", "event.trigger", "event=Quiet source")
         Assert.True(Until(Function() f.Output.Count("Event ran: Quiet source") > runs))
         Assert.Contains("test.other.panel=", f.Host.hs.GetINISection("Source", "draviNorDevices.ini"))
         Assert.Contains("event.trigger=", f.Host.hs.GetINISection("Section", "draviNorDevices.ini"))
@@ -38,12 +34,12 @@ Public Class Received
     <Fact>
     Public Sub J11_x10_event_and_request_reach_homeseer()
         Dim a1 = NewDevice("A1")
-        Send("test.x10.gateway", "xap-x10.event", "xap-x10.event", "device=A1", "event=on")
+        f.Send("test.x10.gateway", "xap-x10.event", "xap-x10.event", "device=A1", "event=on")
         Assert.True(Until(Function() a1.Status = 2))
-        Send("test.x10.gateway", "xap-x10.request", "xap-x10.request", "device=A1", "command=off")
+        f.Send("test.x10.gateway", "xap-x10.request", "xap-x10.request", "device=A1", "command=off")
         Assert.True(Until(Function() a1.Status = 3))
         ' house codes in X10PassthroughHC go to the passthrough interface too
-        Send("test.x10.gateway", "xap-x10.request", "xap-x10.request", "device=B3", "command=dim", "count=7")
+        f.Send("test.x10.gateway", "xap-x10.request", "xap-x10.request", "device=B3", "command=dim", "count=7")
         Assert.True(Until(Function() f.Output.Has("StandInInterface exec B3 4 7")))
         Assert.False(f.Output.Has("StandInInterface exec A1"))
     End Sub
@@ -51,27 +47,27 @@ Public Class Received
     <Fact>
     Public Sub J12_homeseer_io_sections_change_devices()
         Dim d = NewDevice("D4")
-        Send("test.io.node", "homeseer.io", "x10.receive", "device=D4", "command=2", "value=0", "data1=0")
+        f.Send("test.io.node", "homeseer.io", "x10.receive", "device=D4", "command=2", "value=0", "data1=0")
         Assert.True(Until(Function() d.Status = 2))
-        Send("test.io.node", "homeseer.io", "x10.transmit", "house=D", "device=4", "command=4", "value=20", "data1=0")
+        f.Send("test.io.node", "homeseer.io", "x10.transmit", "house=D", "device=4", "command=4", "value=20", "data1=0")
         Assert.True(Until(Function() d.Status = 4 AndAlso d.Value = 20))
-        Send("test.io.node", "homeseer.io", "value.receive", "device=D4", "value=42")
+        f.Send("test.io.node", "homeseer.io", "value.receive", "device=D4", "value=42")
         Assert.True(Until(Function() d.Value = 42))
-        Send("test.io.node", "homeseer.io", "setio.transmit", "device=D4", "command=3", "value=0")
+        f.Send("test.io.node", "homeseer.io", "setio.transmit", "device=D4", "command=3", "value=0")
         Assert.True(Until(Function() d.Status = 3))
-        Send("test.io.node", "homeseer.io", "setio.transmit", "device=D4", "command=19", "value=64")
+        f.Send("test.io.node", "homeseer.io", "setio.transmit", "device=D4", "command=19", "value=64")
         Assert.True(Until(Function() d.Value = 64))
     End Sub
 
     <Fact>
     Public Sub J13_ir_received_by_label_location_and_match()
-        Send("test.ir.receiver", "ir.receive", "ir.signal", "device=TV", "signal=POWER")
+        f.Send("test.ir.receiver", "ir.receive", "ir.signal", "device=TV", "signal=POWER")
         Assert.True(Until(Function() f.Output.Has("IREvent 12")))
-        Send("test.ir.receiver", "ir.receive", "ir.signal", "device=Radio", "signal=Mute", "location=7")
+        f.Send("test.ir.receiver", "ir.receive", "ir.signal", "device=Radio", "signal=Mute", "location=7")
         Assert.True(Until(Function() f.Output.Has("IREvent 7")))
-        Send("test.ir.receiver", "homeseer.ir", "ir.match", "match=5")
+        f.Send("test.ir.receiver", "homeseer.ir", "ir.match", "match=5")
         Assert.True(Until(Function() f.Output.Has("IREvent 5")))
-        Send("test.ir.receiver", "homeseer.ir", "ir.notification", "zones=2", "devices=3", "keys=40", "irmatch=true", "options=false")
+        f.Send("test.ir.receiver", "homeseer.ir", "ir.notification", "zones=2", "devices=3", "keys=40", "irmatch=true", "options=false")
         Assert.True(Until(Function() CShort(PluginGlobal("gIRMaxKeys")) = 40))
         Assert.Equal(CShort(2), CShort(PluginGlobal("gIRZones")))
         Assert.Equal(CShort(3), CShort(PluginGlobal("gIRMaxDevices")))
@@ -82,19 +78,19 @@ Public Class Received
     <Fact>
     Public Sub J14_device_state_action_and_notification()
         Dim e = NewDevice("E1")
-        Send("test.device.admin", "homeseer.device", "device.state", "device=E1", "property=string", "value=Hello")
+        f.Send("test.device.admin", "homeseer.device", "device.state", "device=E1", "property=string", "value=Hello")
         Assert.True(Until(Function() e.Text = "Hello"))
-        Send("test.device.admin", "homeseer.device", "device.state", "device=E1", "property=status", "value=2")
+        f.Send("test.device.admin", "homeseer.device", "device.state", "device=E1", "property=status", "value=2")
         Assert.True(Until(Function() e.Status = 2))
-        Send("test.device.admin", "homeseer.device", "device.state", "device=E1", "property=value", "value=9")
+        f.Send("test.device.admin", "homeseer.device", "device.state", "device=E1", "property=value", "value=9")
         Assert.True(Until(Function() e.Value = 9))
-        Send("test.device.admin", "homeseer.device", "device.action", "device=E1", "action=edit", "property=name", "value=Porch")
+        f.Send("test.device.admin", "homeseer.device", "device.action", "device=E1", "action=edit", "property=name", "value=Porch")
         Assert.True(Until(Function() e.Name = "Porch"))
-        Send("test.device.admin", "homeseer.device", "device.action", "device=E1", "action=devicecode", "value=e2")
+        f.Send("test.device.admin", "homeseer.device", "device.action", "device=E1", "action=devicecode", "value=e2")
         Assert.True(Until(Function() e.DeviceCode = "E2"))
-        Send("test.device.admin", "homeseer.device", "device.action", "device=E2", "action=delete")
+        f.Send("test.device.admin", "homeseer.device", "device.action", "device=E2", "action=delete")
         Assert.True(Until(Function() Not f.Host.hs.Devices.Contains(e)))
-        Send("test.device.admin", "homeseer.device", "device.notification", "device=E7", "name=Garage", "devicestring=Open", "devicevalue=3")
+        f.Send("test.device.admin", "homeseer.device", "device.notification", "device=E7", "name=Garage", "devicestring=Open", "devicevalue=3")
         Assert.True(Until(Function() f.Host.hs.Device("E7") IsNot Nothing AndAlso f.Host.hs.Device("E7").Text = "Open"))
         Assert.Equal("Garage", f.Host.hs.Device("E7").Name)
         Assert.Equal(3, f.Host.hs.Device("E7").Value)
@@ -105,10 +101,10 @@ Public Class Received
         Dim g = NewDevice("G1")
         f.Host.hs.SetDeviceString("G1", "Ready")
         f.Device.Clear()
-        Send("test.remote.console", "homeseer.command", "homeseer.command", "command=DeviceString", "data1=G1")
+        f.Send("test.remote.console", "homeseer.command", "homeseer.command", "command=DeviceString", "data1=G1")
         Dim answer = f.Device.WaitFor("Command.Result", "Data=Ready", "Command=DeviceString(G1)")
         Assert.NotNull(answer)
-        Send("test.remote.console", "homeseer.command", "homeseer.command", "command=SetDeviceValue", "data1=G1", "data2=77")
+        f.Send("test.remote.console", "homeseer.command", "homeseer.command", "command=SetDeviceValue", "data1=G1", "data2=77")
         Assert.True(Until(Function() g.Value = 77))
     End Sub
 
@@ -116,39 +112,39 @@ Public Class Received
     Public Sub J16_voice_switches_a_device_by_name_runs_events_and_speaks()
         Dim lamp = NewDevice("H1", "Hall", "Lamp")
         lamp.Status = 3
-        Send("test.voice.engine", "xap.voice", "voice.event", "id=-99", "result=computer")
+        f.Send("test.voice.engine", "xap.voice", "voice.event", "id=-99", "result=computer")
         Thread.Sleep(300)
-        Send("test.voice.engine", "xap.voice", "voice.event", "id=50000", "result=Hall Lamp on", "event=switch")
+        f.Send("test.voice.engine", "xap.voice", "voice.event", "id=50000", "result=Hall Lamp on", "event=switch")
         Assert.True(Until(Function() lamp.Status = 2))
         Assert.Equal("Hall Lamp on", f.Host.Plugin.LastVoiceCommand)
-        Send("test.voice.engine", "xap.voice", "voice.event", "id=-99", "result=computer")
+        f.Send("test.voice.engine", "xap.voice", "voice.event", "id=-99", "result=computer")
         Thread.Sleep(300)
         Dim runs = f.Output.Count("Event ran: Send message")
-        Send("test.voice.engine", "xap.voice", "voice.event", "id=2", "result=send the message", "event=message")
+        f.Send("test.voice.engine", "xap.voice", "voice.event", "id=2", "result=send the message", "event=message")
         Assert.True(Until(Function() f.Output.Count("Event ran: Send message") > runs))
         Assert.Equal("message", f.Host.Plugin.LastVoiceEvent)
-        Send("test.voice.engine", "xap.voice", "voice.speak", "say=Dinner is ready")
+        f.Send("test.voice.engine", "xap.voice", "voice.speak", "say=Dinner is ready")
         Assert.True(Until(Function() f.Output.Has("Speak: Dinner is ready")))
-        Send("test.voice.engine", "tts.speak", "tts.speak", "say=Door open")
+        f.Send("test.voice.engine", "tts.speak", "tts.speak", "say=Door open")
         Assert.True(Until(Function() f.Output.Has("Speak: Door open")))
     End Sub
 
     <Fact>
     Public Sub J17_event_log_goes_to_homeseers_log()
-        Send("test.logger.node", "homeseer.event", "event.log", "type=Alarm", "data=Door Open")
+        f.Send("test.logger.node", "homeseer.event", "event.log", "type=Alarm", "data=Door Open")
         Assert.True(Until(Function() f.Output.Has("~ test.logger.node>alarm ~ door open")))
     End Sub
 
     <Fact>
     Public Sub J19_role_echo_and_time_services()
         f.Device.Clear()
-        Send("test.service.peer", "homeseer.role", "role.query", "role=any")
+        f.Send("test.service.peer", "homeseer.role", "role.query", "role=any")
         Assert.NotNull(f.Device.WaitFor("Role.Notification", "Path=" & Folder))
         f.Device.Send(Msg("test.service.peer", "wdt.echo", "", "echo.query", "query=ping"))
         Assert.NotNull(f.Device.WaitFor("Echo.Response", "target=test.service.peer", "Response=ping"))
         Dim before = CDate(PluginGlobal("gLastTimeReceived"))
         Thread.Sleep(1100)
-        Send("test.time.server", "time.today", "time.today", "time=12:00:00")
+        f.Send("test.time.server", "time.today", "time.today", "time=12:00:00")
         Assert.True(Until(Function() CDate(PluginGlobal("gLastTimeReceived")) > before))
     End Sub
 End Class
