@@ -36,6 +36,10 @@ Public Class Discovery
         Assert.NotNull(info)
         Dim source = Regex.Match(info, "source=(\S+)").Groups(1).Value
         Dim id = Regex.Match(info, "uid=\S+:(\S+)").Groups(1).Value
+        ' a command whose subaddress mask names another device leaves this one alone
+        f.Device.Send(Msg("test.controller", "xapbsc.cmd", Split(source, ":")(0) & ":nobody.here.lamp", "output.state.1", "id=*", "state=on"))
+        Thread.Sleep(300)
+        Assert.Equal(CShort(3), own.Status)
         f.Device.Send(Msg("test.controller", "xapbsc.cmd", source, "output.state.1", "id=" & id, "state=on"))
         Assert.True(Until(Function() own.Status = 2))
         Assert.True(Until(Function() f.Output.Has("StandInInterface SetIO C5 2")))
