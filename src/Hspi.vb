@@ -1476,7 +1476,8 @@ Public Class HSPI
     Public Sub XapMessageReceived(ByRef sMessage As String)
         Try
             For Each ocallback As Object In xapCallbackCollection
-                hs.RunEx(Split(ocallback, "~")(0), Split(ocallback, "~")(1), sMessage)
+                Dim parts() As String = Split(ocallback, "~")
+                hs.RunEx(parts(0), parts(1), sMessage)
             Next
         Catch ex As Exception
             hsWritelogEx("draviNor", "XapMessageReceived", ex.Message)

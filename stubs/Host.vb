@@ -58,6 +58,13 @@ Public Class Host
         Return Nothing
     End Function
 
+    ''' <summary>The X10 interface: the plug-in when started with x10, else the interface stand-in.</summary>
+    Private ReadOnly Property X10 As Object
+        Get
+            Return If(X10Interface, CObj(Plugin), Iface)
+        End Get
+    End Property
+
     Public Function CommandNumber(command As String) As Short
         If IsNumeric(command) Then Return CShort(command)
         Return CShort(Array.IndexOf(CommandNames, LCase(Replace(command, " ", "_"))))
@@ -80,8 +87,7 @@ Public Class Host
         Dim owner As String = If(dv Is Nothing, "", dv.interface)
         Dim hc As String = Left(code, 1), dc As String = Mid(code, 2)
         If owner = "" Then
-            Dim x10 As Object = If(X10Interface, CObj(Plugin), Iface)
-            x10.exec(dv, hc, dc, command, level, data, 0)
+            X10.exec(dv, hc, dc, command, level, data, 0)
         Else
             Dim target As Object = FindPlugin(owner)
             If target IsNot Nothing Then target.SetIO(dv, hc, dc, command, level, data, 0)
@@ -104,8 +110,7 @@ Public Class Host
                     Case Else : hs.SetDeviceValue(code, CInt(Val(parts(1)))) : SetIO(dv, 19, CShort(Val(parts(1))))
                 End Select
             Case "x10"
-                Dim x10 As Object = If(X10Interface, CObj(Plugin), Iface)
-                x10.exec(hs.Device(parts(0)), Left(parts(0), 1), Mid(parts(0), 2), CommandNumber(parts(1)),
+                X10.exec(hs.Device(parts(0)), Left(parts(0), 1), Mid(parts(0), 2), CommandNumber(parts(1)),
                          CShort(If(parts.Length > 2, Val(parts(2)), 0)), CShort(0), CShort(0))
             Case "ir"
                 If parts.Length > 1 Then Plugin.SetZone(CInt(parts(1)))
