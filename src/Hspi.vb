@@ -1437,12 +1437,14 @@ Public Class HSPI
             ' Callbacks are stored as "file~procedure". Registering the same pair twice keeps a
             ' single entry.
             sRegTo = sFile & "~" & sProcedure
-            If xapCallbackCollection.Count > 0 Then
-                For Each ocallback As Object In xapCallbackCollection
-                    If ocallback = sRegTo Then found = True : Exit For
-                Next
-            End If
-            If Not found Then xapCallbackCollection.Add(sRegTo)
+            SyncLock xapCallbackCollection
+                If xapCallbackCollection.Count > 0 Then
+                    For Each ocallback As Object In xapCallbackCollection
+                        If ocallback = sRegTo Then found = True : Exit For
+                    Next
+                End If
+                If Not found Then xapCallbackCollection.Add(sRegTo)
+            End SyncLock
         Catch ex As Exception
             hsWritelogEx("draviNor", "RegisterXapCallback", ex.Message)
 
@@ -1455,15 +1457,17 @@ Public Class HSPI
         Try
             sRegTo = sFile & "~" & sProcedure
             i = 0
-            If xapCallbackCollection.Count > 0 Then
-                For Each ocallback As Object In xapCallbackCollection
-                    i = i + 1
-                    ' Collection indexes start at 1, so i is counted up before the compare. The
-                    ' loop exits at once, because removing an item during For Each would break the
-                    ' enumeration.
-                    If ocallback = sRegTo Then xapCallbackCollection.Remove(i) : Exit For
-                Next
-            End If
+            SyncLock xapCallbackCollection
+                If xapCallbackCollection.Count > 0 Then
+                    For Each ocallback As Object In xapCallbackCollection
+                        i = i + 1
+                        ' Collection indexes start at 1, so i is counted up before the compare. The
+                        ' loop exits at once, because removing an item during For Each would break the
+                        ' enumeration.
+                        If ocallback = sRegTo Then xapCallbackCollection.Remove(i) : Exit For
+                    Next
+                End If
+            End SyncLock
         Catch ex As Exception
             hsWritelogEx("draviNor", "UnRegisterXapCallback", ex.Message)
 
@@ -1471,14 +1475,17 @@ Public Class HSPI
     End Sub
 
     ''' <summary>
-    ''' Hands a received message to each script procedure registered with RegisterXapCallback.
+    ''' Hands a received message to each script procedure registered with RegisterXapCallback. It
+    ''' runs on each receive thread, so calls overlap: the walk holds the collection's lock.
     ''' </summary>
     Public Sub XapMessageReceived(ByRef sMessage As String)
         Try
-            For Each ocallback As Object In xapCallbackCollection
-                Dim parts() As String = Split(ocallback, "~")
-                hs.RunEx(parts(0), parts(1), sMessage)
-            Next
+            SyncLock xapCallbackCollection
+                For Each ocallback As Object In xapCallbackCollection
+                    Dim parts() As String = Split(ocallback, "~")
+                    hs.RunEx(parts(0), parts(1), sMessage)
+                Next
+            End SyncLock
         Catch ex As Exception
             hsWritelogEx("draviNor", "XapMessageReceived", ex.Message)
         End Try
@@ -1653,6 +1660,7 @@ Public Class HSPI
         ' Mid from 5 drops the first four characters of data, so "abcdefg" posts "efg". GenPage
         ' passes "", which posts an empty string.
         draviNorRequest.AddPostData(Mid(data, 5))
+        draviNorRequest.FlushRequest()
         PagePut = xapASP.xAPPage(draviNorRequest)
 
         draviNorRequest = Nothing

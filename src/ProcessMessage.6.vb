@@ -398,7 +398,11 @@ Partial Public Class ProcessMessage
 
             End With
 
-            xAPRawDictionary.Add(sSourceLocal, xTemp)
+            ' Messages from one new source can arrive on overlapping receive threads.
+            SyncLock xAPRawDictionary
+                If xAPRawDictionary.ContainsKey(sSourceLocal) = True Then Exit Sub
+                xAPRawDictionary.Add(sSourceLocal, xTemp)
+            End SyncLock
 
             Call UpdateDatabase(xTemp, "xAP_OTHER")
 

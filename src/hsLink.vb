@@ -19,6 +19,7 @@ Public Class HSLink
         Try
             Dim req As Request = New Request
             req.AddPostData(Data)
+            req.FlushRequest()
             PagePut = RedirPage(req, Nothing)
         Catch ex As Exception
             ' Failures yield an empty page.

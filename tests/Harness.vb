@@ -77,20 +77,25 @@ Public Class Browser
         Return Html
     End Function
 
-    ''' <summary>Posts the form's fields in page order, with the changes given and the button clicked; "" unticks a box.</summary>
+    ''' <summary>Posts the form's fields in page order, with the changes given and the (top) button clicked; "" unticks a box.</summary>
     Public Function Submit(button As String, ParamArray changes As String()) As String
         Dim wanted As New Dictionary(Of String, String)
         For Each c In changes
             wanted(Split(c, "=", 2)(0)) = Split(c, "=", 2)(1)
         Next
         Dim fields As New List(Of String)
+        Dim clicked As Boolean = False
         For Each m As Match In Regex.Matches(Html, "<(input|select)([^>]*)>(?:(?<=<select[^>]*>).*?<option selected='([^']*)')?", RegexOptions.IgnoreCase)
             Dim attrs = m.Groups(2).Value
             Dim name = Attr(attrs, "name"), type = LCase(Attr(attrs, "type")), value = Attr(attrs, "value")
             If m.Groups(1).Value = "select" Then value = m.Groups(3).Value
             If name = "" Then Continue For
             Dim include = type <> "submit" AndAlso (type <> "checkbox" OrElse attrs.Contains("checked"))
-            If type = "submit" Then include = (name = button)
+            If type = "submit" Then
+                ' only the first button of that name, the one at the top, is clicked
+                include = (name = button AndAlso Not clicked)
+                clicked = clicked OrElse include
+            End If
             If wanted.ContainsKey(name) Then
                 include = wanted(name) <> "" OrElse type = "text"
                 value = wanted(name)

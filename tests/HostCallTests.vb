@@ -95,6 +95,14 @@ Public Class HostCalls
     End Sub
 
     <Fact>
+    Public Sub J21_overlapping_receives_log_no_errors()
+        ' each receive thread hands its message on while the next one is received, so calls overlap
+        Dim message = Msg("test.burst.source", "burst.class", "", "body", "n=1")
+        Tasks.Parallel.For(0, 2000, Sub(n) Plugin.XapMessageReceived(message))
+        Assert.Equal(0, f.Output.Count("XapMessageReceived"))
+    End Sub
+
+    <Fact>
     Public Sub J21_script_calls()
         f.Device.Clear()
         Plugin.SendXapMessage("test.script.target", "script.class", "script.section", "k" & Chr(1) & "v")

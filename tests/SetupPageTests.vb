@@ -69,8 +69,11 @@ Public Class SetupPage
         Assert.Contains("Other page", home)
         Assert.Contains("window.parent.location.href='http://127.0.0.1:9/other'", page.Open(Uri.EscapeDataString("http://127.0.0.1:9/other")))
         page.Open("xAP")
-        page.Submit("UpdateButton")
+        ' with the top Save Changes, the new link's URL is the last field posted
+        page.Submit("UpdateButton", "HSLinkName1=Second page", "HSLink1=http://127.0.0.1:9/second")
         Assert.Equal("http://127.0.0.1:9/other", Setting("HSLink0"))
         Assert.Equal("Other page", Setting("HSLinkName0"))
+        Assert.Equal("http://127.0.0.1:9/second", Setting("HSLink1"))
+        Assert.Equal("Second page", Setting("HSLinkName1"))
     End Sub
 End Class
