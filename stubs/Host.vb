@@ -121,12 +121,32 @@ Public Class Host
                 If SpeechProxy IsNot Nothing Then SpeechProxy.SpeakIn(0, rest, False, "") Else hs.Speak(rest)
             Case "run"
                 hs.TriggerEvent(rest)
+            Case "call"
+                ' A script line hs.Plugin("draviNor").<member>(arguments): "|" is Chr(2), "~" Chr(1), "^" Chr(0).
+                Dim member = GetType(HSPI).GetMethod(parts(0), Reflection.BindingFlags.IgnoreCase Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance)
+                Dim params = If(member Is Nothing, {}, member.GetParameters())
+                Dim args As Object() = Split(Replace(Replace(Replace(Mid(rest, Len(parts(0)) + 2), "|", Chr(2)), "~", Chr(1)), "^", Chr(0)), ",").Take(params.Length).Cast(Of Object).ToArray()
+                For i = 0 To args.Length - 1
+                    If params(i).ParameterType.GetElementType() Is GetType(Collection) Then
+                        ' the event editor's controls, as many as the argument says
+                        Dim controls As New Collection
+                        For n = 1 To CInt(args(i))
+                            controls.Add(New EventControl)
+                        Next
+                        args(i) = controls
+                    End If
+                Next
+                Dim result = CallByName(Plugin, parts(0), If(member Is Nothing, CallType.Get, CallType.Method), args)
+                If result IsNot Nothing Then Print(CStr(result))
+                For Each c As EventControl In args.OfType(Of Collection).SelectMany(Function(controls) controls.Cast(Of EventControl))
+                    Print("Top=" & c.Top & " Left=" & c.Left & " Width=" & c.Width)
+                Next
             Case "quit"
                 Quit()
                 Return False
             Case ""
             Case Else
-                Print("Commands: set <code> <on|off|number>, x10 <code> <command> [level], ir <location> [zone], button <name>, speak <text>, run <event>, quit")
+                Print("Commands: set <code> <on|off|number>, x10 <code> <command> [level], ir <location> [zone], button <name>, speak <text>, run <event>, call <member> [arguments], quit")
         End Select
         Return True
     End Function
