@@ -1627,6 +1627,7 @@ Public Class HSPI
 
         If oTCPClient.Connected Then
             oTCPClient.Close()
+            oTCPClient = New TcpClient
         End If
         oTCPClient.Connect(sIP, iPort)
         ' ASCII encoding turns any character outside 0 to 127 into "?".

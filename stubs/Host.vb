@@ -136,7 +136,13 @@ Public Class Host
                         args(i) = controls
                     End If
                 Next
-                Dim result = CallByName(Plugin, parts(0), If(member Is Nothing, CallType.Get, CallType.Method), args)
+                Dim result As Object = Nothing
+                Try
+                    result = CallByName(Plugin, parts(0), If(member Is Nothing, CallType.Get, CallType.Method), args)
+                Catch ex As Exception
+                    ' HomeSeer logs a failing script line and goes on
+                    Print("call " & parts(0) & ": " & If(ex.InnerException, ex).Message)
+                End Try
                 If result IsNot Nothing Then Print(CStr(result))
                 For Each c As EventControl In args.OfType(Of Collection).SelectMany(Function(controls) controls.Cast(Of EventControl))
                     Print("Top=" & c.Top & " Left=" & c.Left & " Width=" & c.Width)

@@ -119,12 +119,14 @@ Public Class HostCalls
         Assert.Equal(calls, f.Output.Count("RunEx scripts/xap.txt OnXap"))
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
-        Plugin.SendTCP("127.0.0.1", CType(listener.LocalEndpoint, IPEndPoint).Port, "hello")
-        Using client = listener.AcceptTcpClient(), reader As New StreamReader(client.GetStream())
-            Dim buffer(4) As Char
-            reader.ReadBlock(buffer, 0, 5)
-            Assert.Equal("hello", New String(buffer))
-        End Using
+        For Each sent In {"hello", "again"}
+            Plugin.SendTCP("127.0.0.1", CType(listener.LocalEndpoint, IPEndPoint).Port, sent)
+            Using client = listener.AcceptTcpClient(), reader As New StreamReader(client.GetStream())
+                Dim buffer(4) As Char
+                reader.ReadBlock(buffer, 0, 5)
+                Assert.Equal(sent, New String(buffer))
+            End Using
+        Next
         listener.Stop()
         Plugin.LastVoiceCommand = "lights on"
         Assert.Equal("lights on", Plugin.LastVoiceCommand)
