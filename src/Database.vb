@@ -531,9 +531,10 @@ Module Database
                             If Not XapDictionary.ContainsKey(sKey) Then
                                 Dim oDevice As xAPReport = New xAPReport
                                 With oDevice
-                                    .Reject = CBool(rdrSql.Item("Reject").ToString)
-                                    .Accept = CBool(rdrSql.Item("Accept").ToString)
-                                    .Controllable = CBool(rdrSql.Item("Controllable").ToString)
+                                    ' A flag column added by AddField is NULL in older rows, which reads as False.
+                                    .Reject = CBool(Val(rdrSql.Item("Reject").ToString))
+                                    .Accept = CBool(Val(rdrSql.Item("Accept").ToString))
+                                    .Controllable = CBool(Val(rdrSql.Item("Controllable").ToString))
                                     .MaxLevel = rdrSql.Item("MaxLevel").ToString
                                     .index = rdrSql.Item("UID").ToString ' Tracking a unique id across likeminded devices
 
@@ -653,8 +654,8 @@ Module Database
                                         .index = ""
                                         .DetectedDate = Now()
                                     Else
-                                        .Reject = CBool(rdrSql.Item("Reject").ToString)
-                                        .Accept = CBool(rdrSql.Item("Accept").ToString)
+                                        .Reject = CBool(Val(rdrSql.Item("Reject").ToString))
+                                        .Accept = CBool(Val(rdrSql.Item("Accept").ToString))
                                         .index = rdrSql.Item("UID").ToString
                                         sNow = rdrSql.Item("DetectedDate").ToString
                                         If IsDate(sNow) Then

@@ -241,6 +241,7 @@ Public Class HSPI
 
             If gTraceFileOpened = True Then StopTrace()
 
+            oTCPClient?.Close()
             oTCPClient = Nothing
             hs = Nothing
             oMe = Nothing

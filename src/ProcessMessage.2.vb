@@ -134,8 +134,8 @@ Partial Public Class ProcessMessage
 
                 ElseIf sClassLC = "xapbsc.query" Then
                     'process all bsc query messages
-                    Dim sID As String = SectionDictionary(iCtr)("id")
-                    ' An empty id is passed on as the wildcard "*".
+                    Dim sID As String = If(SectionDictionary(iCtr).ContainsKey("id"), SectionDictionary(iCtr)("id"), "")
+                    ' An empty or missing id is passed on as the wildcard "*".
                     If sID = "" Then
                         sID = "*"
                     End If
@@ -203,9 +203,9 @@ Partial Public Class ProcessMessage
             End If
 
             If bIsActive = True Then
-                iStatus = 3
-            Else
                 iStatus = 2
+            Else
+                iStatus = 3
             End If
 
             If hs.DeviceStatus(sDC) <> iStatus Then

@@ -134,6 +134,7 @@ Partial Public Class ProcessMessage
 			If hsCommon.gX10Enabled Or (XapAppModule.gX10ReceiveRequest And Not hsCommon.gX10Enabled) Then
 				If LCase(sClass) = "xap-x10.request" Then
 					ActOnX10 = True
+					For i = 0 To iSectionUbound
 					If SectionName(i) = "xap-x10.request" Then
 						sUnit = SectionDictionary(i)("device")
 						sHC = Left(sUnit, 1)
@@ -206,6 +207,7 @@ Partial Public Class ProcessMessage
 							End If
 						End If
 					End If
+					Next
 				End If
 			End If
 

@@ -199,12 +199,12 @@ Partial Public Class ProcessMessage
                 For iSection = 0 To iSectionUbound
                     If SectionName(iSection) = "homeseer.command" Then
                         Dim sCommand As String
-                        Dim sData(7) As String
+                        Dim sData(8) As String
                         Dim a As Short
                         sCommand = SectionDictionary(iSection).Item("command")
                         gHomeseerCommand = sCommand
                         If sCommand <> "" Then
-                            For a = 0 To 7
+                            For a = 0 To 8
                                 SectionDictionary(iSection).TryGetValue("data" & CStr(a + 1), sData(a))
                                 If sData(a) = "" Then
                                     Dim hsa As HSApplication
@@ -229,7 +229,7 @@ Partial Public Class ProcessMessage
                                         Case 7
                                             CallByName(hsa, sCommand, CallType.Method, New Object() {sData(0), sData(1), sData(2), sData(3), sData(4), sData(5), sData(6)})
                                         Case Else
-                                            CallByName(hsa, sCommand, CallType.Method, New Object() {sData(0), sData(1), sData(2), sData(3), sData(4), sData(5), sData(6)})
+                                            CallByName(hsa, sCommand, CallType.Method, New Object() {sData(0), sData(1), sData(2), sData(3), sData(4), sData(5), sData(6), sData(7)})
                                     End Select
                                     hsa = Nothing
                                     Exit For

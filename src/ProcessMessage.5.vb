@@ -151,11 +151,11 @@ Partial Public Class ProcessMessage
                                         gLastCommandSelected = oEvent.Name
 
                                         hs.TriggerEvent(oEvent.Name)
+                                        If gSpeakCommands = True Then
+                                            xapGlobal.SendXap(sSourceCase, "xap.Voice", "Voice.speak", "Say" & Chr(1) & gLastVoiceCommand, "", "")
+                                        End If
                                     End If
                                     oEvent = Nothing
-                                    If gSpeakCommands = True Then
-                                        xapGlobal.SendXap(sSourceCase, "xap.Voice", "Voice.speak", "Say" & Chr(1) & gLastVoiceCommand, "", "")
-                                    End If
                                 End If
                             End If
                         End If
@@ -184,16 +184,18 @@ Partial Public Class ProcessMessage
 
                     If gSpeakHS = True Then
 
-                        If SectionName(i) = "tts.speak" Then
+                        For i = 0 To UBound(SectionName)
+                            If SectionName(i) = "tts.speak" Then
 
-                            Dim SectionExists As Boolean
+                                Dim SectionExists As Boolean
 
-                            SectionExists = SectionDictionary(i).ContainsKey("say")
+                                SectionExists = SectionDictionary(i).ContainsKey("say")
 
-                            If SectionExists Then
-                                hs.Speak(SectionDictionary(i).Item("say"), False)
+                                If SectionExists Then
+                                    hs.Speak(SectionDictionary(i).Item("say"), False)
+                                End If
                             End If
-                        End If
+                        Next
                     End If
 
                 End If
@@ -357,11 +359,11 @@ Partial Public Class ProcessMessage
     End Sub
 
     Private Sub ActOnSpeakerConnectEvent(ByVal sHost As String, ByVal sInstance As String, ByVal sIP As String)
-        xapGlobal.SendXap("", "Homeseer.Event", "Event.SpeakerConnect", "Host" & Chr(1) & sHost & vbNullChar & "Host" & Chr(1) & sInstance & vbNullChar & "IP" & Chr(1) & sIP, "", "")
+        xapGlobal.SendXap("", "Homeseer.Event", "Event.SpeakerConnect", "Host" & Chr(1) & sHost & vbNullChar & "Instance" & Chr(1) & sInstance & vbNullChar & "IP" & Chr(1) & sIP, "", "")
     End Sub
 
     Private Sub ActOnCIDEvent(ByVal sCID As String, ByVal sName As String, ByVal sLastName As String, ByVal sFirstName As String, ByVal sCompany As String, ByVal sline As String)
-        xapGlobal.SendXap("", "Homeseer.Event", "Event.CID", "TelcoName" & Chr(1) & sName & vbNullChar & "LastName" & Chr(1) & sLastName & vbNullChar & "FirstName" & Chr(1) & sFirstName & vbNullChar & "Company" & Chr(1) & sCompany & vbNullChar & "Line" & Chr(1) & sline, "", "")
+        xapGlobal.SendXap("", "Homeseer.Event", "Event.CID", "Number" & Chr(1) & sCID & vbNullChar & "TelcoName" & Chr(1) & sName & vbNullChar & "LastName" & Chr(1) & sLastName & vbNullChar & "FirstName" & Chr(1) & sFirstName & vbNullChar & "Company" & Chr(1) & sCompany & vbNullChar & "Line" & Chr(1) & sline, "", "")
     End Sub
 
 #End Region 'Event Reporting

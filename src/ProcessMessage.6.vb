@@ -142,6 +142,8 @@ Partial Public Class ProcessMessage
 
                 If SectionName(index) = "device.action" Then
 
+                    sAction = ""
+                    sRef = ""
                     If SectionDictionary(index).ContainsKey("action") Then
                         sAction = LCase(SectionDictionary(index).Item("action"))
                     End If
@@ -153,7 +155,7 @@ Partial Public Class ProcessMessage
 
                         If xapDeviceExists(sRef) = True Then
                             If sAction = "add" Then
-                                sValue = SectionDictionary(index).Item("value")
+                                SectionDictionary(index).TryGetValue("value", sValue)
                                 hsDevice = hs.NewDeviceEx("New " & (sValue))
                             ElseIf sAction = "delete" Then
 
@@ -213,11 +215,12 @@ Partial Public Class ProcessMessage
 
                 ElseIf SectionName(index) = "device.state" Then
 
-                    sRef = SectionDictionary(index).Item("device")
+                    SectionDictionary(index).TryGetValue("device", sRef)
 
                     If xapDeviceExists(sRef) = True Then
-                        sCommand = LCase(SectionDictionary(index).Item("property"))
-                        sValue = SectionDictionary(index).Item("value")
+                        SectionDictionary(index).TryGetValue("property", sCommand)
+                        sCommand = LCase(sCommand)
+                        SectionDictionary(index).TryGetValue("value", sValue)
 
                         If sCommand = "lastchange" Then
                             If IsDate(sValue) = True Then
@@ -291,6 +294,7 @@ Partial Public Class ProcessMessage
                             End If
 
                         Next
+                        hsDevice = Nothing
 
 
                     End If

@@ -85,6 +85,8 @@ Partial Public Class ProcessMessage
             If gDebugLog Then
                 xapGlobal.hsWritelog("draviNor Debug", "BSCCmd State=" & sState & ", Level=" & sLevel & ", Text=" & sText & ", Display=" & hsDisplayText)
             End If
+            ' The command as received; each matching device starts from it.
+            Dim sStateCmd As String = sState, sLevelCmd As String = sLevel, sTextCmd As String = sText
             ' A UID of "*" leaves sID empty, which matches every accepted device and lets the loop
             ' continue past the first match.
             If sUID <> "*" Then
@@ -157,6 +159,7 @@ Partial Public Class ProcessMessage
                                     xapGlobal.hsWritelog("draviNor Debug", "BSCCmd Match=" & bProcessed & ", DC=" & sDeviceContainer)
                                 End If
                                 If bProcessed Then
+                                    sState = sStateCmd : sLevel = sLevelCmd : sText = sTextCmd
                                     ' From here bDeviceFound means "state or level changed" and
                                     ' decides whether the last-change time is recorded.
                                     bDeviceFound = False 'reset this to use it to determine if something has changed

@@ -73,7 +73,6 @@ Partial Public Class ProcessMessage
                     Else
                         dv.hc = UCase(sValue)
                     End If
-                    dv.hc = sValue
                 Case "interface"
                     If dv.hc <> "" Then
                         ' House code ownership is checked against the requested interface name

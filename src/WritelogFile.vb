@@ -5,6 +5,7 @@ Imports System.IO
 Module WritelogFile
     Private oStopwatch As New System.Diagnostics.Stopwatch
     Private oStream As IO.FileStream
+    Private oListener As TextWriterTraceListener
 
     Private bEnableTrace As Boolean
     Public Property EnableTrace() As Boolean
@@ -21,8 +22,8 @@ Module WritelogFile
         If oStream Is Nothing Then
             ' An existing trace file is written from its start, over its earlier content.
             oStream = New FileStream(App_Path() & hsCommon.slash & "Data" & hsCommon.slash & "draviNor_EventTrace.txt", FileMode.OpenOrCreate)
-            Dim listener As New TextWriterTraceListener(oStream)
-            Trace.Listeners.Add(listener)
+            oListener = New TextWriterTraceListener(oStream)
+            Trace.Listeners.Add(oListener)
             oStopwatch.Start()
         End If
     End Sub
@@ -32,10 +33,12 @@ Module WritelogFile
 
         ' Buffered listener output is flushed before its stream closes.
         Trace.Flush()
+        Trace.Listeners.Remove(oListener)
+        oListener.Dispose()
         oStream.Close()
         oStream = Nothing
         oStopwatch.Stop()
-        oStopwatch = Nothing
+        oStopwatch.Reset()
     End Sub
 
     Sub WriteTrace(ByVal sData As String)

@@ -36,8 +36,9 @@ Public Class HSLink
 
         Try
             Dim sb As New System.Text.StringBuilder
-            ' window.parent moves the enclosing window when this page sits in a frame.
-            sb.Append("<HTML><BODY onload=""window.parent.location.href='" & link & "'"">")
+            ' window.parent moves the enclosing window when this page sits in a frame. The link is
+            ' a script string inside an HTML attribute, so it is encoded for both.
+            sb.Append("<HTML><BODY onload=""window.parent.location.href='" & System.Net.WebUtility.HtmlEncode(System.Web.HttpUtility.JavaScriptStringEncode(link)) & "'"">")
             sb.Append("</BODY></HTML>")
             RedirPage = sb.ToString
             sb = Nothing

@@ -939,7 +939,7 @@ Class HSApplication
     End Sub
 
     Sub SpeakEx(ByRef device As String, ByRef text As String, ByRef Wait As Boolean)
-        hs.SpeakEx(Val(device), text)
+        hs.SpeakEx(Val(device), text, Wait)
     End Sub
 
     Public Sub SpeakProxy(ByRef device As Short, ByRef text As String, Optional ByRef Wait As Boolean = False, Optional ByRef host As String = "")

@@ -1721,7 +1721,7 @@ Public Class plugin
             Return "xAP message not received from " & TwoTimeoutTrigger.SourceAddress & " in " _
                              & TwoTimeoutTrigger.Timeout.ToString & " minutes"
         Else
-            Return CStr(False)
+            Return ""
         End If
 
     End Function

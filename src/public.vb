@@ -144,9 +144,7 @@ Public Class Request
     Default ReadOnly Property ServerVariables(ByVal sVar As String) As String
         Get
 
-            Dim i As Integer
             Dim sRtn As String
-            Dim sTmp As String
             Dim s As String
 
             Try
@@ -154,15 +152,8 @@ Public Class Request
                 If s = "http_user_agent" Then
                     sRtn = VariablesCollection("User-Agent")
                 ElseIf s = "remote_addr" Then
-                    ' remote_addr is taken from the Host header, keeping the text before the first
-                    ' colon.
-                    sTmp = VariablesCollection("Host")
-                    i = InStr(sTmp, ":")
-                    If i > 0 Then
-                        sRtn = Left(sTmp, i - 1)
-                    Else
-                        sRtn = sTmp
-                    End If
+                    ' The caller's address, as set through remoteip.
+                    sRtn = sRemoteIP
                 Else
                     ' A missing key is logged and returns "". Header names added by ParsePage keep
                     ' the first value when a name repeats.
@@ -273,7 +264,7 @@ Public Class Request
         If i = 0 Then
             Return ""
         Else
-            Return Mid(sData, i + 4 + 1)
+            Return Mid(sData, i + 4)
         End If
 
     End Function
@@ -324,9 +315,8 @@ Public Class Request
                 sHeader = Mid(sData, j)
             Else
                 sHeader = Mid(sData, j, i - j)
-                ' The body starts at i+4 and is Len-i-3 characters long, so this requires more
-                ' than two body characters.
-                If Len(sData) - i - 5 > 0 Then
+                ' The body starts at i+4 and is Len-i-3 characters long.
+                If Len(sData) - i - 3 > 0 Then
                     If sMethod = "POST" Then
                         ' A POST whose body came with the headers is reported as "POSTx", so a
                         ' check for "POST" does not match it.
@@ -387,7 +377,7 @@ Public Class Request
     ''' Adds every "key=value" segment except the last one and returns that last segment. It may be
     ''' cut off and is completed by the next chunk. "a=1&amp;b=2" adds a and returns "b=2". Text
     ''' after a second "=" is dropped, and a repeated key keeps its first value. A segment without
-    ''' "=" stops parsing: the exception is logged and "" is returned. Empty input returns "".
+    ''' "=" is added with an empty value. Empty input returns "".
     ''' </summary>
     Private Function GetKeyValue(ByVal s As String, ByRef col As Collection) As String
 
@@ -407,7 +397,7 @@ Public Class Request
                     z = New KeyValuePair
                     With z
                         .Key = k(0)
-                        .Value = k(1)
+                        .Value = If(UBound(k) > 0, k(1), "")
                     End With
 
                     Try
@@ -550,6 +540,7 @@ Class TinyClient
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposed Then
             If disposing Then
+                Me.Stop()
             End If
         End If
         Me.disposed = True

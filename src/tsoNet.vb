@@ -67,18 +67,18 @@ Public Class tsoNet
             Dim a As Integer = oFileStream.Length
             Dim i As Integer
             Dim count As Integer = 0
-            Dim fs2 As FileStream
             ' A second stream reads from offset 0 without moving oFileStream, where Writeline
             ' continues.
-            fs2 = New FileStream(sFile, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
-            Do While a > 0
-                i = fs2.Read(bArray, count, a)
-                ' Zero means end of file, such as a file shortened by another handle; unread bytes
-                ' stay zero.
-                If i = 0 Then Exit Do
-                count += i
-                a -= i
-            Loop
+            Using fs2 As New FileStream(sFile, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+                Do While a > 0
+                    i = fs2.Read(bArray, count, a)
+                    ' Zero means end of file, such as a file shortened by another handle; unread bytes
+                    ' stay zero.
+                    If i = 0 Then Exit Do
+                    count += i
+                    a -= i
+                Loop
+            End Using
             a = bArray.Length
             If gDebugLog = True Then
                 xapGlobal.hsWritelog("draviNor Debug", "ReadAll " & sFile & " ,Length=" & CStr(a) & ", FileLength=" & oFileStream.Length)
@@ -91,7 +91,6 @@ Public Class tsoNet
             ' Use the object just created to display the string
             ' by passing the byte array to the GetString function.
             s = betString.GetString(bArray)
-            fs2 = Nothing
 
         Catch ex As FileNotFoundException
             ' Only a missing file is caught; other IO errors reach the caller.

@@ -89,17 +89,20 @@ Class xAP3
     Public Sub ShutdownXAP()
         Try
 
-            ' An exception here, for example when Init never ran and the sockets are Nothing,
-            ' is swallowed and skips every step below, gXAPLoaded included.
-            UDP_Receive.Dispose()
-            UDP_Send.Dispose()
+            UDP_Receive?.Dispose()
+            UDP_Send?.Dispose()
             gXAPLoaded = False
 
+            ' Disposing stops each timer, so no handler fires after the shutdown.
+            BSCTimer?.Dispose()
             BSCTimer = Nothing
 
+            ReceiveMessageTimer?.Dispose()
             ReceiveMessageTimer = Nothing
 
+            xAPResponseTimer?.Dispose()
             xAPResponseTimer = Nothing
+            HeartbeatTimer?.Dispose()
             HeartbeatTimer = Nothing
             UDP_Send = Nothing
             UDP_Receive = Nothing
@@ -157,7 +160,8 @@ Class xAP3
             End If
 
         Catch ex As Exception
-
+            gXAPLoaded = False
+            xapGlobal.hsWritelogEx("draviNor", "xAP Init", ex.Message)
         End Try
 
     End Function
@@ -306,6 +310,7 @@ Class xAP3
         Try
 
             Dim UDPMessage As String = UDP_Receive.Message
+            iReceiveMesssagesCount = iReceiveMesssagesCount + 1
 
             iProcessedMesssagesCount = iProcessedMesssagesCount + 1
 
@@ -317,7 +322,8 @@ Class xAP3
                 hsCommon.TCPtsoWriteLine("Winsock1 DataArrival=" & Replace(Left((UDPMessage), 100), vbLf, " | ", , , vbBinaryCompare))
             End If
 
-        Catch
+        Catch ex As Exception
+            xapGlobal.hsWritelogEx("draviNor", "UDP_AfterReceive", ex.Message)
         End Try
 
     End Sub
@@ -526,10 +532,7 @@ Class xAP3
 
     Public Sub StartVRTimer()
         With VRCommandTimer
-            ' Multiplication runs before Mod, so the delay wraps at one minute. Example: 90 s
-            ' gives 90000 Mod 60000 = 30000 ms. A whole number of minutes gives 0, which
-            ' System.Timers.Timer does not accept as an interval.
-            .Interval = XapAppModule.gIgnoreTimeoutSecs * 1000 Mod 60000
+            .Interval = XapAppModule.gIgnoreTimeoutSecs * 1000
             .Enabled = True
         End With
     End Sub

@@ -4,7 +4,7 @@ Module xapASP
 
     Private oDS As DataSet
     Private oRS As DataTable
-    Private oDataView As DataView
+    Private oDataView As New DataView
     Private oSortedRow As DataRowView
     Private bASPRequest As Boolean
     Private Const XAPRECEIVE As String = "0"
@@ -18,7 +18,7 @@ Module xapASP
     Private pSort As String
     Private sDirection As String
     Private dToday, dYesterday As Date
-    Private arrEvent As Object
+    Private arrEvent As Object = New Object() {"X10 Received", "Log", "Status Change", "Audio", "X10 Sent", "Property Change", "String Change", "Speaker Connect", "Caller ID", "Value Change"}
     Private bShowRejected, bShowHomeseerSourced As Boolean
     Private bShowOtherSourced, bShowOnlyAccepted, bShowRaw As Boolean
 
@@ -106,9 +106,9 @@ Module xapASP
             bShowRejected = (hs.GetIniSetting("General", "ShowRejected", "0", "draviNorSettings.ini") = "1")
             bShowOnlyAccepted = (hs.GetIniSetting("General", "ShowOnlyAccepted", "0", "draviNorSettings.ini") = "1")
 
-            bShowHomeseerSourced = hs.GetIniSetting("General", "ShowHomeseerSourced", "0", "draviNorSettings.ini")
-            bShowOtherSourced = hs.GetIniSetting("General", "ShowOtherSourced", "0", "draviNorSettings.ini")
-            bShowRaw = hs.GetIniSetting("General", "ShowRaw", "0", "draviNorSettings.ini")
+            bShowHomeseerSourced = (hs.GetIniSetting("General", "ShowHomeseerSourced", "0", "draviNorSettings.ini") = "1")
+            bShowOtherSourced = (hs.GetIniSetting("General", "ShowOtherSourced", "0", "draviNorSettings.ini") = "1")
+            bShowRaw = (hs.GetIniSetting("General", "ShowRaw", "0", "draviNorSettings.ini") = "1")
 
             fsg.Append("<html><head>")
             fsg.Append("<SCRIPT LANGUAGE=""JavaScript"">")
@@ -716,8 +716,8 @@ Module xapASP
                 sVersion = hs.GetIniSetting("General", "HSLink0", "", "draviNorSettings.ini")
                 Do Until sVersion = ""
                     .Append("</tr><tr>")
-                    .Append(FormatCell("<input name='HSLinkName" & iCount & "' type='text' size='20' value='" & hs.GetIniSetting("General", "HSLinkName" & iCount, "", "draviNorSettings.ini") & "'>", "TABLEROWODD", "1", "Left"))
-                    .Append(FormatCell("<input name='HSLink" & iCount & "' type='text' size='60' value='" & sVersion & "'>", "TABLEROWODD", "1", "Left"))
+                    .Append(FormatCell("<input name='HSLinkName" & iCount & "' type='text' size='20' value='" & System.Net.WebUtility.HtmlEncode(hs.GetIniSetting("General", "HSLinkName" & iCount, "", "draviNorSettings.ini")) & "'>", "TABLEROWODD", "1", "Left"))
+                    .Append(FormatCell("<input name='HSLink" & iCount & "' type='text' size='60' value='" & System.Net.WebUtility.HtmlEncode(sVersion) & "'>", "TABLEROWODD", "1", "Left"))
                     iCount = iCount + 1
                     sVersion = hs.GetIniSetting("General", "HSLink" & iCount, "", "draviNorSettings.ini")
                 Loop
@@ -886,8 +886,6 @@ Module xapASP
         Dim i As Short
         Dim sSetBy As String
         Try
-
-            arrEvent = New Object() {"X10 Received", "Log", "Status Change", "Audio", "X10 Sent", "Property Change", "String Change", "Speaker Connect", "Caller ID", "Value Change"}
 
             With fs
                 .Append("<br><Table width='600' border='5' frame='box'><tr>")

@@ -137,8 +137,8 @@ Public Class XapMessage
             Do While l <= UBound(s)
                 ' A line that is exactly "}" closes the current block, and the line after it
                 ' becomes the next section's name. The "{" that follows has no "=", so the
-                ' code below drops it.
-                If s(l) = "}" Then
+                ' code below drops it. The last "}", with no name after it, opens nothing.
+                If s(l) = "}" AndAlso l < UBound(s) AndAlso s(l + 1) <> "" Then
                     lSection += 1
                     l = l + 1
 

@@ -46,9 +46,36 @@ Public Class Discovery
         f.Device.Clear()
         f.Device.Send(Msg("test.controller", "xapbsc.query", source, "request", "id=" & id))
         Assert.NotNull(f.Device.WaitFor("class=xAPBSC.info", "state=ON"))
+        ' a query without an id asks every device the target names
+        f.Device.Clear()
+        f.Device.Send(Msg("test.controller", "xapbsc.query", source, "request"))
+        Assert.NotNull(f.Device.WaitFor("class=xAPBSC.info", "Desk_Lamp"))
         f.Device.Clear()
         f.Host.Command("set C5 off")
         Assert.NotNull(f.Device.WaitFor("class=xapbsc.event", "Desk_Lamp", "state=OFF"))
+    End Sub
+
+    <Fact>
+    Public Sub J8_a_wildcard_command_acts_on_each_device_it_names()
+        Dim page As New Browser
+        page.Open("xAP")
+        page.Submit("PopulateBSC", "ShowHomeseerSourced=1")
+        Dim lamps As New List(Of DeviceClass)
+        For Each unit In {"1", "2"}
+            Dim dv = f.Host.hs.NewDeviceEx("Lamp " & unit)
+            dv.hc = "Q" : dv.dc = unit : dv.Location = "Porch" : dv.interface = "StandInInterface" : dv.dev_type_string = "Porchlight"
+            dv.Status = If(unit = "1", 2, 3)
+            lamps.Add(dv)
+        Next
+        page.Submit("PopulateBSC")
+        page.Submit("UpdateButton", "Accept" & page.Row("Porch_Lamp_1") & "=1", "Accept" & page.Row("Porch_Lamp_2") & "=1")
+        Dim target = CStr(PluginGlobal("gXap").XapSource) & ":*.*.porchlight"
+        f.Device.Send(Msg("test.controller", "xapbsc.cmd", target, "output.state.1", "id=*", "state=toggle"))
+        Assert.True(Until(Function() lamps(0).Status = 3 AndAlso lamps(1).Status = 2))
+        f.Device.Send(Msg("test.controller", "xapbsc.cmd", target, "output.state.1", "id=*", "state=on", "level=30"))
+        Assert.True(Until(Function() f.Output.Has("StandInInterface SetIO Q1 2 30") AndAlso f.Output.Has("StandInInterface SetIO Q2 2 30")))
+        f.Device.Send(Msg("test.controller", "xapbsc.cmd", target, "output.state.1", "id=*", "state=off", "text=40"))
+        Assert.True(Until(Function() f.Output.Has("StandInInterface SetIO Q1 3 40") AndAlso f.Output.Has("StandInInterface SetIO Q2 3 40")))
     End Sub
 
     <Fact>
@@ -56,9 +83,10 @@ Public Class Discovery
         f.Send("test.pc.monitor", "pc.status", "temp.1", "id=CPU 0", "curr=45", "want=50")
         Dim dv = f.Accept("test.pc.monitor:Speedfan.temp1_______CPU0.temp.1")
         f.Send("test.pc.monitor", "pc.status", "temp.1", "id=CPU 0", "curr=61", "want=50")
-        Assert.True(Until(Function() dv.Status = 2 AndAlso dv.Value = 61 AndAlso dv.Text = "61"))
+        Assert.True(Until(Function() dv.Status = 3 AndAlso dv.Value = 61 AndAlso dv.Text = "61"))
+        ' at or below the wanted value the reading is active: on
         f.Send("test.pc.monitor", "pc.status", "temp.1", "id=CPU 0", "curr=40", "want=50")
-        Assert.True(Until(Function() dv.Status = 3 AndAlso dv.Value = 40))
+        Assert.True(Until(Function() dv.Status = 2 AndAlso dv.Value = 40))
     End Sub
 
     <Fact>

@@ -115,7 +115,7 @@ Public Class Browser
 
     Private Shared Function Attr(attrs As String, name As String) As String
         Dim m = Regex.Match(attrs, "\b" & name & "\s*=\s*'([^']*)'", RegexOptions.IgnoreCase)
-        Return If(m.Success, m.Groups(1).Value, "")
+        Return If(m.Success, Net.WebUtility.HtmlDecode(m.Groups(1).Value), "")
     End Function
 
     ''' <summary>The row index of the listed entry whose source holds the text.</summary>
@@ -237,6 +237,7 @@ Public Class PluginFixture
             "IRInterface=1", "IRTargetAddress=test.ir.target", "IRPassthrough=StandInInterface", "ToWritelog=1", "VR=1", "Speak=1", "SpeakHS=1",
             "Callback2=1", "Callback6=1", "Callback9=1", "EnableStatus=1",
             "HSLink0=http://127.0.0.1:9/other", "HSLinkName0=Other page"})
+        File.WriteAllLines(Path.Combine(config, "settings.ini"), {"[Settings]", "svrport=8089", "GIGNORETIMEOUTSECS=60"})
         File.WriteAllLines(Path.Combine(config, "hsevents.ini"), {
             "[Kitchen switch on]", "pi_trig_name=Xap Message",
             "pi_trigger=draviNor|Xap Message||test.kitchen.switch||xapbsc.event|output.state|state|on",

@@ -42,6 +42,9 @@ Public Class Received
         f.Send("test.x10.gateway", "xap-x10.request", "xap-x10.request", "device=B3", "command=dim", "count=7")
         Assert.True(Until(Function() f.Output.Has("StandInInterface exec B3 4 7")))
         Assert.False(f.Output.Has("StandInInterface exec A1"))
+        ' a request block after another section
+        f.Send("test.x10.gateway", "xap-x10.request", "other.block", "note=first", "", "xap-x10.request", "device=B5", "command=on")
+        Assert.True(Until(Function() f.Output.Has("StandInInterface exec B5 2")))
     End Sub
 
     <Fact>
@@ -94,6 +97,16 @@ Public Class Received
         Assert.True(Until(Function() f.Host.hs.Device("E7") IsNot Nothing AndAlso f.Host.hs.Device("E7").Text = "Open"))
         Assert.Equal("Garage", f.Host.hs.Device("E7").Name)
         Assert.Equal(3, f.Host.hs.Device("E7").Value)
+        ' a house code that another interface owns is kept, and a section naming no device edits none
+        Dim porch = NewDevice("E3")
+        porch.interface = "StandInInterface"
+        f.Host.hs.SaveIniSetting("Interface", CStr(Asc("K")), "OtherDriver", "draviNorSettings.ini")
+        f.Send("test.device.admin", "homeseer.device", "device.action", "device=E3", "action=edit", "property=hc", "value=k", "",
+               "device.action", "action=edit", "property=location", "value=Nowhere", "",
+               "device.state", "device=E3", "property=string", "value=Checked")
+        Assert.True(Until(Function() porch.Text = "Checked"))
+        Assert.Equal("E", porch.hc)
+        Assert.Equal("", porch.Location)
     End Sub
 
     <Fact>
@@ -114,6 +127,8 @@ Public Class Received
         lamp.Status = 3
         f.Send("test.voice.engine", "xap.voice", "voice.event", "id=-99", "result=computer")
         Thread.Sleep(300)
+        ' the wait for a command lasts the whole GIGNORETIMEOUTSECS, here 60 s
+        Assert.Equal(60000.0, CDbl(Field(PluginGlobal("gXap"), "_VRCommandTimer").Interval))
         f.Send("test.voice.engine", "xap.voice", "voice.event", "id=50000", "result=Hall Lamp on", "event=switch")
         Assert.True(Until(Function() lamp.Status = 2))
         Assert.Equal("Hall Lamp on", f.Host.Plugin.LastVoiceCommand)
@@ -127,6 +142,8 @@ Public Class Received
         Assert.True(Until(Function() f.Output.Has("Speak: Dinner is ready")))
         f.Send("test.voice.engine", "tts.speak", "tts.speak", "say=Door open")
         Assert.True(Until(Function() f.Output.Has("Speak: Door open")))
+        f.Send("test.voice.engine", "tts.speak", "tts.voice", "name=any", "", "tts.speak", "say=Window open")
+        Assert.True(Until(Function() f.Output.Has("Speak: Window open")))
     End Sub
 
     <Fact>

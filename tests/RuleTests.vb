@@ -1,4 +1,4 @@
-' Rules the jobs rest on that need no host: xAP address matching and the setup page's form parsing.
+' Rules the jobs rest on that need no host: xAP address matching, the setup page's form parsing and a script's message parsing.
 Imports HSPI_DRAVINOR
 
 Public Class AddressRules
@@ -27,5 +27,18 @@ Public Class FormRules
         Assert.Equal("Changes", r.Form("Save"))
         r.FlushRequest()
         Assert.Equal("1", r.Form("Other"))
+        ' a segment without "=" stops nothing
+        r.AddPostData("&Bare&Later=2&")
+        Assert.Equal("2", r.Form("Later"))
+    End Sub
+End Class
+
+Public Class MessageRules
+    <Fact>
+    Public Sub A_parsed_message_has_the_sections_it_holds()
+        Dim m As New XapMessage
+        m.FromXap(Msg("test.script.node", "test.class", "", "first", "k=1", "", "second", "k=2"))
+        Assert.Equal({"first", "second"}, m.MsgSection)
+        Assert.Equal("2", m.GetItem("second", "k"))
     End Sub
 End Class

@@ -75,5 +75,9 @@ Public Class SetupPage
         Assert.Equal("Other page", Setting("HSLinkName0"))
         Assert.Equal("http://127.0.0.1:9/second", Setting("HSLink1"))
         Assert.Equal("Second page", Setting("HSLinkName1"))
+        ' a saved title with an apostrophe reads back whole when the page is saved again
+        page.Submit("UpdateButton", "HSLinkName1=Bob's page")
+        page.Submit("UpdateButton")
+        Assert.Equal("Bob's page", Setting("HSLinkName1"))
     End Sub
 End Class
