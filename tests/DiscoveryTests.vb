@@ -1,4 +1,4 @@
-' J3, J7, J8, J9, J10: xAP devices found, accepted on the setup page and kept up to date, through the stand-ins.
+' xAP devices found (heartbeats, BSC, PC status, other messages), accepted on the setup page and kept up to date, through the stand-ins.
 Imports HomeSeer2
 
 <Collection("2 Plug-in in the HomeSeer 2 stand-in")>
@@ -10,7 +10,7 @@ Public Class Discovery
     End Sub
 
     <Fact>
-    Public Sub J7_bsc_device_found_accepted_and_updated()
+    Public Sub Bsc_device_found_accepted_and_updated()
         f.Send("test.bsc.node:den.light.dimmer", "xapbsc.info", "output.state", "state=off", "level=0/255")
         Dim dv = f.Accept("test.bsc.node:den.light.dimmer")
         Assert.Equal(CShort(1), dv.iotype)
@@ -23,7 +23,7 @@ Public Class Discovery
     End Sub
 
     <Fact>
-    Public Sub J8_homeseer_device_is_commanded_queried_and_reported()
+    Public Sub Homeseer_device_is_commanded_queried_and_reported()
         Dim own = f.Host.hs.NewDeviceEx("Desk Lamp")
         own.hc = "C" : own.dc = "5" : own.Location = "Office" : own.interface = "StandInInterface" : own.dev_type_string = "Lamp"
         Dim page As New Browser
@@ -56,7 +56,7 @@ Public Class Discovery
     End Sub
 
     <Fact>
-    Public Sub J8_a_wildcard_command_acts_on_each_device_it_names()
+    Public Sub A_wildcard_command_acts_on_each_device_it_names()
         Dim page As New Browser
         page.Open("xAP")
         page.Submit("PopulateBSC", "ShowHomeseerSourced=1")
@@ -79,7 +79,7 @@ Public Class Discovery
     End Sub
 
     <Fact>
-    Public Sub J9_pc_status_found_and_updated()
+    Public Sub Pc_status_found_and_updated()
         f.Send("test.pc.monitor", "pc.status", "temp.1", "id=CPU 0", "curr=45", "want=50")
         Dim dv = f.Accept("test.pc.monitor:Speedfan.temp1_______CPU0.temp.1")
         f.Send("test.pc.monitor", "pc.status", "temp.1", "id=CPU 0", "curr=61", "want=50")
@@ -90,7 +90,7 @@ Public Class Discovery
     End Sub
 
     <Fact>
-    Public Sub J10_other_message_found_and_updated_with_status_pulse()
+    Public Sub Other_message_found_and_updated_with_status_pulse()
         f.Send("test.weather.station", "weather.report", "outside", "temp=21.7C")
         Dim dv = f.Accept("test.weather.station:weather.report:outside:temp")
         f.Send("test.weather.station", "weather.report", "outside", "temp=18.2C")
@@ -99,7 +99,7 @@ Public Class Discovery
     End Sub
 
     <Fact>
-    Public Sub J3_heartbeats_found_and_counted_once_accepted()
+    Public Sub Heartbeats_found_and_counted_once_accepted()
         Dim beat = "xap-hbeat" & vbLf & "{" & vbLf & "v=12" & vbLf & "hop=1" & vbLf & "uid=FF445500" & vbLf & "class=xap-hbeat.alive" & vbLf &
                    "source=test.beating.node" & vbLf & "interval=30" & vbLf & "}" & vbLf
         f.Device.Send(beat)

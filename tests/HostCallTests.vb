@@ -1,4 +1,4 @@
-' J3 restart, J4 timeout, J5, J6, J8/J12 out, J11 out, J13 out, J16, J18, J20, J21, J23: HSPI's methods as HomeSeer's stand-in calls them.
+' HSPI's methods as HomeSeer's stand-in calls them: restart, trigger timeout, event editor, actions, X10, SetIO, IR, speech, events, buttons, script calls and the config menu.
 Imports System.Net
 Imports System.Net.Sockets
 Imports HomeSeer2
@@ -18,7 +18,7 @@ Public Class HostCalls
     End Property
 
     <Fact>
-    Public Sub J11_x10_goes_out_as_a_request_and_through_the_passthrough()
+    Public Sub X10_goes_out_as_a_request_and_through_the_passthrough()
         f.Device.Clear()
         f.Host.Command("x10 A1+3 dim 10")
         Assert.NotNull(f.Device.WaitFor("class=xap-x10.request", "target=test.x10.target", "Device=A1,A3", "Command=dim", "Count=10"))
@@ -29,7 +29,7 @@ Public Class HostCalls
     End Sub
 
     <Fact>
-    Public Sub J12_set_on_an_xap_device_sends_bsc_commands_and_setio()
+    Public Sub Set_on_an_xap_device_sends_bsc_commands_and_setio()
         f.Device.Send(Msg("test.bsc.out:study.lamp.dimmer", "xapbsc.info", "", "output.state", "state=off", "level=0/255"))
         Dim dv = f.Accept("test.bsc.out:study.lamp.dimmer")
         f.Device.Clear()
@@ -41,7 +41,7 @@ Public Class HostCalls
     End Sub
 
     <Fact>
-    Public Sub J13_ir_out_capabilities_and_config()
+    Public Sub Ir_out_capabilities_and_config()
         f.Device.Clear()
         f.Host.Command("ir 12 1")
         Assert.NotNull(f.Device.WaitFor("class=IR.Transmit", "target=test.ir.target", "Device=TV", "Zone=1", "Location=12", "Signal=POWER"))
@@ -61,7 +61,7 @@ Public Class HostCalls
     End Sub
 
     <Fact>
-    Public Sub J16_speech_goes_out_through_the_proxy()
+    Public Sub Speech_goes_out_through_the_proxy()
         f.Device.Clear()
         f.Host.Command("speak Hello there")
         Assert.NotNull(f.Device.WaitFor("class=xAP.Voice", "Say=Hello there"))
@@ -69,7 +69,7 @@ Public Class HostCalls
     End Sub
 
     <Fact>
-    Public Sub J18_homeseer_events_go_out()
+    Public Sub Homeseer_events_go_out()
         Dim dv = f.Host.hs.NewDeviceEx("Siren")
         dv.hc = "J" : dv.dc = "2"
         f.Device.Clear()
@@ -86,7 +86,7 @@ Public Class HostCalls
     End Sub
 
     <Fact>
-    Public Sub J20_button_press_goes_to_the_devices_address()
+    Public Sub Button_press_goes_to_the_devices_address()
         Dim bell = f.Host.hs.NewDeviceEx("Bell")
         bell.hc = "K" : bell.dc = "1" : bell.interface = "draviNor" : bell.buttons = "Chime" : bell.iomisc = "test.door.bell:hall.chime.relay"
         f.Device.Clear()
@@ -95,7 +95,7 @@ Public Class HostCalls
     End Sub
 
     <Fact>
-    Public Sub J21_overlapping_receives_log_no_errors()
+    Public Sub Overlapping_receives_log_no_errors()
         ' each receive thread hands its message on while the next one is received, so calls overlap
         Dim message = Msg("test.burst.source", "burst.class", "", "body", "n=1")
         Tasks.Parallel.For(0, 2000, Sub(n) Plugin.XapMessageReceived(message))
@@ -103,7 +103,7 @@ Public Class HostCalls
     End Sub
 
     <Fact>
-    Public Sub J21_script_calls()
+    Public Sub Script_calls()
         f.Device.Clear()
         Plugin.SendXapMessage("test.script.target", "script.class", "script.section", "k" & Chr(1) & "v")
         Assert.NotNull(f.Device.WaitFor("class=script.class", "target=test.script.target", "k=v"))
@@ -133,7 +133,7 @@ Public Class HostCalls
     End Sub
 
     <Fact>
-    Public Sub J5_event_editor_calls()
+    Public Sub Event_editor_calls()
         f.Device.Send(Msg("test.editor.source", "editor.class", "", "editor.section", "editor.key=1"))
         Assert.True(Until(Function() Plugin.TriggerUI("").Contains("editor.key")))
         Dim ui = Plugin.TriggerUI("")
@@ -158,7 +158,7 @@ Public Class HostCalls
     End Sub
 
     <Fact>
-    Public Sub J6_running_an_event_sends_its_xap_action_and_triggers_reload()
+    Public Sub Running_an_event_sends_its_xap_action_and_triggers_reload()
         f.Device.Clear()
         f.Host.Command("run Send message")
         Assert.NotNull(f.Device.WaitFor("class=test.class", "target=test.action.target", "test.section", "alpha=1", "beta=2"))
@@ -172,7 +172,7 @@ Public Class HostCalls
     End Sub
 
     <Fact>
-    Public Sub J4_silent_source_fires_once_until_it_speaks_again()
+    Public Sub Silent_source_fires_once_until_it_speaks_again()
         Dim quiet As Object = CType(PluginGlobal("oReceivedTimeoutCollection"), Collection)(1)
         Dim runs = f.Output.Count("Event ran: Quiet source")
         quiet.LastReceivedDate = Now.AddMinutes(-2)
@@ -188,7 +188,7 @@ Public Class HostCalls
     End Sub
 
     <Fact>
-    Public Sub J3_restart_when_the_own_heartbeat_stops_coming_back()
+    Public Sub Restart_when_the_own_heartbeat_stops_coming_back()
         Dim page As New Browser
         page.Open("xAP")
         page.Submit("UpdateButton", "RestartOnNoHeartbeat=1")

@@ -1,4 +1,4 @@
-' J4, J11, J12, J13, J14, J15, J16, J17, J19: xAP messages received through the hub drive HomeSeer's stand-in.
+' xAP messages received through the hub drive HomeSeer's stand-in: triggers, X10, SetIO, IR, devices, remote commands, voice, the log and small services.
 Imports HomeSeer2
 
 <Collection("2 Plug-in in the HomeSeer 2 stand-in")>
@@ -18,7 +18,7 @@ Public Class Received
     End Function
 
     <Fact>
-    Public Sub J4_xap_message_trigger_runs_its_event_only_on_a_match()
+    Public Sub Xap_message_trigger_runs_its_event_only_on_a_match()
         f.Send("test.kitchen.switch", "xapbsc.event", "output.state", "state=off")
         f.Send("test.kitchen.switch", "xapbsc.event", "output.state", "state=on")
         Assert.True(Until(Function() f.Output.Has("Event ran: Kitchen switch on")))
@@ -32,7 +32,7 @@ Public Class Received
     End Sub
 
     <Fact>
-    Public Sub J11_x10_event_and_request_reach_homeseer()
+    Public Sub X10_event_and_request_reach_homeseer()
         Dim a1 = NewDevice("A1")
         f.Send("test.x10.gateway", "xap-x10.event", "xap-x10.event", "device=A1", "event=on")
         Assert.True(Until(Function() a1.Status = 2))
@@ -48,7 +48,7 @@ Public Class Received
     End Sub
 
     <Fact>
-    Public Sub J12_homeseer_io_sections_change_devices()
+    Public Sub Homeseer_io_sections_change_devices()
         Dim d = NewDevice("D4")
         f.Send("test.io.node", "homeseer.io", "x10.receive", "device=D4", "command=2", "value=0", "data1=0")
         Assert.True(Until(Function() d.Status = 2))
@@ -63,7 +63,7 @@ Public Class Received
     End Sub
 
     <Fact>
-    Public Sub J13_ir_received_by_label_location_and_match()
+    Public Sub Ir_received_by_label_location_and_match()
         f.Send("test.ir.receiver", "ir.receive", "ir.signal", "device=TV", "signal=POWER")
         Assert.True(Until(Function() f.Output.Has("IREvent 12")))
         f.Send("test.ir.receiver", "ir.receive", "ir.signal", "device=Radio", "signal=Mute", "location=7")
@@ -79,7 +79,7 @@ Public Class Received
     End Sub
 
     <Fact>
-    Public Sub J14_device_state_action_and_notification()
+    Public Sub Device_state_action_and_notification()
         Dim e = NewDevice("E1")
         f.Send("test.device.admin", "homeseer.device", "device.state", "device=E1", "property=string", "value=Hello")
         Assert.True(Until(Function() e.Text = "Hello"))
@@ -110,7 +110,7 @@ Public Class Received
     End Sub
 
     <Fact>
-    Public Sub J15_remote_command_runs_and_answers()
+    Public Sub Remote_command_runs_and_answers()
         Dim g = NewDevice("G1")
         f.Host.hs.SetDeviceString("G1", "Ready")
         f.Device.Clear()
@@ -122,7 +122,7 @@ Public Class Received
     End Sub
 
     <Fact>
-    Public Sub J16_voice_switches_a_device_by_name_runs_events_and_speaks()
+    Public Sub Voice_switches_a_device_by_name_runs_events_and_speaks()
         Dim lamp = NewDevice("H1", "Hall", "Lamp")
         lamp.Status = 3
         f.Send("test.voice.engine", "xap.voice", "voice.event", "id=-99", "result=computer")
@@ -147,13 +147,13 @@ Public Class Received
     End Sub
 
     <Fact>
-    Public Sub J17_event_log_goes_to_homeseers_log()
+    Public Sub Event_log_goes_to_homeseers_log()
         f.Send("test.logger.node", "homeseer.event", "event.log", "type=Alarm", "data=Door Open")
         Assert.True(Until(Function() f.Output.Has("~ test.logger.node>alarm ~ door open")))
     End Sub
 
     <Fact>
-    Public Sub J19_role_echo_and_time_services()
+    Public Sub Role_echo_and_time_services()
         f.Device.Clear()
         f.Send("test.service.peer", "homeseer.role", "role.query", "role=any")
         Assert.NotNull(f.Device.WaitFor("Role.Notification", "Path=" & Folder))

@@ -1,4 +1,4 @@
-' J2 setup page and J22 extra links, through the stand-in's web server as a browser uses them.
+' The setup page and its extra links, through the stand-in's web server as a browser uses them.
 Imports HomeSeer2
 
 <Collection("2 Plug-in in the HomeSeer 2 stand-in")>
@@ -20,7 +20,7 @@ Public Class SetupPage
     End Sub
 
     <Fact>
-    Public Sub J2_save_accept_rename_reject_and_delete()
+    Public Sub Save_accept_rename_reject_and_delete()
         page.Open("xAP")
         page.Submit("UpdateButton", "ShowOtherSourced=1", "ShowRaw=1")
         Assert.Equal("1", Setting("ShowRaw"))
@@ -64,7 +64,7 @@ Public Class SetupPage
     End Sub
 
     <Fact>
-    Public Sub J22_extra_link_is_served_as_a_redirect()
+    Public Sub Extra_link_is_served_as_a_redirect()
         Dim home = page.Open("")
         Assert.Contains("Other page", home)
         Assert.Contains("window.parent.location.href='http://127.0.0.1:9/other'", page.Open(Uri.EscapeDataString("http://127.0.0.1:9/other")))

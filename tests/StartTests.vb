@@ -1,4 +1,4 @@
-' J1 start and J24 shutdown, through the HomeSeer 2 stand-in as the program itself joins them.
+' Start and shutdown, through the HomeSeer 2 stand-in as the program itself joins them.
 Imports System.Diagnostics
 Imports Mono.Data.Sqlite
 Imports HomeSeer2
@@ -12,7 +12,7 @@ Public Class Start
     End Sub
 
     <Fact>
-    Public Sub J1_start_opens_xap_makes_the_database_and_registers_the_link()
+    Public Sub Start_opens_xap_makes_the_database_and_registers_the_link()
         Assert.True(f.Output.Has("Registered with Homeseer"))
         Assert.True(f.Output.Has("Using xAP port"))
         ' the hub relays the plug-in's heartbeat back to it, and another program's datagram reaches it
@@ -53,7 +53,7 @@ Public Class Shutdown
     End Function
 
     <Fact>
-    Public Sub J24_quit_saves_the_discovered_devices_and_ends()
+    Public Sub Quit_saves_the_discovered_devices_and_ends()
         Dim db = Path.Combine(Folder, "Data", "draviNor.db")
         File.Delete(db)
         File.WriteAllLines(Path.Combine(Folder, "Config", "draviNorSettings.ini"), {"[General]", "BSCRx=1"})
