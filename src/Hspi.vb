@@ -22,16 +22,15 @@ Public Class HSPI
 #End Region
 
     Public Shadows Function AccessLevel() As Integer
-        Dim Access_Level As Integer = 1
         ' Calling this clears gInitializationComplete, which makes HSEvent ignore every event
         ' until the flag is set again.
         gInitializationComplete = False
-        AccessLevel = Access_Level
+        AccessLevel = 1
     End Function
 
     Public Shadows Function Capabilities() As Integer
 
-        Return 7
+        Return CA_X10 Or CA_IR Or CA_IO
 
     End Function
 
@@ -42,8 +41,7 @@ Public Class HSPI
     End Property
 
     Public Shadows Function InterfaceStatus() As Short
-        Dim returnValue As Short = 0
-        InterfaceStatus = returnValue
+        InterfaceStatus = 0
     End Function
 
     Public Shadows Sub ConfigX10()
@@ -81,7 +79,7 @@ Public Class HSPI
         End Try
     End Function
 
-    Public Shadows Sub exec(ByRef dv As Object, ByRef housecode As String, ByRef devicecode As String, ByRef command_Renamed As Short, ByRef brightness As Short, ByRef data1 As Short, ByRef data2 As Short)
+    Public Shadows Sub exec(ByRef dv As Object, ByRef housecode As String, ByRef devicecode As String, ByRef command As Short, ByRef brightness As Short, ByRef data1 As Short, ByRef data2 As Short)
 
         If Not gX10PassthroughObject Is Nothing Then
             ' The housecode is matched as a case-insensitive substring of gX10PassthroughHC, so
@@ -90,7 +88,7 @@ Public Class HSPI
             If InStr(1, gX10PassthroughHC, housecode, CompareMethod.Text) > 0 Then
                 ' Passthrough errors are swallowed so that the xAP message below is still sent.
                 Try
-                    gX10PassthroughObject.exec(dv, housecode, devicecode, command_Renamed, brightness, data1, data2)
+                    gX10PassthroughObject.exec(dv, housecode, devicecode, command, brightness, data1, data2)
                 Catch ex As Exception
 
                 End Try
@@ -98,26 +96,26 @@ Public Class HSPI
         End If
 
         Try
-            ExecXAP(dv, housecode, devicecode, command_Renamed, brightness, data1, data2)
+            ExecXAP(dv, housecode, devicecode, command, brightness, data1, data2)
         Catch
         End Try
 
 
     End Sub
 
-    Public Shadows Function ExecWait(ByRef dv As Object, ByRef housecode As String, ByRef devicecode As String, ByRef command_Renamed As Short, ByRef brightness As Short, ByRef data1 As Short, ByRef data2 As Short)
+    Public Shadows Function ExecWait(ByRef dv As Object, ByRef housecode As String, ByRef devicecode As String, ByRef command As Short, ByRef brightness As Short, ByRef data1 As Short, ByRef data2 As Short)
 
         If Not gX10PassthroughObject Is Nothing Then
             If InStr(1, gX10PassthroughHC, housecode, CompareMethod.Text) > 0 Then
                 Try
-                    gX10PassthroughObject.ExecWait(dv, housecode, devicecode, command_Renamed, brightness, data1, data2)
+                    gX10PassthroughObject.ExecWait(dv, housecode, devicecode, command, brightness, data1, data2)
                 Catch ex As Exception
 
                 End Try
             End If
         End If
         Try
-            ExecXAP(dv, housecode, devicecode, command_Renamed, brightness, data1, data2)
+            ExecXAP(dv, housecode, devicecode, command, brightness, data1, data2)
         Catch
         End Try
 
@@ -128,14 +126,14 @@ Public Class HSPI
     ''' Builds an xap-x10.request for gX10TargetAddress, and only when gX10Transmit is set. Errors
     ''' are swallowed and Nothing is returned.
     ''' </summary>
-    Public Function ExecXAP(ByRef dv As Object, ByRef housecode As String, ByRef devicecode As String, ByRef command_Renamed As Short, ByRef brightness As Short, ByRef data1 As Short, ByRef data2 As Short)
+    Public Function ExecXAP(ByRef dv As Object, ByRef housecode As String, ByRef devicecode As String, ByRef command As Short, ByRef brightness As Short, ByRef data1 As Short, ByRef data2 As Short)
         Dim S As System.Text.StringBuilder
         Dim X10arr() As String
         Dim x10index As Short
         Try
             If gX10Transmit = True Then
                 ' Commands outside the bounds of gArrX10Command send nothing.
-                If command_Renamed >= 0 And command_Renamed <= UBound(gArrX10Command) Then
+                If command >= 0 And command <= UBound(gArrX10Command) Then
                     S = New System.Text.StringBuilder
                     S.Append("Device")
                     ' Key and value are joined by Chr(1) and successive pairs by Chr(0). Every
@@ -153,12 +151,12 @@ Public Class HSPI
                     S.Append(Chr(0))
                     S.Append("Command")
                     S.Append(Chr(1))
-                    S.Append(gArrX10Command(command_Renamed))
+                    S.Append(gArrX10Command(command))
 
-                    ' Count carries the brightness for commands 4 and 5, and whenever extra data
+                    ' Count carries the brightness for UDIM and UBRIGHT, and whenever extra data
                     ' is present. Data1 and Data2 are both left out when their sum is zero, which
                     ' also covers pairs such as 3 and -3.
-                    If command_Renamed = 4 Or command_Renamed = 5 Or ((data1 + data2) <> 0) Then
+                    If command = UDIM Or command = UBRIGHT Or ((data1 + data2) <> 0) Then
                         S.Append(Chr(0))
                         S.Append("Count")
                         S.Append(Chr(1))
@@ -259,10 +257,10 @@ Public Class HSPI
     ''' Reports a device change three ways: to each matching xAPReportingDictionary entry, to BSC
     ''' when gBSCTx is set, and as SetIO.Transmit when gSetIOTx is set.
     ''' </summary>
-    Public Shadows Sub SetIO(ByRef dv As Object, ByRef housecode As String, ByRef devicecode As String, ByRef command_Renamed As Short, ByRef brightness As Short, ByRef data1 As Short, ByRef data2 As Short)
+    Public Shadows Sub SetIO(ByRef dv As Object, ByRef housecode As String, ByRef devicecode As String, ByRef command As Short, ByRef brightness As Short, ByRef data1 As Short, ByRef data2 As Short)
         Dim history As History
         Try
-            If gDebugLog Then hsWritelog("draviNor Debug", "SETIO Object=" & TypeName(dv) & ",HC=" & housecode & devicecode & ",Command=" & command_Renamed & ",Value=" & brightness & ",Data1=" & data1 & ",Data2=" & data2)
+            If gDebugLog Then hsWritelog("draviNor Debug", "SETIO Object=" & TypeName(dv) & ",HC=" & housecode & devicecode & ",Command=" & command & ",Value=" & brightness & ",Data1=" & data1 & ",Data2=" & data2)
             Dim StateText As String
             Dim LevelText As String
             Dim sTarget As String
@@ -274,11 +272,11 @@ Public Class HSPI
                     If xAPRep.DC = Dc Then
                         StateText = "ON"
                         sTarget = xAPRep.Source & ":" & xAPRep.Subaddress
-                        ' C-Bus lighting sends a Level with every state. Command 2 keeps ON,
-                        ' command 3 sends OFF, and other commands take the state from hs.isOff.
+                        ' C-Bus lighting sends a Level with every state. UON keeps ON,
+                        ' UOFF sends OFF, and other commands take the state from hs.isOff.
                         If dv.dev_type_string = "C-Bus Lighting" Then
-                            If command_Renamed = 2 Then
-                            ElseIf command_Renamed = 3 Then
+                            If command = UON Then
+                            ElseIf command = UOFF Then
                                 StateText = "OFF"
                             ElseIf hs.isOff(Dc) Then
                                 StateText = "OFF"
@@ -298,22 +296,22 @@ Public Class HSPI
                             End If
 
                             SendXap(sTarget, "xapBSC.Cmd", "output.state.1", LevelText & "State" & Chr(1) & StateText & Chr(0) & "ID" & Chr(1) & UIDPoint(xAPRep.index), "", "")
-                        ElseIf command_Renamed = 2 Then
+                        ElseIf command = UON Then
 
                             'This is a very dangerous game..Sending it twice. Given that the X10 lights only send one message even though 
                             'some send it multiple times there is not dup send but this will really cause problems if we start honoring repeats
 
                             SendXap(sTarget, "xapBSC.Cmd", "output.state.1", "State" & Chr(1) & StateText & Chr(0) & "ID" & Chr(1) & UIDPoint(xAPRep.index), "", "")
 
-                        ElseIf command_Renamed = 3 Then
+                        ElseIf command = UOFF Then
                             StateText = "OFF"
                             SendXap(sTarget, "xapBSC.Cmd", "output.state.1", "State" & Chr(1) & StateText & Chr(0) & "ID" & Chr(1) & UIDPoint(xAPRep.index), "", "")
 
-                        ElseIf command_Renamed = 4 Or command_Renamed = 5 Then
+                        ElseIf command = UDIM Or command = UBRIGHT Then
                             If hs.isOff(Dc) Then StateText = "OFF"
 
                             If xAPRep.MaxLevel <> "" Then
-                                ' For commands 4 and 5 the brightness is sent unscaled, against
+                                ' For UDIM and UBRIGHT the brightness is sent unscaled, against
                                 ' MaxLevel.
                                 LevelText = "Level" & Chr(1) & brightness & "/" & xAPRep.MaxLevel & Chr(0)
                             Else
@@ -321,7 +319,7 @@ Public Class HSPI
                             End If
                             SendXap(sTarget, "xapBSC.Cmd", "output.state.1", LevelText & "State" & Chr(1) & StateText & Chr(0) & "ID" & Chr(1) & UIDPoint(xAPRep.index), "", "")
                         Else
-                            If command_Renamed = 10 Then
+                            If command = PRESET_DIM_1 Then
                                 '20161027  Move from SetLevel to SetText
                                 'This needs to be cleaned up so that the client canlook at devices State or  Value but value should equal
                                 'State if it is != to 10%
@@ -334,7 +332,7 @@ Public Class HSPI
                                 ' "00%".
                                 SendXap(sTarget, "xapBSC.Cmd", "output.state.1", "Level" & Chr(1) & System.Math.Round((brightness * 10) / 31) & "0%" & Chr(0) & "State" & Chr(1) & StateText & Chr(0) & "ID" & Chr(1) & UIDPoint(xAPRep.index), "", "")
 
-                            ElseIf command_Renamed = 19 Then
+                            ElseIf command = UIO Then
                                 If (xAPRep.MaxLevel <> "") Then
                                     '20161027 Move from SetLevel to SetText
                                     'This needs to be cleaned up so that the client canlook at devices State or  Value but value should equal
@@ -360,16 +358,16 @@ Public Class HSPI
 
             End If
             If gBSCTx Then
-                ' SetText (command 19) forwards its text as a value change. Every other command
+                ' SetText (UIO) forwards its text as a value change. Every other command
                 ' sends the command number as the state.
-                If command_Renamed = 19 Then
+                If command = UIO Then
                     'We need to set Value when the command is SETTEXT so that the Text is forwarded as it does not get passed to Value
-                    NotifyBSC(Dc, 2, CStr(brightness))
+                    NotifyBSC(Dc, BSC_NOTIFY_VALUE, CStr(brightness))
 
                 Else
                     'Except for the SetText case brightness does not have the value we want.  ON is 0 and Off is 1
 
-                    NotifyBSC(Dc, 1, CStr(command_Renamed))
+                    NotifyBSC(Dc, BSC_NOTIFY_STATUS, CStr(command))
 
                 End If 'Send State and Value
             End If 'If gBSCTx Then
@@ -383,7 +381,7 @@ Public Class HSPI
                     'In the history record we haven't seen the first command so be careful about resetting
                     'but first command should reset any way but we ususally don't get trigger values 
                     history = New History
-                    history.Last = brightness + command_Renamed
+                    history.Last = brightness + command
                     setIODictionary.Add(Dc, history)
                     history = Nothing
                 End If
@@ -391,8 +389,8 @@ Public Class HSPI
                 ' Only the sum of brightness and command is kept, so a new pair with the same
                 ' total as the last one counts as a repeat and is not sent. For example, command 2
                 ' with value 3 arriving after command 3 with value 2 is dropped.
-                If (setIODictionary.Item(Dc).Last <> (brightness + command_Renamed)) Then
-                    setIODictionary.Item(Dc).Last = brightness + command_Renamed
+                If (setIODictionary.Item(Dc).Last <> (brightness + command)) Then
+                    setIODictionary.Item(Dc).Last = brightness + command
                     Dim xAPMessage As System.Text.StringBuilder = New System.Text.StringBuilder
                     xAPMessage.Append("Device")
                     xAPMessage.Append(Chr(1))
@@ -401,7 +399,7 @@ Public Class HSPI
                     xAPMessage.Append(Chr(0))
                     xAPMessage.Append("Command")
                     xAPMessage.Append(Chr(1))
-                    xAPMessage.Append(CStr(command_Renamed))
+                    xAPMessage.Append(CStr(command))
                     xAPMessage.Append(Chr(0))
                     xAPMessage.Append("Value")
                     xAPMessage.Append(Chr(1))
@@ -587,10 +585,10 @@ Public Class HSPI
         Return gIRMatchSupport
     End Function
 
-    Public Shadows Function IsMatchable(ByRef loc_Renamed As Integer)
+    Public Shadows Function IsMatchable(ByRef loc As Integer)
         Try
             If Not gIRPassthroughObject Is Nothing Then
-                Return gIRPassthroughObject.IsMatchable(loc_Renamed)
+                Return gIRPassthroughObject.IsMatchable(loc)
             End If
         Catch ex As Exception
             hsWritelogEx("draviNor", "IsMatchable", ex.Message)
@@ -612,7 +610,7 @@ Public Class HSPI
         End Try
     End Sub
 
-    Public Shadows Function KeyColor(ByRef loc_Renamed As Integer) As Integer
+    Public Shadows Function KeyColor(ByRef loc As Integer) As Integer
         If Not gIRPassthroughObject Is Nothing Then
             Return gIRPassthroughObject.KeyColor
         Else
@@ -620,7 +618,7 @@ Public Class HSPI
         End If
     End Function
 
-    Public Shadows Function KeyLearnable(ByRef loc_Renamed As Integer) As Boolean
+    Public Shadows Function KeyLearnable(ByRef loc As Integer) As Boolean
         Try
             If Not gIRPassthroughObject Is Nothing Then
                 Return gIRPassthroughObject.KeyLearnable
@@ -647,7 +645,7 @@ Public Class HSPI
         End Try
     End Sub
 
-    Public Shadows Function PlayIR(ByRef loc_Renamed As Integer)
+    Public Shadows Function PlayIR(ByRef loc As Integer)
         'Transmit IR Command Here
 
         Try
@@ -663,7 +661,7 @@ Public Class HSPI
             End If
             ' IR signals are looked up by "location,zone". For example, location 12 with no zone
             ' set gives the key "12,0".
-            lastSignal = loc_Renamed & "," & iLastSetZone
+            lastSignal = loc & "," & iLastSetZone
             If gIRDictionary.ContainsKey(lastSignal) Then
                 lastSignal = gIRDictionary.Item(lastSignal)
                 ' A stored entry holds the device name, a space, then the signal, and only the
@@ -671,17 +669,17 @@ Public Class HSPI
                 ' On". An entry with no space is sent whole as the signal, with Device "Unknown".
                 index = InStr(lastSignal, " ")
                 If index > 0 Then
-                    SendXap(gIRTargetAddress, "IR.Transmit", "IR.Signal", "Device" & Chr(1) & Left(lastSignal, index - 1) & Chr(0) & ZoneArg & "Location" & Chr(1) & loc_Renamed & Chr(0) & "Signal" & Chr(1) & Mid(lastSignal, index + 1), "", "")
+                    SendXap(gIRTargetAddress, "IR.Transmit", "IR.Signal", "Device" & Chr(1) & Left(lastSignal, index - 1) & Chr(0) & ZoneArg & "Location" & Chr(1) & loc & Chr(0) & "Signal" & Chr(1) & Mid(lastSignal, index + 1), "", "")
                 Else
-                    SendXap(gIRTargetAddress, "IR.Transmit", "IR.Signal", "Device" & Chr(1) & "Unknown" & Chr(0) & ZoneArg & "Location" & Chr(1) & loc_Renamed & Chr(0) & "Signal" & Chr(1) & lastSignal, "", "")
+                    SendXap(gIRTargetAddress, "IR.Transmit", "IR.Signal", "Device" & Chr(1) & "Unknown" & Chr(0) & ZoneArg & "Location" & Chr(1) & loc & Chr(0) & "Signal" & Chr(1) & lastSignal, "", "")
                 End If
 
             Else
-                SendXap(gIRTargetAddress, "IR.Transmit", "IR.Signal", "Device" & Chr(1) & "Unknown" & Chr(0) & ZoneArg & "Location" & Chr(1) & loc_Renamed & Chr(0) & "Signal" & Chr(1) & "Unknown", "", "")
+                SendXap(gIRTargetAddress, "IR.Transmit", "IR.Signal", "Device" & Chr(1) & "Unknown" & Chr(0) & ZoneArg & "Location" & Chr(1) & loc & Chr(0) & "Signal" & Chr(1) & "Unknown", "", "")
             End If
             ' The passthrough plays the code after the xAP message has gone, so both outputs fire.
             If Not gIRPassthroughObject Is Nothing Then
-                gIRPassthroughObject.PlayIR(loc_Renamed)
+                gIRPassthroughObject.PlayIR(loc)
             End If
             Return Nothing
         Catch ex As Exception
@@ -690,7 +688,7 @@ Public Class HSPI
         End Try
     End Function
 
-    Public Shadows Function LearnIR(ByRef loc_Renamed As Integer)
+    Public Shadows Function LearnIR(ByRef loc As Integer)
         'Not Implemented
         Return Nothing
     End Function
@@ -776,7 +774,7 @@ Public Class HSPI
 
             sb.Append("Xap Message")
             sb.Append(Chr(9))
-            sb.Append(CStr(1))
+            sb.Append(UI_DROP_LIST)
             sb.Append(Chr(9))
             sb.Append("0")
             sb.Append(Chr(9))
@@ -786,7 +784,7 @@ Public Class HSPI
             sb.Append(Chr(13))
             sb.Append(Chr(9))
             sb.Append(Chr(9))
-            sb.Append(CStr(1))
+            sb.Append(UI_DROP_LIST)
             sb.Append(Chr(9))
             sb.Append("0")
             sb.Append(Chr(9))
@@ -796,7 +794,7 @@ Public Class HSPI
             sb.Append(Chr(13))
             sb.Append(Chr(9))
             sb.Append(Chr(9))
-            sb.Append(CStr(1))
+            sb.Append(UI_DROP_LIST)
             sb.Append(Chr(9))
             sb.Append("0")
             sb.Append(Chr(9))
@@ -806,7 +804,7 @@ Public Class HSPI
             sb.Append(Chr(13))
             sb.Append(Chr(9))
             sb.Append(Chr(9))
-            sb.Append(CStr(1))
+            sb.Append(UI_DROP_LIST)
             sb.Append(Chr(9))
             sb.Append("0")
             sb.Append(Chr(9))
@@ -816,7 +814,7 @@ Public Class HSPI
             sb.Append(Chr(13))
             sb.Append(Chr(9))
             sb.Append(Chr(9))
-            sb.Append(CStr(1))
+            sb.Append(UI_DROP_LIST)
             sb.Append(Chr(9))
             sb.Append("0")
             sb.Append(Chr(9))
@@ -826,7 +824,7 @@ Public Class HSPI
             sb.Append(Chr(13))
             sb.Append(Chr(9))
             sb.Append(Chr(9))
-            sb.Append(CStr(1))
+            sb.Append(UI_DROP_LIST)
             sb.Append(Chr(9))
             sb.Append("0")
             sb.Append(Chr(9))
@@ -836,7 +834,7 @@ Public Class HSPI
             sb.Append(Chr(13))
             sb.Append(Chr(9))
             sb.Append(Chr(9))
-            sb.Append(CStr(2))
+            sb.Append(UI_TEXT_BOX)
             sb.Append(Chr(9))
             sb.Append("0")
             sb.Append(Chr(9))
@@ -848,7 +846,7 @@ Public Class HSPI
             sb.Append(Chr(9))
             sb.Append("Xap Event Trigger")
             sb.Append(Chr(9))
-            sb.Append(CStr(2))
+            sb.Append(UI_TEXT_BOX)
             sb.Append(Chr(9))
             sb.Append("0")
             sb.Append(Chr(9))
@@ -856,7 +854,7 @@ Public Class HSPI
             sb.Append(Chr(13))
             sb.Append(Chr(9))
             sb.Append(Chr(9))
-            sb.Append(CStr(2))
+            sb.Append(UI_TEXT_BOX)
             sb.Append(Chr(9))
             sb.Append("0")
             sb.Append(Chr(9))
@@ -1003,7 +1001,7 @@ Public Class HSPI
         End Try
     End Function
 
-    Public Sub ModifyTriggerUI(ByRef controls_Renamed As Collection)
+    Public Sub ModifyTriggerUI(ByRef controls As Collection)
         '
         ' If the trigger wants to modify the user interface (show/hide/enable/disable) controls
         ' It can modify the provided collection here.
@@ -1025,7 +1023,7 @@ Public Class HSPI
             side = 0
             Dim row As Short
             row = 0
-            For Each c In controls_Renamed
+            For Each c In controls
                 ' Controls are laid out in label/field pairs: the first of each pair at left 50
                 ' and the second at 750. Each pair sits 375 lower than the one before.
                 c.Top = t
@@ -1124,7 +1122,7 @@ Public Class HSPI
             Dim page_str As System.Text.StringBuilder = New StringBuilder
             page_str.Append("Xap Message")
             page_str.Append(Chr(9))
-            page_str.Append(CStr(2))
+            page_str.Append(UI_TEXT_BOX)
             page_str.Append(Chr(9))
             page_str.Append("0")
             page_str.Append(Chr(9))
@@ -1133,7 +1131,7 @@ Public Class HSPI
             page_str.Append(Chr(13))
             page_str.Append(Chr(9))
             page_str.Append(Chr(9))
-            page_str.Append(CStr(2))
+            page_str.Append(UI_TEXT_BOX)
             page_str.Append(Chr(9))
             page_str.Append("0")
             page_str.Append(Chr(9))
@@ -1145,7 +1143,7 @@ Public Class HSPI
             For sub1 = 1 To 1
                 page_str.Append(Chr(9))
                 page_str.Append(Chr(9))
-                page_str.Append(CStr(2))
+                page_str.Append(UI_TEXT_BOX)
                 page_str.Append(Chr(9))
                 page_str.Append("0")
                 page_str.Append(Chr(9))
@@ -1156,7 +1154,7 @@ Public Class HSPI
                 For sub2 = 1 To 11
                     page_str.Append(Chr(9))
                     page_str.Append(Chr(9))
-                    page_str.Append(CStr(2))
+                    page_str.Append(UI_TEXT_BOX)
                     page_str.Append(Chr(9))
                     page_str.Append("0")
                     page_str.Append(Chr(9))
@@ -1165,7 +1163,7 @@ Public Class HSPI
                     page_str.Append(Chr(13))
                     page_str.Append(Chr(9))
                     page_str.Append(Chr(9))
-                    page_str.Append(CStr(2))
+                    page_str.Append(UI_TEXT_BOX)
                     page_str.Append(Chr(9))
                     page_str.Append("0")
                     page_str.Append(Chr(9))
@@ -1183,7 +1181,7 @@ Public Class HSPI
     End Function
 
     '
-    Public Shadows Sub ModifyActionUI(ByRef controls_Renamed As Collection)
+    Public Shadows Sub ModifyActionUI(ByRef controls As Collection)
         Dim c As Object
         Dim t As Short = 200
         Dim l As Short = 50
@@ -1194,7 +1192,7 @@ Public Class HSPI
         Dim coloffset As Short = 0
         Dim countPerSection As Short = 20
         Try
-            For Each c In controls_Renamed
+            For Each c In controls
                 c.Top = t
                 ' coloffset is set at the end of each pair, so it takes effect from the first
                 ' control of the next pair.
@@ -1517,7 +1515,7 @@ Public Class HSPI
             If (parms(0) And 2) = 0 And gDebugLog Then hsWritelog("draviNor Debug EVentCB", parms(0) & "," & parms(1) & "," & parms(2))
             If gInitializationComplete Then 'It becomes complete as soon as it is registered so that means env is set for events
                 'Handle the Event Logs
-                If ((flags And 2) <> 0) Then
+                If ((flags And EV_TYPE_LOG) <> 0) Then
                     'There is no real need to do this any more
                     If gDontSendWritelog = False Then
 
@@ -1528,7 +1526,7 @@ Public Class HSPI
                     End If
 
                 End If 'End of Log Events
-                If ((flags And 4) <> 0) Then
+                If ((flags And EV_TYPE_STATUS) <> 0) Then
                     'This path applies to both Event Values and Event Status
                     key = parms(2) & parms(1)
                     If gBSCTx Then
@@ -1536,9 +1534,9 @@ Public Class HSPI
                         ' current device value is read from hs instead of sending the status code.
                         If (parms(3) = "19") Or (parms(3) = "17") Then
                             'State change event includes a value change so we don't need to respond to value change of this type 
-                            NotifyBSC(key, 2, hs.DeviceValue(key))
+                            NotifyBSC(key, BSC_NOTIFY_VALUE, hs.DeviceValue(key))
                         Else
-                            NotifyBSC(key, 1, parms(3))
+                            NotifyBSC(key, BSC_NOTIFY_STATUS, parms(3))
                         End If
                     End If
                     If gCallbackEnable(2) Then
@@ -1552,26 +1550,26 @@ Public Class HSPI
                 If ((flags And &H400) <> 0) Then
                     ' As in the flag 4 path, the key is parms(2) followed by parms(1).
                     key = parms(2) & parms(1)
-                    NotifyBSC(key, 2, parms(3))
+                    NotifyBSC(key, BSC_NOTIFY_VALUE, parms(3))
                     If gCallbackEnable(9) Then
                         SendXap("", "Homeseer.Event", "Event.Value", "Device" & Chr(1) & key & Chr(0) & "Value" & Chr(1) & parms(3), "", "")
                     End If
 
                 End If
                 '
-                If ((flags And 64) <> 0) Then
+                If ((flags And EV_TYPE_STRING) <> 0) Then
                     key = parms(1)
                     If gDebugLog Then hsWritelog("draviNor Debug", "HSEVENT String " & key & ", Current= " & hs.DeviceString(key) & ",  New= " & parms(2))
                     If BSCSendDeviceDictionary.ContainsKey(key) Then
                         ' The string text is cut to 500 characters before encoding.
-                        NotifyBSC(key, 3, HexEncode(Left(parms(2), 500)))
+                        NotifyBSC(key, BSC_NOTIFY_STRING, HexEncode(Left(parms(2), 500)))
                     End If
                     If gCallbackEnable(6) Then
                         SendXap("", "Homeseer.Event", "Event.String", "Device" & Chr(1) & key & Chr(0) & "Text" & Chr(1) & parms(2), "", "")
                     End If
                 End If
                 '
-                If ((flags And 256) <> 0) Then
+                If ((flags And EV_TYPE_CID) <> 0) Then
                     SendXap("", "Homeseer.Event", "Event.CID", "TelcoName" & Chr(1) & parms(1) & Chr(0) & "LastName" & Chr(1) & parms(2) & Chr(0) & "FirstName" & Chr(1) & parms(3) & Chr(0) & "Company" & Chr(1) & parms(4) & Chr(0) & "Line" & Chr(1) & parms(5), "", "")
                 End If
 

@@ -203,9 +203,9 @@ Partial Public Class ProcessMessage
             End If
 
             If bIsActive = True Then
-                iStatus = 2
+                iStatus = UON
             Else
-                iStatus = 3
+                iStatus = UOFF
             End If
 
             If hs.DeviceStatus(sDC) <> iStatus Then
@@ -313,7 +313,7 @@ Partial Public Class ProcessMessage
             If sLevel = "" And sText = "" Then
                 If sFunctionType = "relay" Or sFunctionType = "switch" Then 'ON/OFF type devices only
                     bSetValueAndString = True
-                    If iStatus = 2 Then sValue = "1" Else sValue = "0"
+                    If iStatus = UON Then sValue = "1" Else sValue = "0"
                 End If
             Else
                 bSetValueAndString = True
@@ -334,7 +334,7 @@ Partial Public Class ProcessMessage
 80:         If bSetValueAndString Then
 
                 ' An empty sValue means there was no text, so the value comes from the level. For
-                ' iotype 1 devices a "n/max" level becomes a percentage, e.g. "128/255" gives
+                ' IOTYPE_OUTPUT devices a "n/max" level becomes a percentage, e.g. "128/255" gives
                 ' 50.19..., stored as 50. Otherwise Val stops at the slash, so "128/255" gives
                 ' 128. A missing device, no slash or a max of 0 or less leaves the level unscaled.
                 If sValue = "" Then
@@ -342,7 +342,7 @@ Partial Public Class ProcessMessage
                     iDevice = hsDeviceExists(sDC)
                     If iDevice <> -1 Then
                         dvCurr = hsGetDevice(iDevice)
-82:                     If dvCurr.iotype = 1S Then
+82:                     If dvCurr.iotype = IOTYPE_OUTPUT Then
                             iTemp = InStr(sNumeric, "/")
                             If iTemp > 0 Then
 84:                             dTemp = Val(Mid(sNumeric, iTemp + 1))

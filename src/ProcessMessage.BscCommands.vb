@@ -293,9 +293,9 @@ Partial Public Class ProcessMessage
                     DC = hsDeviceExists(sDeviceContainer)
                     If DC > -1 Then
                         With hsGetDevice(DC) 'get the device from Homeseer
-                            ' The device is given iotype 4 and bit 16 of misc is cleared before
+                            ' The device is given IOTYPE_CONTROL and bit 16 of misc is cleared before
                             ' its values are replaced.
-                            .iotype = CShort(4)
+                            .iotype = IOTYPE_CONTROL
                             .misc = .misc And Not CShort(16)
                             ' Every section up to iSectionUbound must contain "level" and "text".
                             ' A missing key throws and is logged, and no values are added.
@@ -354,7 +354,7 @@ Partial Public Class ProcessMessage
                             ' Mid from position 2 removes the leading Chr(1). The button list
                             ' replaces whatever the device held before.
                             .buttons = Mid(BSCButtonsBuilder.ToString, 2)
-                            .iotype = CShort(4)
+                            .iotype = IOTYPE_CONTROL
                             .misc = .misc And Not CShort(16)
                         End With
                     End If

@@ -418,7 +418,7 @@ ExitThisFunction:
 
                             hs.SetDeviceStatus(Device, Val(sCommand))
 
-                            If Val(sCommand) = 5 Or Val(sCommand) = 4 Then
+                            If Val(sCommand) = UBRIGHT Or Val(sCommand) = UDIM Then
                                 gCallback.ValueChangeEvent(Device, CInt(Val(sValue)))
                             End If
 
@@ -441,7 +441,7 @@ ExitThisFunction:
                             Dim sCommand As String = SectionDictionary(Section)("command")
                             Dim sValue As String = SectionDictionary(Section)("value")
 
-                            If Val(sCommand) = 19 Then
+                            If Val(sCommand) = UIO Then
                                 gCallback.ValueChangeEvent(Device, CInt(Val(sValue)))
                             Else
                                 hs.SetDeviceStatus(Device, CShort(Val(sCommand)))

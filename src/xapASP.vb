@@ -1101,17 +1101,17 @@ Module xapASP
                             .can_dim = (sMaxLevel <> "")
 
                             If LCase(sType) = "relay" Then
-                                .iotype = 1S
+                                .iotype = IOTYPE_OUTPUT
                                 .misc = 0
                             ElseIf LCase(sType) = "switch" Then
-                                .iotype = 0S
+                                .iotype = IOTYPE_INPUT
                                 .misc = 16
                             Else
                                 If bControllable Then
-                                    .iotype = 1S
+                                    .iotype = IOTYPE_OUTPUT
                                     .misc = 1
                                 Else
-                                    .iotype = 2S 'DISPLAY ONLY
+                                    .iotype = IOTYPE_ANALOG_INPUT 'DISPLAY ONLY
                                     .misc = 16
                                 End If
                             End If
