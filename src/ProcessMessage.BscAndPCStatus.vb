@@ -253,7 +253,7 @@ Partial Public Class ProcessMessage
         Dim iDevice As Integer
 
         Try
-10:         If SectionDictionary(iSection).ContainsKey("state") = False Then Exit Sub
+            If SectionDictionary(iSection).ContainsKey("state") = False Then Exit Sub
 
             'Get a local copy of the device values from the XAP packet.
             'Just to simply the following logic a little.
@@ -269,7 +269,7 @@ Partial Public Class ProcessMessage
 
             bChanged = False
             'set status
-20:         iStatus = OnOffToStatus((DevDict("state")))
+            iStatus = OnOffToStatus((DevDict("state")))
             If bIsEvent Then
                 'on an event message always set the device status
                 bChanged = True
@@ -282,7 +282,7 @@ Partial Public Class ProcessMessage
             End If
 
             'set value
-30:         If DevDict.ContainsKey("text") Then
+            If DevDict.ContainsKey("text") Then
                 sText = DevDict("text")
             Else
                 sText = ""
@@ -290,7 +290,7 @@ Partial Public Class ProcessMessage
 
             sValue = sText ' Set the default
 
-40:         If DevDict.ContainsKey("level") Then
+            If DevDict.ContainsKey("level") Then
                 sLevel = DevDict("level")
             Else
                 sLevel = ""
@@ -298,7 +298,7 @@ Partial Public Class ProcessMessage
 
             sValue = sText ' Set the default
 
-50:         If DevDict.ContainsKey("displaytext") Then
+            If DevDict.ContainsKey("displaytext") Then
                 sDisplayText = DevDict("displaytext") ' v2.1.5
             Else
                 sDisplayText = ""
@@ -307,7 +307,7 @@ Partial Public Class ProcessMessage
             ' Clears only the local reference; the section dictionary itself is left intact.
             DevDict = Nothing
 
-60:         bSetValueAndString = False
+            bSetValueAndString = False
             ' With neither level nor text, only relay and switch types get a value, derived from
             ' status: 2 gives "1", anything else "0". Callers pass the function type lower-cased.
             If sLevel = "" And sText = "" Then
@@ -319,7 +319,7 @@ Partial Public Class ProcessMessage
                 bSetValueAndString = True
             End If
 
-70:         If (sDisplayText <> "") Then
+            If (sDisplayText <> "") Then
                 'Display text takes precedence
                 If sDisplayText <> hs.DeviceString(sDC) Then bChanged = True
                 ' Display text wins over text; the string is written every time, but only a
@@ -331,7 +331,7 @@ Partial Public Class ProcessMessage
                 hs.SetDeviceString(sDC, sText)
             End If
 
-80:         If bSetValueAndString Then
+            If bSetValueAndString Then
 
                 ' An empty sValue means there was no text, so the value comes from the level. For
                 ' IOTYPE_OUTPUT devices a "n/max" level becomes a percentage, e.g. "128/255" gives
@@ -342,12 +342,12 @@ Partial Public Class ProcessMessage
                     iDevice = hsDeviceExists(sDC)
                     If iDevice <> -1 Then
                         dvCurr = hsGetDevice(iDevice)
-82:                     If dvCurr.iotype = IOTYPE_OUTPUT Then
+                        If dvCurr.iotype = IOTYPE_OUTPUT Then
                             iTemp = InStr(sNumeric, "/")
                             If iTemp > 0 Then
-84:                             dTemp = Val(Mid(sNumeric, iTemp + 1))
-85:                             If dTemp > 0 Then
-86:                                 sNumeric = Val(Left(sNumeric, iTemp - 1)) * 100 / dTemp
+                                dTemp = Val(Mid(sNumeric, iTemp + 1))
+                                If dTemp > 0 Then
+                                    sNumeric = Val(Left(sNumeric, iTemp - 1)) * 100 / dTemp
                                 End If
                             End If
 
@@ -363,13 +363,13 @@ Partial Public Class ProcessMessage
                 ' A parsed number outside the Integer range raises on assignment and falls back to
                 ' 0 here.
                 Try
-90:                 iValue = Val(sNumeric)
+                    iValue = Val(sNumeric)
                 Catch ex As Exception
                     iValue = 0
                 End Try
 
-91:             If hs.DeviceValue(sDC) <> iValue Then
-92:                 gCallback.ValueChangeEvent(sDC, iValue)
+                If hs.DeviceValue(sDC) <> iValue Then
+                    gCallback.ValueChangeEvent(sDC, iValue)
                     bChanged = True
                 End If
 

@@ -91,7 +91,6 @@ Partial Public Class ProcessMessage
             Select Case stmp
                 Case "xap-head"
                     ReDim SectionDictionary(0)
-10:
                     SectionDictionary(0) = New Dictionary(Of String, String)(StringComparer.CurrentCultureIgnoreCase)
                     ReDim SectionName(0)
                     SectionName(0) = ""
@@ -104,129 +103,89 @@ Partial Public Class ProcessMessage
 
                     Dim sMessageLeft As String = sRawMessage
 
-20:
                     iFirst = InStr(1, sMessageLeft, "{")
 
-30:
                     sHeaderKeyword = Mid(sMessageLeft, 1, iFirst - 1)
 
-40:
                     If Mid(sHeaderKeyword, Len(sHeaderKeyword), 1) = vbLf Then
-50:
                         sHeaderKeyword = Mid(sHeaderKeyword, 1, Len(sHeaderKeyword) - 1)
                     End If
 
-60:
                     sMessageLeft = Mid(sMessageLeft, iFirst + 2, Len(sMessageLeft))
 
-70:
                     iFirst = InStr(1, sMessageLeft, vbLf)
 
-80:
                     lVersion = CInt(Mid(sMessageLeft, 3, iFirst - 3))
 
-90:
                     sMessageLeft = Mid(sMessageLeft, iFirst + 1, Len(sMessageLeft))
 
-100:
                     iFirst = InStr(1, sMessageLeft, vbLf)
 
-110:
                     lHopCount = CInt(Mid(sMessageLeft, 5, iFirst - 5))
 
-120:
                     sMessageLeft = Mid(sMessageLeft, iFirst + 1, Len(sMessageLeft))
 
-130:
                     iFirst = InStr(1, sMessageLeft, vbLf)
 
-140:
                     sUniqueIdentifier = UCase(Mid(sMessageLeft, 5, iFirst - 5))
 
-150:
                     sMessageLeft = Mid(sMessageLeft, iFirst + 1, Len(sMessageLeft))
 
-160:
                     iFirst = InStr(1, sMessageLeft, vbLf)
 
-170:
                     sClass = LCase(Mid(sMessageLeft, 7, iFirst - 7))
 
-180:
                     sMessageLeft = Mid(sMessageLeft, iFirst + 1, Len(sMessageLeft))
 
-190:
                     iFirst = InStr(1, sMessageLeft, vbLf)
 
-200:
                     sSourceCase = Mid(sMessageLeft, 8, iFirst - 8)
 
-210:
                     If sSourceCase = "" Then MessageProcess = MESSAGE_NONE : GoTo ExitThisFunction
 
                     sSource = LCase(sSourceCase)
                     ' If we are working with a device, it may be Manufacturer:Device
                     ' Only the first part is used for the Node field
                     iColon = InStr(sSource, ":")
-220:
                     If Not iColon = 0 Then
-230:
                         sNode = Left(sSource, iColon - 1)
                     Else
                         sNode = sSource
                     End If
 
-240:
                     sMessageLeft = Mid(sMessageLeft, iFirst + 1, Len(sMessageLeft))
 
-250:
                     iFirst = InStr(1, sMessageLeft, "}")
 
                     If iFirst <> 1 Then
-260:
                         If LCase(Left(sMessageLeft, 6)) = "target" Then
-270:
                             sTarget = LCase(Mid(sMessageLeft, 8, iFirst - 9))
                         End If
                     End If
 
-280:
                     sMessageLeft = Mid(sMessageLeft, iFirst + 1)
 
                     iSection = 0
                     iFirst = 1
                     Do While iFirst <> 0
-300:
                         iFirst = InStr(1, sMessageLeft, "{")
-310:
                         If iFirst > 0 Then
-320:
                             iPosn = InStr(iFirst, sMessageLeft, "}")
-330:
                             If iPosn > 0 Then
-340:
                                 ReDim Preserve SectionDictionary(iSection)
-350:
                                 SectionDictionary(iSection) = New Dictionary(Of String, String)(StringComparer.CurrentCultureIgnoreCase)
-360:
                                 ReDim Preserve SectionName(iSection)
-370:
                                 SectionName(iSection) = LCase(Trim(Replace(Left(sMessageLeft, iFirst - 1), vbLf, "")))
 
-380:
                                 BuildSection(iSection, Mid(sMessageLeft, iFirst + 1, iPosn - iFirst - 1))
-390:
                                 sMessageLeft = Mid(sMessageLeft, iPosn + 1)
-400:
                             Else
-410:
                                 iFirst = 0
                             End If
                         End If
                         iSection = iSection + 1
                     Loop
 
-420:
                     iSectionUbound = UBound(SectionName)
                     MessageProcess = MESSAGE_HEAD
                     GoTo ExitThisFunction

@@ -1213,7 +1213,7 @@ Public Sub NotifyBSC(ByRef sDC As String, ByRef iNewStatus As Short, ByRef vNewS
 
         If oXAP.Source <> hsCommon.gXap.XapSource Then
 
-          If (iNewStatus = 3) And (LCase(oXAP.FunctionType) = "text") Then
+          If (iNewStatus = BSC_NOTIFY_STRING) And (LCase(oXAP.FunctionType) = "text") Then
 
             If oXAP.MaxLevel = "" Then
               sData = "Text" & Chr(1) & vNewStatus
@@ -1233,17 +1233,17 @@ Public Sub NotifyBSC(ByRef sDC As String, ByRef iNewStatus As Short, ByRef vNewS
 
           Exit Sub
         Else
-          If iNewStatus = 1 Then
+          If iNewStatus = BSC_NOTIFY_STATUS Then
             If Val(vNewStatus) = oXAP.DeviceStatus Then Exit Sub
             oXAP.DeviceStatus = CShort(Val(vNewStatus))
             oXAP.DeviceValue = hs.DeviceValue(sDC)
             oXAP.DeviceString = hs.DeviceString(sDC)
-          ElseIf iNewStatus = 2 Then
+          ElseIf iNewStatus = BSC_NOTIFY_VALUE Then
             If Val(vNewStatus) = oXAP.DeviceValue Then Exit Sub
             oXAP.DeviceStatus = hs.DeviceStatus(sDC)
             oXAP.DeviceValue = Val(vNewStatus)
             oXAP.DeviceString = hs.DeviceString(sDC)
-          ElseIf iNewStatus = 3 Then
+          ElseIf iNewStatus = BSC_NOTIFY_STRING Then
             If vNewStatus = oXAP.DeviceString Then Exit Sub
             oXAP.DeviceStatus = hs.DeviceStatus(sDC)
             oXAP.DeviceValue = hs.DeviceValue(sDC)
@@ -1251,7 +1251,8 @@ Public Sub NotifyBSC(ByRef sDC As String, ByRef iNewStatus As Short, ByRef vNewS
           End If
         End If
 
-        ' Any iNewStatus other than 1, 2 or 3 skips the change test and always sends.
+        ' Any iNewStatus other than BSC_NOTIFY_STATUS, _VALUE or _STRING skips the change test and
+        ' always sends.
         sMax = ""
         sData = "xapbsc.event"
         sDevice = "output.state"
@@ -1271,43 +1272,43 @@ End Sub
 
 ''' <summary>
 ''' Builds "state", an optional "DisplayText" and "text", using the same Chr(1) and null separators
-''' as actions. With iNewStatus 0, every field is read from the device. Otherwise the matching field
+''' as actions. With BSC_NOTIFY_NONE, every field is read from the device. Otherwise the matching field
 ''' uses the value passed in.
 ''' </summary>
-Public Function IncludeContent(ByRef sDC As String, Optional ByRef iNewStatus As Short = 0, Optional ByRef vNewStatus As String = "") As String
+Public Function IncludeContent(ByRef sDC As String, Optional ByRef iNewStatus As Short = BSC_NOTIFY_NONE, Optional ByRef vNewStatus As String = "") As String
 
   Dim content As System.Text.StringBuilder
   Dim sStatus, sDisplayText, sText, sError As String
 
   Try
 
-10: If hs.DeviceStatus(sDC) <> 3 Then
-      ' The state is "ON" for any device status except 3.
+    If hs.DeviceStatus(sDC) <> UOFF Then
+      ' The state is "ON" for any device status except UOFF.
       sStatus = "ON"
     Else
       sStatus = "OFF"
     End If
 
-20: sText = hs.DeviceValue(sDC)
+    sText = hs.DeviceValue(sDC)
 
-30: sDisplayText = hs.DeviceString(sDC)
+    sDisplayText = hs.DeviceString(sDC)
     sDisplayText = Replace(Replace(sDisplayText, vbCr, ""), vbLf, "")
 
-    If iNewStatus = 1 Then
-      If Val(vNewStatus) <> 3 Then
+    If iNewStatus = BSC_NOTIFY_STATUS Then
+      If Val(vNewStatus) <> UOFF Then
         sStatus = "ON"
       Else
         sStatus = "OFF"
       End If
-    ElseIf iNewStatus = 2 Then
+    ElseIf iNewStatus = BSC_NOTIFY_VALUE Then
       sText = vNewStatus
-    ElseIf iNewStatus = 3 Then
+    ElseIf iNewStatus = BSC_NOTIFY_STRING Then
       sDisplayText = Replace(Replace(vNewStatus, vbCr, ""), vbLf, "")
     End If
 
     content = New System.Text.StringBuilder
 
-50: content.Append("state")
+    content.Append("state")
     content.Append(Chr(1))
     content.Append(sStatus)
 
