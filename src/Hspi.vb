@@ -1646,7 +1646,7 @@ Public Class HSPI
     End Function
 
     Public Function XapProcessedMesssagesCount() As Long
-        Return gXap.ProcessedMesssagesCount
+        Return gXap.ProcessedMessagesCount
     End Function
 
     Function GenPage(Optional ByRef lnk As String = "") As String

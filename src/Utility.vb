@@ -95,7 +95,7 @@ Friend Class FastString
     Private oString As New System.Text.StringBuilder
 
 
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Initialize()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -105,7 +105,7 @@ Friend Class FastString
 
         If Not disposedValue Then
             disposedValue = True
-            ' Once disposed, Add, Value and Reset_Renamed must not be called, because the builder
+            ' Once disposed, Add, Value and Reset must not be called, because the builder
             ' is gone.
             oString = Nothing
         End If
@@ -116,7 +116,7 @@ Friend Class FastString
     ''' <summary>
     ''' Empties the text but keeps the same builder, so one instance can be reused.
     ''' </summary>
-    Public Sub Reset_Renamed()
+    Public Sub Reset()
         ' An empty builder is left as it is.
         If oString.Length > 0 Then
             oString.Remove(0, oString.Length)

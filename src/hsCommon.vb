@@ -392,8 +392,8 @@ Module hsCommon
 
         Dim I As Short
         Dim Start As Short
-        Dim Stop_Renamed As Short
-		Dim Step_Renamed As Short
+        Dim Last As Short
+		Dim Increment As Short
 		Dim iMaxUnit As Short
 		Dim iDevCount As Short
 		Dim sDC, sFound As String
@@ -408,18 +408,18 @@ Module hsCommon
 			' setup a backwards or forward loop
 			If bBackward = BACKWARD Then
 				Start = iMaxUnit
-				Stop_Renamed = 1
-				Step_Renamed = -1
+				Last = 1
+				Increment = -1
 			Else
 				Start = 1
-				Stop_Renamed = iMaxUnit
-				Step_Renamed = 1
+				Last = iMaxUnit
+				Increment = 1
 			End If
 			
 			' Units 1 to 99 are tried in order. FORWARD returns the lowest free code, for example
 			' "A1", and BACKWARD the highest, for example "A99". If all 99 are taken, the result
 			' is "".
-			For I = Start To Stop_Renamed Step Step_Renamed
+			For I = Start To Last Step Increment
 				
 				sDC = sHouseCode & CStr(I)
 				

@@ -82,10 +82,10 @@ Class HSApplication
         End Try
     End Function
 
-    Public Function ControlThermostat(ByRef device As String, ByRef command_Renamed As String, ByRef ival As Short) As String
+    Public Function ControlThermostat(ByRef device As String, ByRef command As String, ByRef ival As Short) As String
         Try
 
-            xapReturn(hs.ControlThermostat(device, command_Renamed, Val(CStr(ival))))
+            xapReturn(hs.ControlThermostat(device, command, Val(CStr(ival))))
             ControlThermostat = ""
         Catch ex As Exception
 
@@ -227,7 +227,7 @@ Class HSApplication
         Return ""
     End Function
 
-    Public Function DeviceVCProcess(ByRef command_Renamed As String, ByRef iD As Integer, ByRef phrase As String) As String
+    Public Function DeviceVCProcess(ByRef command As String, ByRef iD As Integer, ByRef phrase As String) As String
         Return ""
     End Function
 
@@ -281,8 +281,8 @@ Class HSApplication
 
     End Sub
 
-    Public Function ftp(ByRef host As String, ByRef UserName As String, ByRef Password As String, ByRef command_Renamed As String, ByRef path As String, ByRef localfile As String, ByRef remotefile As String) As String
-        ftp = hs.ftp(host, UserName, Password, command_Renamed, path, localfile, remotefile)
+    Public Function ftp(ByRef host As String, ByRef UserName As String, ByRef Password As String, ByRef command As String, ByRef path As String, ByRef localfile As String, ByRef remotefile As String) As String
+        ftp = hs.ftp(host, UserName, Password, command, path, localfile, remotefile)
         xapReturn(ftp)
     End Function
 
@@ -821,8 +821,8 @@ Class HSApplication
         hs.SendIR(ir)
     End Sub
 
-    Public Function SendToComPort(ByRef port As String, ByRef str_Renamed As String)
-        SendToComPort = hs.SendToComPort(Val(port), str_Renamed)
+    Public Function SendToComPort(ByRef port As String, ByRef text As String)
+        SendToComPort = hs.SendToComPort(Val(port), text)
     End Function
 
     Public Sub SetAudioEvent(ByRef started As String, ByRef device As String)
@@ -833,7 +833,7 @@ Class HSApplication
         SetComPortRTSDTR = hs.SetComPortRTSDTR(Val(port), CBool(rtsval), CBool(dtrval))
     End Function
 
-    Public Sub SetConfigChangeEvent(ByRef ctype_Renamed As Short, ByRef iD As Integer, ByRef extra As Integer)
+    Public Sub SetConfigChangeEvent(ByRef changeType As Short, ByRef iD As Integer, ByRef extra As Integer)
 
     End Sub
 
@@ -849,12 +849,12 @@ Class HSApplication
 
     End Sub
 
-    Public Sub SetDeviceString(ByRef dev As String, ByRef str_Renamed As String, Optional ByRef Reset_Renamed As Boolean = False)
-        hs.SetDeviceString(dev, str_Renamed)
+    Public Sub SetDeviceString(ByRef dev As String, ByRef text As String, Optional ByRef reset As Boolean = False)
+        hs.SetDeviceString(dev, text)
     End Sub
 
-    Public Sub SetDeviceStringByName(ByRef devName As String, ByRef str_Renamed As String, Optional ByRef Reset_Renamed As Boolean = False)
-        hs.SetDeviceStringByName(devName, str_Renamed)
+    Public Sub SetDeviceStringByName(ByRef devName As String, ByRef text As String, Optional ByRef reset As Boolean = False)
+        hs.SetDeviceStringByName(devName, text)
     End Sub
 
     Public Sub SetDeviceTime(ByRef dev As String, ByRef Value As String)
@@ -893,11 +893,11 @@ Class HSApplication
         SetSpeakingSpeed = hs.SetSpeakingSpeed(Val(speed))
     End Function
 
-    Public Sub SetStatusChange(ByRef devices As String, ByRef housecode As String, ByRef command_Renamed As Short, ByRef extra As String, ByRef data2 As String)
+    Public Sub SetStatusChange(ByRef devices As String, ByRef housecode As String, ByRef command As Short, ByRef extra As String, ByRef data2 As String)
 
     End Sub
 
-    Public Sub SetStringChangeEvent(ByRef hcuc As String, ByRef str_Renamed As String)
+    Public Sub SetStringChangeEvent(ByRef hcuc As String, ByRef text As String)
 
     End Sub
 
@@ -913,11 +913,11 @@ Class HSApplication
         hs.SetVRThreshold(Val(level))
     End Sub
 
-    Public Sub SetX10Event(ByRef devices As String, ByRef housecode As String, ByRef command_Renamed As Short, ByRef extra As String, ByRef data2 As String)
+    Public Sub SetX10Event(ByRef devices As String, ByRef housecode As String, ByRef command As Short, ByRef extra As String, ByRef data2 As String)
 
     End Sub
 
-    Public Sub SetX10TransmitEvent(ByRef devices As String, ByRef housecode As String, ByRef command_Renamed As Short, ByRef brightness As Short, ByRef data1 As Short, ByRef data2 As Short)
+    Public Sub SetX10TransmitEvent(ByRef devices As String, ByRef housecode As String, ByRef command As Short, ByRef brightness As Short, ByRef data1 As Short, ByRef data2 As Short)
 
     End Sub
 
@@ -998,9 +998,9 @@ Class HSApplication
         TimeZoneName = hs.TimeZoneName
     End Function
 
-    Public Function Transmit(ByRef code As String, ByRef cmd As String, ByRef dimval As String, ByRef data2 As String, ByRef Wait As String, ByRef raw As String, ByRef Update As String, ByRef interface_Renamed As String) As String
+    Public Function Transmit(ByRef code As String, ByRef cmd As String, ByRef dimval As String, ByRef data2 As String, ByRef Wait As String, ByRef raw As String, ByRef Update As String, ByRef interfaceNumber As String) As String
         Dim rv As String
-        rv = hs.Transmit(code, cmd, Val(dimval), Val(data2), CBool(Wait), CBool(raw), CBool(Update), Val(interface_Renamed))
+        rv = hs.Transmit(code, cmd, Val(dimval), Val(data2), CBool(Wait), CBool(raw), CBool(Update), Val(interfaceNumber))
         Return rv
     End Function
 
@@ -1076,7 +1076,7 @@ Class HSApplication
         hs.ExecIO(code, cmd, Val(brightness), Val(iData1))
     End Sub
 
-    Public Sub hsSetIO(ByRef dv As Object, ByRef housecode As String, ByRef devicecode As String, ByRef command_Renamed As Short, ByRef brightness As Integer, ByRef data1 As Short, ByRef data2 As Short)
+    Public Sub hsSetIO(ByRef dv As Object, ByRef housecode As String, ByRef devicecode As String, ByRef command As Short, ByRef brightness As Integer, ByRef data1 As Short, ByRef data2 As Short)
 
     End Sub
     Sub ClearINISection(ByRef group As String, ByRef sFile As String)
@@ -1086,8 +1086,8 @@ Class HSApplication
         GetINISection = Replace(hs.GetINISection(group, sFile), vbNullChar, "~")
         xapReturn(GetINISection)
     End Function
-    Function GetIniSetting(ByRef group As String, ByRef Key As String, ByRef Default_Renamed As String, Optional ByRef sFile As String = "") As String
-        GetIniSetting = hs.GetIniSetting(group, Key, Default_Renamed, sFile)
+    Function GetIniSetting(ByRef group As String, ByRef Key As String, ByRef defaultValue As String, Optional ByRef sFile As String = "") As String
+        GetIniSetting = hs.GetIniSetting(group, Key, defaultValue, sFile)
         xapReturn(GetIniSetting)
     End Function
     Sub SaveIniSetting(ByRef group As String, ByRef Key As String, ByRef Value As String, Optional ByRef sFile As String = "")

@@ -18,7 +18,7 @@ Public Class tsoNet
         Me.oFileStream = New FileStream(sFile, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite)
     End Sub
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Terminate()
         Me.Close()
     End Sub
 
@@ -49,9 +49,9 @@ Public Class tsoNet
 
     Public Sub Writeline(ByVal s As String)
         ' Create a byte array of the information to write to the file.
-        Dim betString As ASCIIEncoding = New ASCIIEncoding
+        Dim ascii As ASCIIEncoding = New ASCIIEncoding
         ' Each line is ASCII text ending in CR LF.
-        Dim bArray() As Byte = betString.GetBytes(s & vbCrLf)
+        Dim bArray() As Byte = ascii.GetBytes(s & vbCrLf)
 
         ' Write the data to the file.
         oFileStream.Write(bArray, 0, bArray.Length)
@@ -86,11 +86,11 @@ Public Class tsoNet
 
             ' Creates the encoding object so we can convert
             ' the byte array into the string to display.
-            Dim betString As ASCIIEncoding = New ASCIIEncoding
+            Dim ascii As ASCIIEncoding = New ASCIIEncoding
 
             ' Use the object just created to display the string
             ' by passing the byte array to the GetString function.
-            s = betString.GetString(bArray)
+            s = ascii.GetString(bArray)
 
         Catch ex As FileNotFoundException
             ' Only a missing file is caught; other IO errors reach the caller.

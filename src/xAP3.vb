@@ -6,8 +6,8 @@ Imports System.Timers
 
 Class xAP3
 
-    Private iReceiveMesssagesCount As Long
-    Private iProcessedMesssagesCount As Long
+    Private iReceiveMessagesCount As Long
+    Private iProcessedMessagesCount As Long
 
     Private oReceiveCallback As System.Object
 
@@ -65,8 +65,8 @@ Class xAP3
 
             BSCTimer = New System.Timers.Timer
             BSCTimer.Stop()
-            iReceiveMesssagesCount = 0
-            iProcessedMesssagesCount = 0
+            iReceiveMessagesCount = 0
+            iProcessedMessagesCount = 0
 
             ReceiveMessageTimer = New System.Timers.Timer
             With ReceiveMessageTimer
@@ -310,9 +310,9 @@ Class xAP3
         Try
 
             Dim UDPMessage As String = UDP_Receive.Message
-            iReceiveMesssagesCount = iReceiveMesssagesCount + 1
+            iReceiveMessagesCount = iReceiveMessagesCount + 1
 
-            iProcessedMesssagesCount = iProcessedMesssagesCount + 1
+            iProcessedMessagesCount = iProcessedMessagesCount + 1
 
             'Just process in the UDP Thread rather than the module
             Dim Process As ProcessMessage = New ProcessMessage(UDPMessage)
@@ -336,11 +336,11 @@ Class xAP3
     End Sub
 
     Function ReceiveMessagesCount() As Long
-        ReceiveMessagesCount = iReceiveMesssagesCount
+        ReceiveMessagesCount = iReceiveMessagesCount
     End Function
 
-    Function ProcessedMesssagesCount() As Long
-        ProcessedMesssagesCount = iProcessedMesssagesCount
+    Function ProcessedMessagesCount() As Long
+        ProcessedMessagesCount = iProcessedMessagesCount
     End Function
 
     Public Property XapClass() As String

@@ -21,7 +21,7 @@ Public Class XapMessage
     Private bSectionAdded As Boolean
     Private bReceivedMessage As Boolean
 
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Initialize()
         Try
             ' Section names compare without case under the current culture.
             SectionNameDictionary = New Dictionary(Of String, String)(StringComparer.CurrentCultureIgnoreCase)
@@ -38,10 +38,10 @@ Public Class XapMessage
     Public Sub New()
         MyBase.New()
         fs = New StringBuilder
-        Class_Initialize_Renamed()
+        Initialize()
     End Sub
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Terminate()
         Try
             If bReceivedMessage Then
                 SectionNameDictionary = Nothing
