@@ -33,8 +33,8 @@ Module Database
     Private SchemaList As List(Of String)
 
     Public Sub CreateDatabaseEnvironment()
-        sDatabase = gHomeseerPath & slash & "Data" & slash & "draviNor.db"
-        sConnectionString = DBProvider & gHomeseerPath & slash & "Data" & slash & "draviNor.db"
+        sDatabase = gHomeseerPath & slash & "Data" & slash & XAP_DATABASE
+        sConnectionString = DBProvider & gHomeseerPath & slash & "Data" & slash & XAP_DATABASE
         SchemaList = New List(Of String)
         CreateDatabase(sDatabase)
         GetSchema()
@@ -46,49 +46,40 @@ Module Database
     End Sub
 
     Public Sub CreateXapTables()
-        Dim sBSCTable As String = "xAPBSC"
-        CreateXapTable(sBSCTable)
+        CreateXapTable(XAP_BSC)
 
-        Dim sRawTable As String = "xAP_OTHER"
-        CreateXapTable(sRawTable)
+        CreateXapTable(XAP_RAW)
 
-        Dim sSendTable As String = "xAPBSC_SEND"
-        CreateXapTable(sSendTable)
+        CreateXapTable(XAP_BSC_SEND)
     End Sub
 
     Public Sub SaveBSCDictionary()
-        Dim sTable As String = "xAPBSC"
-        SaveXAPDictionaryToDB(xAPReportingDictionary, sTable)
+        SaveXAPDictionaryToDB(xAPReportingDictionary, XAP_BSC)
     End Sub
 
     Public Sub SaveRawDictionary()
-        Dim sTable As String = "xAP_OTHER"
-        SaveXAPDictionaryToDB(xAPRawDictionary, sTable)
+        SaveXAPDictionaryToDB(xAPRawDictionary, XAP_RAW)
     End Sub
 
     Public Sub SaveSendDictionary()
-        Dim sTable As String = "xAPBSC_SEND"
-        SaveXAPDictionaryToDB(BSCSendDictionary, sTable)
+        SaveXAPDictionaryToDB(BSCSendDictionary, XAP_BSC_SEND)
     End Sub
 
 
     Public Sub PopulateBSCDictionary()
         If gDebugLog Then hsWritelog("draviNor Debug", "PopulateBSCDictionary")
-        Dim sTable As String = "xAPBSC"
-        PopulateXAPDictionaryFromDB(xAPReportingDictionary, sTable)
+        PopulateXAPDictionaryFromDB(xAPReportingDictionary, XAP_BSC)
     End Sub
 
 
     Public Sub PopulateRawDictionary()
         If gDebugLog Then hsWritelog("draviNor Debug", "PopulateRawDictionary")
-        Dim sTable As String = "xAP_OTHER"
-        PopulateXAPDictionaryFromDB(xAPRawDictionary, sTable)
+        PopulateXAPDictionaryFromDB(xAPRawDictionary, XAP_RAW)
     End Sub
 
     Public Sub PopulateSendDictionary()
         If gDebugLog Then hsWritelog("draviNor Debug", "PopulateSendDictionary")
-        Dim sTable As String = "xAPBSC_SEND"
-        PopulateXAPDictionaryFromDB(BSCSendDictionary, sTable)
+        PopulateXAPDictionaryFromDB(BSCSendDictionary, XAP_BSC_SEND)
     End Sub
 
 
@@ -163,8 +154,7 @@ Module Database
                 dbSql.ConnectionString = sConnectionString
                 dbSql.Open()
                 Using cmd As New SqliteCommand(sCommand, dbSql)
-                    Dim iRes As Integer = cmd.ExecuteNonQuery()
-                    Return iRes
+                    Return cmd.ExecuteNonQuery()
                 End Using
             End Using
         Catch ex As Exception
@@ -248,8 +238,7 @@ Module Database
                 dbSql.ConnectionString = sConnectionString
                 dbSql.Open()
                 Using cmd As New SqliteCommand(sCommand, dbSql)
-                    Dim oRes As Object = cmd.ExecuteScalar
-                    Return oRes
+                    Return cmd.ExecuteScalar
                 End Using
             End Using
         Catch ex As Exception
@@ -552,7 +541,7 @@ Module Database
                                         .DeviceString = hs.DeviceString(sDC)
                                         .DeviceValue = hs.DeviceValue(sDC)
                                     Else
-                                        .DeviceStatus = 3
+                                        .DeviceStatus = UOFF
                                         .DeviceString = ""
                                         .DeviceValue = 0
                                     End If

@@ -24,7 +24,7 @@ Partial Public Class ProcessMessage
             Dim State As Short
             Dim bDeviceFound As Boolean
             Dim hsDisplayText As String
-            Dim sComment As String
+            Dim sSubaddress As String
             Dim sLevel As String
             Dim lLevel As Integer
             Dim bProcessed As Boolean
@@ -39,9 +39,9 @@ Partial Public Class ProcessMessage
             ' the function returning False with nothing changed.
             j = InStr(sTarget, ":")
             If j > 0 Then
-                sComment = Mid(sTarget, j + 1)
-                If sComment <> "" Then
-                    sTargetMask = sComment.Split(".")
+                sSubaddress = Mid(sTarget, j + 1)
+                If sSubaddress <> "" Then
+                    sTargetMask = sSubaddress.Split(".")
                     ' Extra mask segments are dropped so the copy loop cannot index past the query
                     ' array.
                     If UBound(sTargetMask) > UBound(sTargetQuery) Then
@@ -293,8 +293,8 @@ Partial Public Class ProcessMessage
                     DC = hsDeviceExists(sDeviceContainer)
                     If DC > -1 Then
                         With hsGetDevice(DC) 'get the device from Homeseer
-                            ' The device is given IOTYPE_CONTROL and bit 16 of misc is cleared before
-                            ' its values are replaced.
+                            ' The device is given IOTYPE_CONTROL and bit 16 of misc is cleared
+                            ' before its values are replaced.
                             .iotype = IOTYPE_CONTROL
                             .misc = .misc And Not CShort(16)
                             ' Every section up to iSectionUbound must contain "level" and "text".

@@ -59,12 +59,9 @@ Partial Public Class ProcessMessage
     '
     Private Function ActOnHeartbeat() As Boolean
 
-        Dim bAcceptedHeartbeat As Boolean
         Dim iSenderSection As Short
         Dim sSourceLocal As String
         Dim xHBTemp As xAPReport
-
-        bAcceptedHeartbeat = False
 
         Try
 
@@ -89,10 +86,7 @@ Partial Public Class ProcessMessage
 
             End If
 
-            bAcceptedHeartbeat = True
-
-
-            ActOnHeartbeat = bAcceptedHeartbeat
+            ActOnHeartbeat = True
 
         Catch ex As Exception
             Call hsWritelogEx("draviNor", "ActOnHeartbeat " & _
@@ -197,7 +191,6 @@ Partial Public Class ProcessMessage
                     End If
 
                     If hsDevice IsNot Nothing Then
-                        dvref = hsDevice
 
                         If SectionDictionary(index).ContainsKey("property") And _
                             SectionDictionary(index).ContainsKey("value") Then
@@ -209,7 +202,6 @@ Partial Public Class ProcessMessage
                         End If
 
                         hsDevice = Nothing
-                        dvref = Nothing
 
                     End If
 

@@ -9,23 +9,23 @@ Partial Public Class ProcessMessage
         Try
             Try
                 If hsCommon.TriggerSourceDictionary.ContainsKey(sNode) Then
-                    Dim e2 As MessageTriggerEvent
-                    For Each e2 In hsCommon.TriggerSourceDictionary(sNode)
-                        e2.LastReceivedDate = Now()
-                        e2.EventRaised = False
+                    Dim triggerEvent As MessageTriggerEvent
+                    For Each triggerEvent In hsCommon.TriggerSourceDictionary(sNode)
+                        triggerEvent.LastReceivedDate = Now()
+                        triggerEvent.EventRaised = False
                     Next
                 ElseIf hsCommon.TriggerSourceDictionary.ContainsKey(sSource) Then
-                    Dim e2 As MessageTriggerEvent
-                    For Each e2 In hsCommon.TriggerSourceDictionary(sSource)
-                        e2.LastReceivedDate = Now()
-                        e2.EventRaised = False
+                    Dim triggerEvent As MessageTriggerEvent
+                    For Each triggerEvent In hsCommon.TriggerSourceDictionary(sSource)
+                        triggerEvent.LastReceivedDate = Now()
+                        triggerEvent.EventRaised = False
                     Next
                 End If
                 If hsCommon.TriggerSourceDictionary.ContainsKey(">") Then
-                    Dim e2 As MessageTriggerEvent
-                    For Each e2 In hsCommon.TriggerSourceDictionary(">")
-                        e2.LastReceivedDate = Now()
-                        e2.EventRaised = False
+                    Dim triggerEvent As MessageTriggerEvent
+                    For Each triggerEvent In hsCommon.TriggerSourceDictionary(">")
+                        triggerEvent.LastReceivedDate = Now()
+                        triggerEvent.EventRaised = False
                     Next
                 End If
             Catch ex1 As Exception
@@ -67,11 +67,11 @@ Partial Public Class ProcessMessage
                             SectionNameDictionary.Add(SectionName(iSection), SectionName(iSection))
                             hs.SaveIniSetting("Section", SectionName(iSection), "", "draviNorDevices.ini")
                         End If
-                        For Each keyValuePair2 As KeyValuePair(Of String, String) In SectionDictionary(iSection)
+                        For Each sectionKey As KeyValuePair(Of String, String) In SectionDictionary(iSection)
 
-                            If Not SectionKeyDictionary.ContainsKey(keyValuePair2.Key) Then
-                                SectionKeyDictionary.Add(keyValuePair2.Key, keyValuePair2.Key)
-                                hs.SaveIniSetting("Key", keyValuePair2.Key, "", "draviNorDevices.ini")
+                            If Not SectionKeyDictionary.ContainsKey(sectionKey.Key) Then
+                                SectionKeyDictionary.Add(sectionKey.Key, sectionKey.Key)
+                                hs.SaveIniSetting("Key", sectionKey.Key, "", "draviNorDevices.ini")
                             End If
                         Next
 
@@ -160,7 +160,6 @@ Partial Public Class ProcessMessage
                     If SectionName(iSection) = "ir.signal" Then
                         Dim sTemp As String
                         Dim sTemp2 As String
-                        Dim sMessages(1) As String
                         sTemp = SectionDictionary(iSection).Item("device")
                         sTemp = sTemp & " " & SectionDictionary(iSection).Item("signal")
                         If gIRDictionaryReverse.ContainsKey(sTemp) Then
@@ -176,9 +175,7 @@ Partial Public Class ProcessMessage
                             If IsNumeric(sTemp2) Then
                                 gCallback.IREvent(CInt(sTemp2))
                             Else
-                                sMessages(0) = "draviNor"
-                                sMessages(1) = "IR Receive " & sTemp & "/Loc " & sTemp2 & " not recognized as Homeseer IR device"
-                                xapGlobal.hsWritelog(sMessages(0), sMessages(1))
+                                xapGlobal.hsWritelog("draviNor", "IR Receive " & sTemp & "/Loc " & sTemp2 & " not recognized as Homeseer IR device")
                             End If
                         End If
 

@@ -31,13 +31,9 @@ Partial Public Class ProcessMessage
                 End If
 
                 For i = 0 To UBound(SectionName)
-                    Dim SectionExists As Boolean
-
                     If SectionName(i) = "voice.event" And gXapSpeak = True Then
 
-                        SectionExists = SectionDictionary(i).ContainsKey("id")
-
-                        If SectionExists Then
+                        If SectionDictionary(i).ContainsKey("id") Then
                             eventID = CInt(Val(SectionDictionary(i).Item("id")))
 
                             listenMode = CShort(hs.ListenMode())
@@ -76,7 +72,7 @@ Partial Public Class ProcessMessage
                                 If eventID = 50000 Then 'handle device control commands
 
                                     Dim voiceString As String
-                                    Dim UnsplitDevice As Object
+                                    Dim deviceEnumerator As Object
 
                                     voiceString = Trim(SectionDictionary(i).Item("result"))
                                     iPos = InStr(voiceString, " ")
@@ -88,28 +84,28 @@ Partial Public Class ProcessMessage
                                             sCommand = Trim(LCase(Mid(voiceString, iPos + 1)))
                                             voiceString = LCase(Left(voiceString, iPos - 1))
 
-                                            Dim SplitDevices As New Collection
-                                            UnsplitDevice = hs.GetDeviceEnumerator
-                                            If IsReference(UnsplitDevice) Then
+                                            Dim devices As New Collection
+                                            deviceEnumerator = hs.GetDeviceEnumerator
+                                            If IsReference(deviceEnumerator) Then
 
                                                 Dim flgOK As Boolean = True
                                                 While (flgOK)
                                                     flgOK = False
-                                                    While Not UnsplitDevice.Finished
+                                                    While Not deviceEnumerator.Finished
 
-                                                        If UnsplitDevice.CountChanged Then flgOK = True
+                                                        If deviceEnumerator.CountChanged Then flgOK = True
 
-                                                        dev = UnsplitDevice.GetNext
+                                                        dev = deviceEnumerator.GetNext
                                                         If Not dev Is Nothing Then
-                                                            SplitDevices.Add(dev)
+                                                            devices.Add(dev)
                                                         End If
                                                     End While
                                                 End While
                                             End If
 
-                                            UnsplitDevice = Nothing
+                                            deviceEnumerator = Nothing
                                             bMatch = False
-                                            For Each dev In SplitDevices
+                                            For Each dev In devices
                                                 If LCase(dev.Location) = sLocation And LCase(dev.Name) = voiceString Then 'match
                                                     If sCommand = "on" Or sCommand = "off" Then
                                                         hs.ExecX10ByName(sLocation & " " & voiceString, sCommand)
@@ -127,7 +123,7 @@ Partial Public Class ProcessMessage
                                                 End If
                                             Next
                                             dev = Nothing
-                                            SplitDevices = Nothing
+                                            devices = Nothing
 
                                             If bMatch = False Then
                                                 xapGlobal.hsWritelog("draviNor", "Device Change Voice Command " & SectionDictionary(i).Item("result") & " does not contain a recognized device location and name")
@@ -167,9 +163,7 @@ Partial Public Class ProcessMessage
 
                                 If SectionName(i) = "voice.speak" Then
 
-                                    SectionExists = SectionDictionary(i).ContainsKey("say")
-
-                                    If SectionExists Then
+                                    If SectionDictionary(i).ContainsKey("say") Then
                                         hs.Speak(SectionDictionary(i).Item("say"), False)
                                     End If
                                 End If
@@ -187,11 +181,7 @@ Partial Public Class ProcessMessage
                         For i = 0 To UBound(SectionName)
                             If SectionName(i) = "tts.speak" Then
 
-                                Dim SectionExists As Boolean
-
-                                SectionExists = SectionDictionary(i).ContainsKey("say")
-
-                                If SectionExists Then
+                                If SectionDictionary(i).ContainsKey("say") Then
                                     hs.Speak(SectionDictionary(i).Item("say"), False)
                                 End If
                             End If
@@ -216,14 +206,11 @@ Partial Public Class ProcessMessage
             ActOnWDT = True
 
             For i = 0 To UBound(SectionDictionary)
-                Dim SectionExists As Boolean
                 Dim ResponseString As String
 
                 If SectionName(i) = "echo.query" Then
 
-                    SectionExists = SectionDictionary(i).ContainsKey("query")
-
-                    If SectionExists Then
+                    If SectionDictionary(i).ContainsKey("query") Then
                         ResponseString = SectionDictionary(i).Item("query")
                         If Not ResponseString = "" Then
                             xapGlobal.SendXap(sSourceCase, "WDT.Echo", "Echo.Response", "Response" & Chr(1) & ResponseString, "", "")
@@ -265,13 +252,10 @@ Partial Public Class ProcessMessage
             ActOnRole = True
 
             For i = 0 To UBound(SectionDictionary)
-                Dim SectionExists As Boolean
                 Dim sRoleName As String
 
                 If SectionName(i) = "role.query" Then
-                    SectionExists = SectionDictionary(i).ContainsKey("role")
-
-                    If SectionExists Then
+                    If SectionDictionary(i).ContainsKey("role") Then
                         sRoleName = SectionDictionary(i).Item("role")
 
                         If sRoleName = "any" Or sRoleName = "master" Then
