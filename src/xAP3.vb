@@ -171,7 +171,7 @@ Class xAP3
 
         Try
 
-            Dim iD As xapQueuedMessage
+            Dim oMessage As xapQueuedMessage
             If gBSCCollection.Count = 0 Then
                 BSCTimer.Stop()
                 Return
@@ -180,15 +180,15 @@ Class xAP3
 
             ' Exactly one queued message is sent per tick, so commands go out about 200 ms
             ' apart. Stop then Start restarts the countdown from this tick.
-            BSCTimer.Interval = 200
+            BSCTimer.Interval = BSC_SEND_INTERVAL
             BSCTimer.Start()
 
-            iD = gBSCCollection.Dequeue
+            oMessage = gBSCCollection.Dequeue
 
-            With iD
+            With oMessage
                 SendXap(.MsgTarget, .MsgClass, .MsgSection, .MsgData, .MsgSubAddress, .MsgUID)
             End With
-            iD = Nothing
+            oMessage = Nothing
 
         Catch ex As Exception
             xapGlobal.hsWritelogEx("draviNor", "BSCTimer_Timer", ex.Message)
@@ -434,13 +434,12 @@ Class xAP3
         Try
 
             Dim r As Integer
-            Dim s As Integer
 
             Dim dValue() As String
             Dim iPos As Integer
             Dim cXapOut As XapMessage
-            Dim Checksum As String
-            Dim Bracket As String
+            Dim sMessage As String
+            Dim sLength As String
 
             ' sData holds items separated by vbNullChar, each item written as name, Chr(1),
             ' value. An item without Chr(1) adds nothing. An empty sData gives one empty item,
@@ -480,8 +479,6 @@ Class xAP3
 
                     If iPos > 0 Then
                         cXapOut.AddItem(sSection, Left(dValue(r), iPos - 1), Mid(dValue(r), iPos + 1))
-                    Else
-                        s = False
                     End If
                 Next
 
@@ -489,15 +486,15 @@ Class xAP3
                     .AddSection("Checksum")
                     cXapOut.AddItem("Checksum", "Length", "~~~~")
                     'Second parameter is the CLASS, subaddress and target, everything up to where we add the checksum and length data
-                    Checksum = cXapOut.ToXap
+                    sMessage = cXapOut.ToXap
 
                     ' The four-character placeholder is replaced by a four-digit zero-padded
                     ' length of the whole message. Because both are the same width, the length
                     ' stays exact. Example: a 187-character message gets "0187". Right keeps
                     ' only the last four digits of a longer length.
-                    Bracket = Right("0000" & CStr(Len((Checksum))), 4)
-                    Checksum = Replace(Checksum, "~~~~", Bracket)
-                    SendToSocket(Checksum)
+                    sLength = Right("0000" & CStr(Len(sMessage)), 4)
+                    sMessage = Replace(sMessage, "~~~~", sLength)
+                    SendToSocket(sMessage)
                 Else
                     SendToSocket(.ToXap)
                 End If
@@ -575,7 +572,7 @@ Class xAP3
                 End If
 
                 ' The timer keeps running while entries with later off times remain.
-                OffTimer.Enabled = CBool(DeviceOffCollection.Count > 0)
+                OffTimer.Enabled = DeviceOffCollection.Count > 0
 
             End SyncLock
 

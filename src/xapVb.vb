@@ -507,7 +507,7 @@ Module xapGlobal
             gInterfaceAddress = hs.GetIniSetting("Interface", "InterfaceAddress", "Default", "draviNor.ini")
             gBroadcastAddress = hs.GetIniSetting("Interface", "BroadcastAddress", "Default", "draviNor.ini")
 
-            gXapUID = "FF.000E:0000"
+            gXapUID = PLUGIN_XAP_UID
             gThisComputer = GetThisComputerName()
 
         Catch ex As Exception
@@ -543,10 +543,7 @@ Module xapGlobal
                 If XapSendCollection.Count > 0 Then
                     Dim s As xapQueuedMessage
                     For Each s In XapSendCollection
-                        Dim sSend As xapQueuedMessage
-                        sSend = s
-                        gXap.SendXap(sSend.MsgTarget, sSend.MsgClass, sSend.MsgSection, sSend.MsgData, sSend.MsgSubAddress, sSend.MsgUID)
-                        sSend = Nothing
+                        gXap.SendXap(s.MsgTarget, s.MsgClass, s.MsgSection, s.MsgData, s.MsgSubAddress, s.MsgUID)
                     Next
                     s = Nothing
                     ' Clear runs only after every queued send has returned. An exception
@@ -594,9 +591,7 @@ Module xapGlobal
                 WritelogFile.EnableTrace = True
                 WritelogFile.StartTrace()
             End If
-            With gXap
-                sSubValue = ""
-            End With
+            sSubValue = ""
 
             WritelogFile.WriteTrace(sName & " " & sName2 & " " & sSubValue & " " & sErrorTxt)
 
