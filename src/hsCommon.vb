@@ -211,7 +211,7 @@ Module hsCommon
 			gBSCCollection = New Queue(Of xapQueuedMessage)
 			' The receive timer starts at init, so a timeout is measured from start-up rather than
 			' from an unset date.
-			gLastTimeReceived = CDate(Now)
+			gLastTimeReceived = Now
 			gBackupTimeActive = False
 			
 			' Six name segments with matching on/off defaults. gBSCNameSegment is sized by UBound,
@@ -229,8 +229,8 @@ Module hsCommon
 				gXap = New xAP3
 				With gXap
 					.RegisterNewMessageCallback(oMe)
-					.XapSource = "branelor.Xap." & xapGlobal.gThisComputer
-					.XapUID = "FF.000E:0000"
+					.XapSource = PLUGIN_XAP_SOURCE & "." & xapGlobal.gThisComputer
+					.XapUID = PLUGIN_XAP_UID
 					.BroadcastAddress = xapGlobal.gBroadcastAddress
 					.InterfaceAddress = xapGlobal.gInterfaceAddress
 					iPort = .Init()
@@ -598,8 +598,7 @@ Module hsCommon
                         With hs
                             ' These calls address the device by its code, which it carries only
                             ' after hc and DC are set above, so they must stay after that block.
-                            ' Status 3 equals UOFF.
-                            .SetDeviceStatus(sDC, CType(3, Short))
+                            .SetDeviceStatus(sDC, UOFF)
                             .SetDeviceString(sDC, "Device Created")
                             .SetDeviceLastChange(sDC, Now)
                         End With
@@ -662,7 +661,7 @@ Module hsCommon
 				End With
                 oDevice = Nothing
                 With hs
-                    .SetDeviceStatus(sDC, CType(3, Short))
+                    .SetDeviceStatus(sDC, UOFF)
                     .SetDeviceString(sDC, "Device Created")
                     .SetDeviceLastChange(sDC, Now)
                 End With

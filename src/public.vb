@@ -24,7 +24,7 @@ Partial Public Class ProcessMessage
                 Dim sItemArray2() As String
                 Dim i As Short
                 Dim j As Short
-                Dim bLonger As Boolean
+                Dim bSameLength As Boolean
 
 
                 i = InStr(sItem1, ":")
@@ -41,16 +41,15 @@ Partial Public Class ProcessMessage
                 End If
 
                 ' Only the common leading segments are compared. Without a ">" in them, the result
-                ' is True only when both addresses have the same segment count; bLonger stays
-                ' False when the second one has more.
+                ' is True only when both addresses have the same segment count.
                 j = UBound(sItemArray1)
 
                 If UBound(sItemArray2) < j Then
                     j = UBound(sItemArray2)
-                    bLonger = False
+                    bSameLength = False
 
                 ElseIf UBound(sItemArray2) = j Then
-                    bLonger = True
+                    bSameLength = True
 
                 End If
 
@@ -64,7 +63,7 @@ Partial Public Class ProcessMessage
                         Exit Function
                     End If
                 Next
-                CompareAddress = bLonger
+                CompareAddress = bSameLength
 
 
             Else
@@ -431,8 +430,8 @@ Public Class Request
         Dim sb As StringBuilder
         Dim sCurrChar As String
         Dim s2 As String
-        Dim lHexChar1 As Long
-        Dim lHexChar2 As Long
+        Dim lPercentPos As Long
+        Dim lCharCode As Long
         Dim lSourceStart As Long
         Try
             sb = New StringBuilder()
@@ -441,43 +440,43 @@ Public Class Request
             ' Example: "a%41+b" gives "aA b".
             s2 = Replace(s, "+", " ")
             ' look for the character percent %
-            lHexChar1 = InStr(s2, "%")
+            lPercentPos = InStr(s2, "%")
             lSourceStart = 1
-            If bTCPDebug Then TCPtsoWriteline("Decode % detected at " & lHexChar1 & " in string <" & s2 & ">")
+            If bTCPDebug Then TCPtsoWriteline("Decode % detected at " & lPercentPos & " in string <" & s2 & ">")
             ' If we have a percent, 
             ' we take the two following characters
             ' find them in the "hex string table" hexchars() 
             ' and merge them into a single value which we transform
             ' the character it represents
-            Do While lHexChar1 > 0
+            Do While lPercentPos > 0
 
                 ' calculate the character value composition the
                 ' two hex characters after the percent
 
-                lHexChar2 = (InStr(hexchars, UCase(Mid(s2, lHexChar1 + 1, 1))) - 1)
+                lCharCode = (InStr(hexchars, UCase(Mid(s2, lPercentPos + 1, 1))) - 1)
 
                 ' Each escape takes exactly the two following characters, in either case. A
                 ' character that is not a hex digit counts as -1.
-                lHexChar2 = lHexChar2 * 16 + (InStr(hexchars, UCase(Mid(s2, lHexChar1 + 2, 1))) - 1)
+                lCharCode = lCharCode * 16 + (InStr(hexchars, UCase(Mid(s2, lPercentPos + 2, 1))) - 1)
 
                 ' To avoid control characters that can affect out
                 ' initial header parsing we transform any character under
                 ' 32 to a space 
-                If lHexChar2 < 32 Then lHexChar2 = 32
+                If lCharCode < 32 Then lCharCode = 32
 
                 ' convert this value to the string it represent
-                sCurrChar = Chr(lHexChar2)
+                sCurrChar = Chr(lCharCode)
 
                 ' Append the first part of the string to be decoded
-                sb.Append(Mid(s2, lSourceStart, lHexChar1 - lSourceStart))
+                sb.Append(Mid(s2, lSourceStart, lPercentPos - lSourceStart))
 
                 ' Followed by the decoded character
                 sb.Append(sCurrChar)
                 ' Set the next starting part of the string to be decode
-                lSourceStart = lHexChar1 + 3
+                lSourceStart = lPercentPos + 3
 
                 ' Find the next hex encoded character
-                lHexChar1 = InStr(lSourceStart, s2, "%", CompareMethod.Text)
+                lPercentPos = InStr(lSourceStart, s2, "%", CompareMethod.Text)
             Loop
             ' Copies the text after the last escape, or the whole string when there was none.
             If Len(s2) >= lSourceStart Then
@@ -649,7 +648,6 @@ Class TinyClient
             bytes = Nothing
             RaiseEvent AfterReceive(Me, New EventArgs)
         Catch ex As Exception
-            Dim notImportant As Int16 = 0
         End Try
 
     End Sub
