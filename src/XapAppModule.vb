@@ -199,16 +199,16 @@ Public Sub InitXapPlugin()
 End Sub
 
 ''' <summary>
-''' The action fields are split on Chr(2). Fields 0 and 1 are not read. Field 2 is the instance,
-''' field 3 the target, field 4 the class, then 11 name/value pairs follow. With a class set, at
-''' least 27 fields are needed. Fewer throw, and the error is logged.
+''' The action fields are split on Chr(2). Fields 0 and 1 are not read. Field 2 is the xAP class,
+''' field 3 the target, field 4 the section, then 11 name/value pairs follow. With a section set,
+''' at least 27 fields are needed. Fewer throw, and the error is logged.
 ''' </summary>
 Public Sub SendXapAction(ByRef actionStr As String)
   Dim i, j, k As Short
-  Dim instance, sOut, sCmd As String
+  Dim sMsgClass, sTarget, sCmd As String
   Dim x As Object
   Dim sb As System.Text.StringBuilder
-  Dim source, sClass, info As String
+  Dim sSection, info As String
 
   Try
     ' When Disconnect is set, actions send nothing.
@@ -220,18 +220,18 @@ Public Sub SendXapAction(ByRef actionStr As String)
 
     j = 2
 
-    instance = Trim(x(j))
-    sOut = Trim(x(j + 1))
+    sMsgClass = Trim(x(j))
+    sTarget = Trim(x(j + 1))
     j = j + 2
 
     For k = 1 To 1
 
       sb = New System.Text.StringBuilder()
 
-      sClass = Trim(x(j))
+      sSection = Trim(x(j))
       j = j + 1
 
-      If sClass <> "" Then
+      If sSection <> "" Then
         For i = 1 To 11
           sCmd = Trim(x(j))
           ' A blank name skips its value as well, but j still moves past the pair.
@@ -247,9 +247,8 @@ Public Sub SendXapAction(ByRef actionStr As String)
         ' the leading separator. For example, ("state","on") and ("level","5") give "state" Chr(1)
         ' "on" null "level" Chr(1) "5".
         info = Mid(sb.ToString, 2)
-        source = ""
 
-        xapGlobal.SendXap(sOut, instance, sClass, info, source, "")
+        xapGlobal.SendXap(sTarget, sMsgClass, sSection, info, "", "")
       Else
         j = j + 6
       End If
@@ -462,8 +461,8 @@ Public Sub RegisterEvents()
     ' The mask is reset here, so the value registered is always &H44, whatever the Callback
     ' settings.
     hsCommon.gTriggerEnable = 0
-    hsCommon.gTriggerEnable = hsCommon.gTriggerEnable Or &H4
-    hsCommon.gTriggerEnable = hsCommon.gTriggerEnable Or &H40
+    hsCommon.gTriggerEnable = hsCommon.gTriggerEnable Or EV_TYPE_STATUS
+    hsCommon.gTriggerEnable = hsCommon.gTriggerEnable Or EV_TYPE_STRING
 
     Call hs.RegisterEventCB(hsCommon.gTriggerEnable, hsCommon.oMe)
 
@@ -475,7 +474,7 @@ Public Sub RegisterEvents()
 End Sub
 
 Public Sub SetupIRDictionary()
-  Dim sTarget As String
+  Dim sLabelFile As String
   Dim objFile As FileStream
   Dim objFile2 As FileStream
   Dim rs_file, rs_file1 As StreamReader
@@ -484,21 +483,21 @@ Public Sub SetupIRDictionary()
   Dim sCodes(13) As String
   Dim sDeviceNames(32) As String
   Dim blNames As Boolean
-  Dim sNames As String
+  Dim sZoneFile As String
   Dim yRead As String
 
   Try
 
-    sTarget = hs.GetAppPath & hsCommon.slash & "Config" & hsCommon.slash & "irlbl.cfg"
-    sNames = hs.GetAppPath & hsCommon.slash & "Config" & hsCommon.slash & "irzones.cfg"
+    sLabelFile = hs.GetAppPath & hsCommon.slash & "Config" & hsCommon.slash & "irlbl.cfg"
+    sZoneFile = hs.GetAppPath & hsCommon.slash & "Config" & hsCommon.slash & "irzones.cfg"
 
-    If System.IO.File.Exists(sTarget) Then
-      rs_file = New StreamReader(sTarget)
+    If System.IO.File.Exists(sLabelFile) Then
+      rs_file = New StreamReader(sLabelFile)
 
       iItem = 1
       iZone = 1
-      If System.IO.File.Exists(sNames) Then
-        rs_file1 = New StreamReader(sNames)
+      If System.IO.File.Exists(sZoneFile) Then
+        rs_file1 = New StreamReader(sZoneFile)
         blNames = True
       Else
         rs_file1 = Nothing
@@ -702,7 +701,7 @@ Private Sub AddToBSCSend(ByRef oDevice As Object)
 
   Dim sData As String
   Dim parts As String()
-  Dim sRT As xAPReport
+  Dim oReport As xAPReport
   Dim sDC, sBSCNm, sKey As String
 
   Try
@@ -713,8 +712,8 @@ Private Sub AddToBSCSend(ByRef oDevice As Object)
 
       If Not BSCSendDictionary.ContainsKey(sKey) Then
 
-        sRT = New xAPReport
-        With sRT
+        oReport = New xAPReport
+        With oReport
 
           ' Not applies only to the first test. The device is skipped when its house code is not
           ' one character or its device code is longer than two.
@@ -753,8 +752,8 @@ Private Sub AddToBSCSend(ByRef oDevice As Object)
             .Channel = ""
             .Subaddress = sBSCNm
 
-            SetSubaddressProperties(sBSCNm, sRT)
-            BSCSendDictionary.Add(sKey, sRT)
+            SetSubaddressProperties(sBSCNm, oReport)
+            BSCSendDictionary.Add(sKey, oReport)
 
           End If
         End With
@@ -947,20 +946,12 @@ Public Sub PopulateXAPDictionary()
 End Sub
 
 Public Sub PopulateTriggerDictionaries()
-  Dim sGroup As String
-
-  sGroup = "UID"
-  PopulateTriggerDictionary(sGroup, PUIDDictionary)
-  sGroup = "Source"
-  PopulateTriggerDictionary(sGroup, SourceDictionary)
-  sGroup = "Target"
-  PopulateTriggerDictionary(sGroup, TargetDictionary)
-  sGroup = "Class"
-  PopulateTriggerDictionary(sGroup, ClassDictionary)
-  sGroup = "Section"
-  PopulateTriggerDictionary(sGroup, SectionNameDictionary)
-  sGroup = "Key"
-  PopulateTriggerDictionary(sGroup, SectionKeyDictionary)
+  PopulateTriggerDictionary("UID", PUIDDictionary)
+  PopulateTriggerDictionary("Source", SourceDictionary)
+  PopulateTriggerDictionary("Target", TargetDictionary)
+  PopulateTriggerDictionary("Class", ClassDictionary)
+  PopulateTriggerDictionary("Section", SectionNameDictionary)
+  PopulateTriggerDictionary("Key", SectionKeyDictionary)
 End Sub
 
 
@@ -1002,26 +993,26 @@ Public Sub PopulateTriggerDictionary(ByRef sGroup As String, ByRef oDictionary A
 End Sub
 
 ''' <summary>
-''' Case-insensitive: "on" gives 2, "off" gives 3, anything else gives 17. StatusToOnOff maps these
-''' back.
+''' Case-insensitive: "on" gives UON, "off" gives UOFF, anything else gives UFAIL. StatusToOnOff maps
+''' these back.
 ''' </summary>
 Public Function OnOffToStatus(ByRef sState As String) As Short
 
   If LCase(sState) = "on" Then
-    OnOffToStatus = 2
+    OnOffToStatus = UON
   ElseIf LCase(sState) = "off" Then
-    OnOffToStatus = 3
+    OnOffToStatus = UOFF
   Else
-    OnOffToStatus = 17
+    OnOffToStatus = UFAIL
   End If
 
 End Function
 
 Public Function StatusToOnOff(ByRef iState As Short) As String
 
-  If iState = 2 Then
+  If iState = UON Then
     StatusToOnOff = "ON"
-  ElseIf iState = 3 Then
+  ElseIf iState = UOFF Then
     StatusToOnOff = "OFF"
   Else
     StatusToOnOff = "FAIL"
@@ -1037,8 +1028,6 @@ End Function
 Public Sub BSCQuery(ByRef sTarget As String, ByVal sID As String)
 
   Dim parts(), aPart() As String
-  Dim keyuid As String
-  Dim clen As Short
   Dim matchfound As Boolean
   Dim i, count As Short
   Dim iDeviceRef As Integer
@@ -1106,9 +1095,7 @@ Public Sub BSCQuery(ByRef sTarget As String, ByVal sID As String)
               End If
 
               If matchfound Then
-                keyuid = ""
-                clen = 0
-                xapGlobal.SendXap(keyuid, "xAPBSC.info", "output.state", IncludeContent(sDC, clen), sBSC, xapGlobal.UID(sDC))
+                xapGlobal.SendXap("", "xAPBSC.info", "output.state", IncludeContent(sDC), sBSC, xapGlobal.UID(sDC))
               End If
             End If
           End If
@@ -1194,11 +1181,12 @@ End Function
 ''' <summary>
 ''' Entries from another xAP source react only to string changes on a "text" function type, by
 ''' sending a command back to that device. Local entries send an event only when the status, value
-''' or string really changed. iNewStatus 1, 2 and 3 select which of these is compared.
+''' or string really changed. iNewStatus BSC_NOTIFY_STATUS, _VALUE and _STRING select which of these
+''' is compared.
 ''' </summary>
 Public Sub NotifyBSC(ByRef sDC As String, ByRef iNewStatus As Short, ByRef vNewStatus As String)
 
-  Dim sDevice, sData, sMax As String
+  Dim sDevice, sData As String
   Dim iDeviceRef As Integer
   Dim parts() As String
   Dim sBSCNm, index, sContent As String
@@ -1253,15 +1241,12 @@ Public Sub NotifyBSC(ByRef sDC As String, ByRef iNewStatus As Short, ByRef vNewS
 
         ' Any iNewStatus other than BSC_NOTIFY_STATUS, _VALUE or _STRING skips the change test and
         ' always sends.
-        sMax = ""
-        sData = "xapbsc.event"
-        sDevice = "output.state"
         sContent = IncludeContent(sDC, iNewStatus, vNewStatus)
         iDeviceRef = hsDeviceExists(sDC)
         sBSCNm = BSCName(hsGetDevice(iDeviceRef))
         index = xapGlobal.UID(sDC)
 
-        xapGlobal.SendXap(sMax, sData, sDevice, sContent, sBSCNm, index)
+        xapGlobal.SendXap("", "xapbsc.event", "output.state", sContent, sBSCNm, index)
       End If
     End If
     Exit Sub
@@ -1272,8 +1257,8 @@ End Sub
 
 ''' <summary>
 ''' Builds "state", an optional "DisplayText" and "text", using the same Chr(1) and null separators
-''' as actions. With BSC_NOTIFY_NONE, every field is read from the device. Otherwise the matching field
-''' uses the value passed in.
+''' as actions. With BSC_NOTIFY_NONE, every field is read from the device. Otherwise the matching
+''' field uses the value passed in.
 ''' </summary>
 Public Function IncludeContent(ByRef sDC As String, Optional ByRef iNewStatus As Short = BSC_NOTIFY_NONE, Optional ByRef vNewStatus As String = "") As String
 
@@ -1363,24 +1348,18 @@ End Sub
 
 Public Sub ExchangeBSCInfo()
 
-  Dim sDC, parts, index As String
   Dim oXap As xAPReport
 
   Try
-    sDC = ">:>"
-
     ' ">:>" leaves every filter segment as "*", so all accepted local devices report their state.
-    BSCQuery(sDC, "*")
+    BSCQuery(">:>", "*")
 
     If xAPReportingDictionary.Count > 0 Then
       For Each itm As KeyValuePair(Of String, xAPReport) In xAPReportingDictionary
         oXap = itm.Value
         ' Then asks each accepted remote device for its state, addressed as source:subaddress.
         If oXap.Accept Then
-          sDC = oXap.Source & ":" & oXap.Subaddress
-          parts = "xapbsc.query"
-          index = "output.state.1"
-          xapGlobal.SendXap(sDC, parts, index, "ID" & Chr(1) & xapGlobal.UIDPoint(oXap.index), "", "")
+          xapGlobal.SendXap(oXap.Source & ":" & oXap.Subaddress, "xapbsc.query", "output.state.1", "ID" & Chr(1) & xapGlobal.UIDPoint(oXap.index), "", "")
         End If
         oXap = Nothing
       Next
