@@ -1169,7 +1169,7 @@ Module xapASP
                 hspi_device = Nothing
 
                 hs.SetDeviceString(devicecode, "Original Install Version " & My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor & "." & My.Application.Info.Version.Revision)
-                hs.SetDeviceStatus(devicecode, 3)
+                hs.SetDeviceStatus(devicecode, UOFF)
                 hs.SetDeviceLastChange(devicecode, Now)
             End If
         Catch ex As Exception
