@@ -911,12 +911,9 @@ Public Class HSPI
 
     Public Function TriggerUIFormat(ByRef trig As String) As String
         Dim parts() As String
-        Dim summary As String
         Dim sep As String
-        Dim item As String
         Try
             sep = ""
-            item = ""
             ' The trigger string is split on Chr(2), and parts(1) is the trigger name. For "Xap
             ' Message", parts(2) to parts(8) are ID, Source, Target, Class, Section, Key and
             ' Value. A string with no Chr(2) has no parts(1), so it ends in the Catch with an
@@ -928,8 +925,7 @@ Public Class HSPI
                 ' reported as invalid.
                 If UBound(parts) < 8 Then
                     hsWritelog("draviNor", "TriggerUIFormat trigger contains insufficient parameters: " & Replace(trig, Chr(2), "|"))
-                    item = "Invalid Trigger"
-                    Return item
+                    Return "Invalid Trigger"
                 End If
 
                 ' Empty fields are skipped and the rest are joined with " and ". For example,
@@ -991,12 +987,9 @@ Public Class HSPI
 
                 End If
             End If
-            summary = sb.ToString
-            sb = Nothing
-            item = summary
-            Return item
+            Return sb.ToString
         Catch ex As Exception
-            hsWritelogEx("draviNor", "AddSortedList", ex.Message)
+            hsWritelogEx("draviNor", "TriggerUIFormat", ex.Message)
             Return ""
         End Try
     End Function
@@ -1236,9 +1229,9 @@ Public Class HSPI
         Dim parts() As String
         Try
             Dim sb As System.Text.StringBuilder = New StringBuilder
-            Dim item As String
+            Dim sep As String
             If Left(action, Len("draviNor")) = "draviNor" Then
-                item = ""
+                sep = ""
                 Dim index As Short = 2
                 ' parts(2) is the class and parts(3) the target, as SendXapAction reads them. They
                 ' are followed by up to three sections, each a name and up to three key/value pairs.
@@ -1247,11 +1240,11 @@ Public Class HSPI
                 If parts(index) <> "" Then
                     sb.Append("Class=")
                     sb.Append(parts(index))
-                    item = ", "
+                    sep = ", "
                 End If
                 index = index + 1
                 If parts(index) <> "" Then
-                    sb.Append(item)
+                    sb.Append(sep)
                     sb.Append("Target=")
                     sb.Append(parts(index))
                 End If
@@ -1263,16 +1256,16 @@ Public Class HSPI
                         sb.Append(parts(index))
                         sb.Append("]{ ")
                     End If
-                    item = ""
+                    sep = ""
                     index = index + 1
                     Dim j As Short = 0
                     While j <= 2
                         If parts(index) <> "" Then
-                            sb.Append(item)
+                            sb.Append(sep)
                             sb.Append(parts(index))
                             sb.Append("=")
                             sb.Append(parts(index + 1))
-                            item = ", "
+                            sep = ", "
                             index = index + 2
                         End If
                         j = j + 1
@@ -1390,12 +1383,12 @@ Public Class HSPI
 
             Return Nothing
         Catch ex As Exception
-            hsWritelogEx("draviNor", "AddSortedList", ex.Message)
+            hsWritelogEx("draviNor", "SelectMenu", ex.Message)
             Return Nothing
         End Try
     End Function
 
-    Private Sub ShellExecute(i As Integer, s As String, sBroswer As String, sCommand As String, s2 As String, iFocus As Integer)
+    Private Sub ShellExecute(i As Integer, s As String, sBrowser As String, sCommand As String, s2 As String, iFocus As Integer)
         LaunchBrowser(Replace(sCommand, "\", "/"))
 
     End Sub
@@ -1512,7 +1505,7 @@ Public Class HSPI
 
             End If
 
-            If (parms(0) And 2) = 0 And gDebugLog Then hsWritelog("draviNor Debug EVentCB", parms(0) & "," & parms(1) & "," & parms(2))
+            If (parms(0) And EV_TYPE_LOG) = 0 And gDebugLog Then hsWritelog("draviNor Debug EVentCB", parms(0) & "," & parms(1) & "," & parms(2))
             If gInitializationComplete Then 'It becomes complete as soon as it is registered so that means env is set for events
                 'Handle the Event Logs
                 If ((flags And EV_TYPE_LOG) <> 0) Then
@@ -1548,7 +1541,7 @@ Public Class HSPI
                     End If
                 End If
                 If ((flags And &H400) <> 0) Then
-                    ' As in the flag 4 path, the key is parms(2) followed by parms(1).
+                    ' As in the EV_TYPE_STATUS path, the key is parms(2) followed by parms(1).
                     key = parms(2) & parms(1)
                     NotifyBSC(key, BSC_NOTIFY_VALUE, parms(3))
                     If gCallbackEnable(9) Then
@@ -1617,7 +1610,7 @@ Public Class HSPI
     End Function
 
     Public Sub SendTCP(ByRef sIP As String, ByRef iPort As Integer, ByRef sData As String)
-        Dim str As Byte()
+        Dim bytes As Byte()
         Dim objstream As NetworkStream
 
         If oTCPClient Is Nothing Then
@@ -1630,9 +1623,9 @@ Public Class HSPI
         End If
         oTCPClient.Connect(sIP, iPort)
         ' ASCII encoding turns any character outside 0 to 127 into "?".
-        str = System.Text.Encoding.ASCII.GetBytes(sData)
+        bytes = System.Text.Encoding.ASCII.GetBytes(sData)
         objstream = oTCPClient.GetStream()
-        objstream.Write(str, 0, str.Length)
+        objstream.Write(bytes, 0, bytes.Length)
 
     End Sub
 
