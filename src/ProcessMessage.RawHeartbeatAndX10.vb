@@ -10,7 +10,7 @@ Partial Public Class ProcessMessage
 		Try
 
 			If XapAppModule.gEnableStatus = True Then
-				hsCommon.hs.SetDeviceStatus(sDC, hsCommon.enumDeviceStatus.poweredon)
+				hsCommon.hs.SetDeviceStatus(sDC, hsCommon.UON)
 				SyncLock (hsCommon.DeviceOffCollection.SyncRoot)
 					If hsCommon.DeviceOffCollection.ContainsKey(sDC) = False Then
 						' Only adds when absent, so a device already waiting to switch off keeps
@@ -47,7 +47,7 @@ Partial Public Class ProcessMessage
 		Dim sdata As String
 		Try
 			If XapAppModule.gEnableStatus = True Then
-				hsCommon.hs.SetDeviceStatus(sDC, hsCommon.enumDeviceStatus.poweredon)
+				hsCommon.hs.SetDeviceStatus(sDC, hsCommon.UON)
 				SyncLock (hsCommon.DeviceOffCollection.SyncRoot)
 					If Not hsCommon.DeviceOffCollection.ContainsKey(sDC) Then hsCommon.DeviceOffCollection.Add(sDC, DateAdd(DateInterval.Second, 10, Now))
 				End SyncLock

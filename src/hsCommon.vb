@@ -94,16 +94,6 @@ Module hsCommon
     Public Const X10_ANY As Short = 18
     Public Const UIO As Short = 19
 
-    Public Enum enumDeviceStatus
-        poweredon = UON
-    End Enum
-
-    Public Class enumeHomeSeerConstants
-        Public Enum ENUM_DEVICE_CONTROL_STATUS
-            STATUS_OFF = UOFF
-        End Enum
-    End Class
-
 	' BSCNotify flags
 	Public Const BSC_NOTIFY_NONE As Short = 0
 	Public Const BSC_NOTIFY_STATUS As Short = 1

@@ -558,7 +558,7 @@ Class xAP3
                         For Each eTemp In DeviceOffCollection
                             If eTemp.Value < Now Then
                                 b = True
-                                hs.SetDeviceStatus(eTemp.Key, enumeHomeSeerConstants.ENUM_DEVICE_CONTROL_STATUS.STATUS_OFF)
+                                hs.SetDeviceStatus(eTemp.Key, UOFF)
                                 Try
                                     ' Keys are removed by their string form. A failed Remove
                                     ' is ignored, and the next pass looks again.
