@@ -296,7 +296,7 @@ Partial Public Class ProcessMessage
                             ' The device is given IOTYPE_CONTROL and bit 16 of misc is cleared
                             ' before its values are replaced.
                             .iotype = IOTYPE_CONTROL
-                            .misc = .misc And Not CShort(16)
+                            .misc = .misc And Not 16S
                             ' Every section up to iSectionUbound must contain "level" and "text".
                             ' A missing key throws and is logged, and no values are added.
                             For i = 0 To iSectionUbound
@@ -355,7 +355,7 @@ Partial Public Class ProcessMessage
                             ' replaces whatever the device held before.
                             .buttons = Mid(BSCButtonsBuilder.ToString, 2)
                             .iotype = IOTYPE_CONTROL
-                            .misc = .misc And Not CShort(16)
+                            .misc = .misc And Not 16S
                         End With
                     End If
                 End If

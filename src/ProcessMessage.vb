@@ -85,10 +85,9 @@ Partial Public Class ProcessMessage
         Dim iPosn As Integer
         Dim iColon As Integer
 
-        Dim stmp As String = LCase(Left(sRawMessage, 8))
         Try
 
-            Select Case stmp
+            Select Case LCase(Left(sRawMessage, 8))
                 Case "xap-head"
                     ReDim SectionDictionary(0)
                     SectionDictionary(0) = New Dictionary(Of String, String)(StringComparer.CurrentCultureIgnoreCase)
@@ -259,16 +258,13 @@ ExitThisFunction:
 
     Private Sub BuildSection(ByVal iSection As Integer, ByVal sSection As String)
 
-        Dim sMessageLeft As String
         Dim RefLine() As String
         Dim iRefLine As Integer
         Dim Key As String
         Dim TempPosn As Integer
 
         Try
-            sMessageLeft = sSection
-
-            RefLine = sMessageLeft.Split(vbLf)
+            RefLine = sSection.Split(vbLf)
 
             For iRefLine = 0 To UBound(RefLine)
                 TempPosn = InStr(RefLine(iRefLine), "=")
