@@ -23,7 +23,6 @@ Public Class Host
     Private web As HttpListener
 
     ' HomeSeer's X10 command numbers, in order.
-    ' HomeSeer's X10 command numbers, in order.
     Private Shared ReadOnly CommandNames As String() = {"all_units_off", "all_lights_on", "on", "off", "dim", "bright", "all_lights_off",
         "extended", "hail_request", "hail_ack", "preset_dim_1", "preset_dim_2", "data_xfer", "status_on", "status_off",
         "status_request", "dim_to_off", "fail", "any", "io"}
