@@ -35,7 +35,7 @@ Module hsCommon
 	' rTriggerEnable Flags
 	Public gTriggerEnable As Integer
 
-    Public fsg As StringBuilder
+    Public gPageBuilder As StringBuilder
 
     Public gWaitForBSCQuery As Boolean
 

@@ -34,13 +34,13 @@ Module xapASP
                 ClientRequest()
             End If
 
-            fsg = New System.Text.StringBuilder
+            gPageBuilder = New System.Text.StringBuilder
             sDirection = Replace(hs.GetIniSetting("General", "XAPSortDirection", "", "draviNorSettings.ini"), Chr(34), "")
             sSort = Replace(hs.GetIniSetting("General", "XAPSortKey", "DCSort", "draviNorSettings.ini"), Chr(34), "")
             pSort = Replace(hs.GetIniSetting("General", "PriorSortKey", "", "draviNorSettings.ini"), Chr(34), "")
             FormatScreen()
-            xAP_ASP = fsg.ToString
-            fsg = Nothing
+            xAP_ASP = gPageBuilder.ToString
+            gPageBuilder = Nothing
         Catch ex As Exception
             hsWritelogEx("draviNor", "xap_xap", ex.Message)
             Return ""
@@ -110,52 +110,52 @@ Module xapASP
             bShowOtherSourced = (hs.GetIniSetting("General", "ShowOtherSourced", "0", "draviNorSettings.ini") = "1")
             bShowRaw = (hs.GetIniSetting("General", "ShowRaw", "0", "draviNorSettings.ini") = "1")
 
-            fsg.Append("<html><head>")
-            fsg.Append("<SCRIPT LANGUAGE=""JavaScript"">")
-            fsg.Append("function SubmitSort(){document.sort.submit();}")
-            fsg.Append("function SubmitCommand(){document.control.submit();}")
-            fsg.Append("function SubmitForm() {")
-            fsg.Append("  SubmitCommand;")
-            fsg.Append("  setTimeout(""SubmitSort()"",5000);}")
-            fsg.Append("function ClearSubmit(button) {")
-            fsg.Append("  document.control.clientvalue.value = button.value;")
-            fsg.Append("  document.control.clientinput.value = button.name;")
-            fsg.Append("  document.control.submit();}")
-            fsg.Append("</script>")
-            fsg.Append(vbCrLf)
-            fsg.Append("<div><center><small>")
-            fsg.Append("<form name='sort' method='post'>")
-            fsg.Append("<input type='hidden' name = 'ref_page' value='xAP'>")
-            fsg.Append("<input type='hidden' name='clientinput' value='yes'>")
-            fsg.Append("<input type='hidden' name='clientvalue' value='yes'>")
+            gPageBuilder.Append("<html><head>")
+            gPageBuilder.Append("<SCRIPT LANGUAGE=""JavaScript"">")
+            gPageBuilder.Append("function SubmitSort(){document.sort.submit();}")
+            gPageBuilder.Append("function SubmitCommand(){document.control.submit();}")
+            gPageBuilder.Append("function SubmitForm() {")
+            gPageBuilder.Append("  SubmitCommand;")
+            gPageBuilder.Append("  setTimeout(""SubmitSort()"",5000);}")
+            gPageBuilder.Append("function ClearSubmit(button) {")
+            gPageBuilder.Append("  document.control.clientvalue.value = button.value;")
+            gPageBuilder.Append("  document.control.clientinput.value = button.name;")
+            gPageBuilder.Append("  document.control.submit();}")
+            gPageBuilder.Append("</script>")
+            gPageBuilder.Append(vbCrLf)
+            gPageBuilder.Append("<div><center><small>")
+            gPageBuilder.Append("<form name='sort' method='post'>")
+            gPageBuilder.Append("<input type='hidden' name = 'ref_page' value='xAP'>")
+            gPageBuilder.Append("<input type='hidden' name='clientinput' value='yes'>")
+            gPageBuilder.Append("<input type='hidden' name='clientvalue' value='yes'>")
 
-            fsg.Append("<table><tr>")
-            fsg.Append(FormatCell("<input type='submit' name ='UpdateButton' value='Save Changes'>", "TABLEROWEVEN", "1", "Center"))
-            fsg.Append("</table><p>")
+            gPageBuilder.Append("<table><tr>")
+            gPageBuilder.Append(FormatCell("<input type='submit' name ='UpdateButton' value='Save Changes'>", "TABLEROWEVEN", "1", "Center"))
+            gPageBuilder.Append("</table><p>")
 
-            fsg.Append("<table  border='5' width = '600' frame='box'><tr>")
-            fsg.Append(FormatCell("BSC In", "TABLEHEADER", "1", "Center"))
-            fsg.Append(FormatCell("<input type='submit' name='BSCQuery' value='Query BSC'>", "TABLEHEADER", "2", "Center"))
-            fsg.Append(FormatCell("BSC Target Address Mask<br><input type='text' size='50' name='BSCTarget' value=''>", "TABLEHEADER", "5", "Center"))
-            fsg.Append("</tr><tr>")
-            fsg.Append(FormatCell("&nbsp;", "TABLEHEADER", "1", "Center"))
+            gPageBuilder.Append("<table  border='5' width = '600' frame='box'><tr>")
+            gPageBuilder.Append(FormatCell("BSC In", "TABLEHEADER", "1", "Center"))
+            gPageBuilder.Append(FormatCell("<input type='submit' name='BSCQuery' value='Query BSC'>", "TABLEHEADER", "2", "Center"))
+            gPageBuilder.Append(FormatCell("BSC Target Address Mask<br><input type='text' size='50' name='BSCTarget' value=''>", "TABLEHEADER", "5", "Center"))
+            gPageBuilder.Append("</tr><tr>")
+            gPageBuilder.Append(FormatCell("&nbsp;", "TABLEHEADER", "1", "Center"))
 
-            fsg.Append(FormatCell("<input type='checkbox' name ='ShowRaw' value='1'" & BooleanToChecked(bShowRaw) & ">&nbsp;Show Other Received xAP Schema", "TABLEHEADER", "4", "Left"))
-            fsg.Append(FormatCell("<input type='checkbox' name ='ShowOtherSourced' value='1'" & BooleanToChecked(bShowOtherSourced) & ">&nbsp;Show Homeseer Received BSC", "TABLEHEADER", "3", "Left"))
+            gPageBuilder.Append(FormatCell("<input type='checkbox' name ='ShowRaw' value='1'" & BooleanToChecked(bShowRaw) & ">&nbsp;Show Other Received xAP Schema", "TABLEHEADER", "4", "Left"))
+            gPageBuilder.Append(FormatCell("<input type='checkbox' name ='ShowOtherSourced' value='1'" & BooleanToChecked(bShowOtherSourced) & ">&nbsp;Show Homeseer Received BSC", "TABLEHEADER", "3", "Left"))
 
-            fsg.Append("</tr><tr>")
-            fsg.Append(FormatCell("BSC Out", "TABLEHEADER", "1", "Center"))
-            fsg.Append(FormatCell("<input type='submit' name='PopulateBSC' value='RePopulate'>" & "<input type='submit' name='BSCQuery2' value='Send BSC'>", "TABLEHEADER", "3", "Center"))
-            fsg.Append(FormatCell("<input type='checkbox' name ='ShowHomeseerSourced' value='1'" & BooleanToChecked(bShowHomeseerSourced) & ">&nbsp;Show Homeseer Sourced BSC", "TABLEHEADER", "4", "Left"))
+            gPageBuilder.Append("</tr><tr>")
+            gPageBuilder.Append(FormatCell("BSC Out", "TABLEHEADER", "1", "Center"))
+            gPageBuilder.Append(FormatCell("<input type='submit' name='PopulateBSC' value='RePopulate'>" & "<input type='submit' name='BSCQuery2' value='Send BSC'>", "TABLEHEADER", "3", "Center"))
+            gPageBuilder.Append(FormatCell("<input type='checkbox' name ='ShowHomeseerSourced' value='1'" & BooleanToChecked(bShowHomeseerSourced) & ">&nbsp;Show Homeseer Sourced BSC", "TABLEHEADER", "4", "Left"))
 
-            fsg.Append("</tr><tr>")
+            gPageBuilder.Append("</tr><tr>")
 
-            fsg.Append("</tr><tr>")
-            fsg.Append(FormatCell("Display", "TABLEHEADER", "1", "Center"))
-            fsg.Append(FormatCell("<input type='checkbox' name='ShowOnlyAccepted' value='1'" & BooleanToChecked(bShowOnlyAccepted) & ">&nbsp;Show Only Accepted&nbsp;", "TABLEHEADER", "4", "Left"))
-            fsg.Append(FormatCell("<input type='checkbox' name='ShowRejected' value='1'" & BooleanToChecked(bShowRejected) & ">&nbsp;Show Rejected Messages&nbsp;", "TABLEHEADER", "3", "Left"))
+            gPageBuilder.Append("</tr><tr>")
+            gPageBuilder.Append(FormatCell("Display", "TABLEHEADER", "1", "Center"))
+            gPageBuilder.Append(FormatCell("<input type='checkbox' name='ShowOnlyAccepted' value='1'" & BooleanToChecked(bShowOnlyAccepted) & ">&nbsp;Show Only Accepted&nbsp;", "TABLEHEADER", "4", "Left"))
+            gPageBuilder.Append(FormatCell("<input type='checkbox' name='ShowRejected' value='1'" & BooleanToChecked(bShowRejected) & ">&nbsp;Show Rejected Messages&nbsp;", "TABLEHEADER", "3", "Left"))
 
-            fsg.Append("</table><p>")
+            gPageBuilder.Append("</table><p>")
 
             'Filtering
             For i = 0 To 7
@@ -184,34 +184,34 @@ Module xapASP
                 sFilter(i - 1) = Replace(hs.getinisetting("General", "SegmentFilter" & i, "", "draviNorSettings.ini"), Chr(34), "")
             Next i
 
-            fsg.Append("<table  border='5'  frame='box'><tr>")
-            fsg.Append(FormatCell("Filter Displayed Messages by xAP  Address and Subaddress", "TABLEHEADER", "4", "Center"))
-            fsg.Append("</tr><tr>")
+            gPageBuilder.Append("<table  border='5'  frame='box'><tr>")
+            gPageBuilder.Append(FormatCell("Filter Displayed Messages by xAP  Address and Subaddress", "TABLEHEADER", "4", "Center"))
+            gPageBuilder.Append("</tr><tr>")
             For i = 1 To 4
-                fsg.Append(FormatCell("Add" & i & "&nbsp;" & FilterPulldown(i, Replace(hs.Getinisetting("General", "SegmentFilter" & i, "", "draviNorSettings.ini"), Chr(34), "")), "TABLEHEADER", "1", "Left"))
+                gPageBuilder.Append(FormatCell("Add" & i & "&nbsp;" & FilterPulldown(i, Replace(hs.Getinisetting("General", "SegmentFilter" & i, "", "draviNorSettings.ini"), Chr(34), "")), "TABLEHEADER", "1", "Left"))
             Next i
-            fsg.Append("</tr><tr>")
+            gPageBuilder.Append("</tr><tr>")
             For i = 1 To 4
-                fsg.Append(FormatCell("Sub" & i & "&nbsp;" & FilterPulldown(i + 4, Replace(hs.Getinisetting("General", "SegmentFilter" & i + 4, "", "draviNorSettings.ini"), Chr(34), "")), "TABLEHEADER", "1", "Left"))
+                gPageBuilder.Append(FormatCell("Sub" & i & "&nbsp;" & FilterPulldown(i + 4, Replace(hs.Getinisetting("General", "SegmentFilter" & i + 4, "", "draviNorSettings.ini"), Chr(34), "")), "TABLEHEADER", "1", "Left"))
             Next i
-            fsg.Append("</table><p>")
-            fsg.Append("<table  border='5' width = '600' frame='box'><tr>")
-            fsg.Append(FormatCell("xAP Message Reject / Accept / Rename", "TABLEHEADER", "9", "Center"))
+            gPageBuilder.Append("</table><p>")
+            gPageBuilder.Append("<table  border='5' width = '600' frame='box'><tr>")
+            gPageBuilder.Append(FormatCell("xAP Message Reject / Accept / Rename", "TABLEHEADER", "9", "Center"))
 
-            fsg.Append("</tr><tr>")
-            fsg.Append(FormatCell("<input type='submit' name='Delete' value='D'>", "TABLEHEADER", "1", "Center"))
-            fsg.Append(FormatCell("<input type='submit' name='Reject' value='R'>", "TABLEHEADER", "1", "Center"))
-            fsg.Append(FormatCell("<input type='submit' name='Accept' value='A'>", "TABLEHEADER", "1", "Center"))
-            fsg.Append(FormatCell("<input type='submit' name='Add1' value='Add1'>" & "<input type='submit' name='Add2' value='Add2'>" & "<input type='submit' name='Add3' value='Add3'>" & _
+            gPageBuilder.Append("</tr><tr>")
+            gPageBuilder.Append(FormatCell("<input type='submit' name='Delete' value='D'>", "TABLEHEADER", "1", "Center"))
+            gPageBuilder.Append(FormatCell("<input type='submit' name='Reject' value='R'>", "TABLEHEADER", "1", "Center"))
+            gPageBuilder.Append(FormatCell("<input type='submit' name='Accept' value='A'>", "TABLEHEADER", "1", "Center"))
+            gPageBuilder.Append(FormatCell("<input type='submit' name='Add1' value='Add1'>" & "<input type='submit' name='Add2' value='Add2'>" & "<input type='submit' name='Add3' value='Add3'>" & _
             "<input type='submit' name='Add4' value='Add4'>" & "<input type='submit' name='Sub1' value='Sub1'>" & "<input type='submit' name='Sub2' value='Sub2'>" & _
              "<input type='submit' name='Sub3' value='Sub3'>" & "<input type='submit' name='Sub4' value='Sub4'>", "TABLEHEADER", "1", "Center"))
 
-            fsg.Append(FormatCell("<input type='submit' name='UID' value='UID'>", "TABLEHEADER", "1", "Center"))
-            fsg.Append(FormatCell("<input type='submit' name='DC' value='DC'>", "TABLEHEADER", "1", "Center"))
-            fsg.Append(FormatCell("<input type='submit' name='Location' value='Location'>", "TABLEHEADER", "1", "Center"))
-            fsg.Append(FormatCell("<input type='submit' name='Name' value='Name'>", "TABLEHEADER", "1", "Center"))
-            fsg.Append(FormatCell("<input type='submit' name='Detected' value='Detected'>", "TABLEHEADER", "1", "Center"))
-            fsg.Append("</tr><tr>")
+            gPageBuilder.Append(FormatCell("<input type='submit' name='UID' value='UID'>", "TABLEHEADER", "1", "Center"))
+            gPageBuilder.Append(FormatCell("<input type='submit' name='DC' value='DC'>", "TABLEHEADER", "1", "Center"))
+            gPageBuilder.Append(FormatCell("<input type='submit' name='Location' value='Location'>", "TABLEHEADER", "1", "Center"))
+            gPageBuilder.Append(FormatCell("<input type='submit' name='Name' value='Name'>", "TABLEHEADER", "1", "Center"))
+            gPageBuilder.Append(FormatCell("<input type='submit' name='Detected' value='Detected'>", "TABLEHEADER", "1", "Center"))
+            gPageBuilder.Append("</tr><tr>")
 
             oDS = New DataSet("Sorter")
             oRS = oDS.Tables.Add("Items")
@@ -294,45 +294,45 @@ Module xapASP
                 Else
                     sChecked = ""
                 End If
-                fsg.Append(FormatCell("<input type='checkbox' value='1' name='Delete" & sIndex & "'>", sClass, "1", "Center"))
-                fsg.Append(FormatCell("<input type='checkbox' value='1' name='Reject" & sIndex & "'" & sChecked & ">", sClass, "1", "Center"))
+                gPageBuilder.Append(FormatCell("<input type='checkbox' value='1' name='Delete" & sIndex & "'>", sClass, "1", "Center"))
+                gPageBuilder.Append(FormatCell("<input type='checkbox' value='1' name='Reject" & sIndex & "'" & sChecked & ">", sClass, "1", "Center"))
 
                 If oSortedRow("Accept").ToString Then
                     sChecked = " checked"
                 Else
                     sChecked = ""
                 End If
-                fsg.Append(FormatCell("<input type='checkbox' value='1' name='Accept" & sIndex & "'" & sChecked & ">", sClass, "1", "Center"))
+                gPageBuilder.Append(FormatCell("<input type='checkbox' value='1' name='Accept" & sIndex & "'" & sChecked & ">", sClass, "1", "Center"))
 
-                fsg.Append(FormatCell(HtmlText(oSortedRow("Source").ToString), sClass, "1", "Left"))
-                fsg.Append(FormatCell(HtmlText(oSortedRow("UID").ToString), sClass, "1", "Left"))
+                gPageBuilder.Append(FormatCell(HtmlText(oSortedRow("Source").ToString), sClass, "1", "Left"))
+                gPageBuilder.Append(FormatCell(HtmlText(oSortedRow("UID").ToString), sClass, "1", "Left"))
                 If oSortedRow("Receive").ToString = "0" Then
-                    fsg.Append(FormatCell("<input type='text' name='DC" & sIndex & "' size='2' value='" & HtmlText(oSortedRow("DC").ToString) & "'>", sClass, "1", "Left"))
-                    fsg.Append(FormatCell("<input type='text' name='Location" & sIndex & "'size='17' value='" & HtmlText(oSortedRow("Location").ToString) & "'>", sClass, "1", "Left"))
-                    fsg.Append(FormatCell("<input type='text' name='Name" & sIndex & "' size='17' value='" & HtmlText(oSortedRow("Name").ToString) & "'>", sClass, "1", "Left"))
+                    gPageBuilder.Append(FormatCell("<input type='text' name='DC" & sIndex & "' size='2' value='" & HtmlText(oSortedRow("DC").ToString) & "'>", sClass, "1", "Left"))
+                    gPageBuilder.Append(FormatCell("<input type='text' name='Location" & sIndex & "'size='17' value='" & HtmlText(oSortedRow("Location").ToString) & "'>", sClass, "1", "Left"))
+                    gPageBuilder.Append(FormatCell("<input type='text' name='Name" & sIndex & "' size='17' value='" & HtmlText(oSortedRow("Name").ToString) & "'>", sClass, "1", "Left"))
                     If IsDate(oSortedRow("detected")) Then
                         dDetected = oSortedRow("detected")
-                        fsg.Append(FormatCell(dDetected.ToString("yyyy-MM-dd/HH:mm"), sClass, "1", "Left"))
+                        gPageBuilder.Append(FormatCell(dDetected.ToString("yyyy-MM-dd/HH:mm"), sClass, "1", "Left"))
                     Else
-                        fsg.Append(FormatCell("&nbsp;", sClass, "1", "Left"))
+                        gPageBuilder.Append(FormatCell("&nbsp;", sClass, "1", "Left"))
                     End If
                 ElseIf oSortedRow("Receive").ToString = "1" Then
-                    fsg.Append(FormatCell(HtmlText(oSortedRow("DC").ToString), sClass, "1", "Left"))
-                    fsg.Append(FormatCell(HtmlText(oSortedRow("Location").ToString), sClass, "1", "Left"))
-                    fsg.Append(FormatCell(HtmlText(oSortedRow("Name").ToString), sClass, "1", "Left"))
-                    fsg.Append(FormatCell("&nbsp;", sClass, "1", "Left"))
+                    gPageBuilder.Append(FormatCell(HtmlText(oSortedRow("DC").ToString), sClass, "1", "Left"))
+                    gPageBuilder.Append(FormatCell(HtmlText(oSortedRow("Location").ToString), sClass, "1", "Left"))
+                    gPageBuilder.Append(FormatCell(HtmlText(oSortedRow("Name").ToString), sClass, "1", "Left"))
+                    gPageBuilder.Append(FormatCell("&nbsp;", sClass, "1", "Left"))
                 Else
-                    fsg.Append(FormatCell("<input type='text' name='DC" & sIndex & "' size='2' value='" & HtmlText(oSortedRow("DC").ToString) & "'>", sClass, "1", "Left"))
-                    fsg.Append(FormatCell("<input type='text' name='Location" & sIndex & "'size='17' value='" & HtmlText(oSortedRow("Location").ToString) & "'>", sClass, "1", "Left"))
-                    fsg.Append(FormatCell("<input type='text' name='Name" & sIndex & "' size='17' value='" & HtmlText(oSortedRow("Name").ToString) & "'>", sClass, "1", "Left"))
+                    gPageBuilder.Append(FormatCell("<input type='text' name='DC" & sIndex & "' size='2' value='" & HtmlText(oSortedRow("DC").ToString) & "'>", sClass, "1", "Left"))
+                    gPageBuilder.Append(FormatCell("<input type='text' name='Location" & sIndex & "'size='17' value='" & HtmlText(oSortedRow("Location").ToString) & "'>", sClass, "1", "Left"))
+                    gPageBuilder.Append(FormatCell("<input type='text' name='Name" & sIndex & "' size='17' value='" & HtmlText(oSortedRow("Name").ToString) & "'>", sClass, "1", "Left"))
                     If IsDate(oSortedRow("detected")) Then
                         dDetected = oSortedRow("detected")
-                        fsg.Append(FormatCell(dDetected.ToString("yyyy-MM-dd/HH:mm"), sClass, "1", "Left"))
+                        gPageBuilder.Append(FormatCell(dDetected.ToString("yyyy-MM-dd/HH:mm"), sClass, "1", "Left"))
                     Else
-                        fsg.Append(FormatCell("&nbsp;", sClass, "1", "Left"))
+                        gPageBuilder.Append(FormatCell("&nbsp;", sClass, "1", "Left"))
                     End If
                 End If
-                fsg.Append("</tr><tr>")
+                gPageBuilder.Append("</tr><tr>")
                 If sClass = "TABLEROWEVEN" Then
                     sClass = "TABLEROWODD"
                 Else
@@ -340,26 +340,26 @@ Module xapASP
                 End If
             Next
 
-            fsg.Append("<table width = '600'><tr>&nbsp;</tr><tr><hr></tr></table>")
+            gPageBuilder.Append("<table width = '600'><tr>&nbsp;</tr><tr><hr></tr></table>")
 
-            AddInterface(fsg)
-            AddCallbacks(fsg)
-            AddSchema(fsg)
-            AddNameConvention(fsg)
-            AddVoice(fsg)
-            AddTrigger(fsg)
-            AddMisc(fsg)
-            AddHSLinks(fsg)
+            AddInterface(gPageBuilder)
+            AddCallbacks(gPageBuilder)
+            AddSchema(gPageBuilder)
+            AddNameConvention(gPageBuilder)
+            AddVoice(gPageBuilder)
+            AddTrigger(gPageBuilder)
+            AddMisc(gPageBuilder)
+            AddHSLinks(gPageBuilder)
 
-            fsg.Append("</tr><tr>")
-            fsg.Append("<td>&nbsp;</td>")
-            fsg.Append("</tr><tr>")
-            fsg.Append("<td>&nbsp;</td>")
-            fsg.Append(FormatCell("<input type='submit' name ='UpdateButton' value='Save Changes'>", "TABLEROWEVEN", "1", "Center"))
-            fsg.Append("</tr><tr>")
-            fsg.Append("<IFRAME frameborder=0 scrolling='no' name='hiddenframe' cols='0' rows='0' width='0' height='0' size='0'>")
-            fsg.Append("</IFRAME>")
-            fsg.Append("</tr></table></form></small></center></div>")
+            gPageBuilder.Append("</tr><tr>")
+            gPageBuilder.Append("<td>&nbsp;</td>")
+            gPageBuilder.Append("</tr><tr>")
+            gPageBuilder.Append("<td>&nbsp;</td>")
+            gPageBuilder.Append(FormatCell("<input type='submit' name ='UpdateButton' value='Save Changes'>", "TABLEROWEVEN", "1", "Center"))
+            gPageBuilder.Append("</tr><tr>")
+            gPageBuilder.Append("<IFRAME frameborder=0 scrolling='no' name='hiddenframe' cols='0' rows='0' width='0' height='0' size='0'>")
+            gPageBuilder.Append("</IFRAME>")
+            gPageBuilder.Append("</tr></table></form></small></center></div>")
 
         Catch ex As Exception
             hsWritelogEx("draviNor", "FormatScreen", ex.Message)
